@@ -1,0 +1,32 @@
+using System;
+using System.Collections.Generic;
+using CalraVia.Core.ParametersManagement;
+using CalraVia.Core.SDCCore;
+
+namespace CalraVia.GUIDirector.Utilities
+{
+    internal static class ModbusUtilities
+    {
+        /// <summary>
+        /// Traverse the given tree node as a flat tree (ie. all nodes at the same level) adding the results to the list of GUIItemStatus objects
+        /// </summary>
+        internal static List<GUIItemStatus> GetTreeNodeStatus(List<GenericTreeItem> nodes)
+        {
+            List<GUIItemStatus> _nodeList = new List<GUIItemStatus>();
+            // Declared before assignment so the lambda can call itself recursively.
+            Action<GenericTreeItem> traverse = null;
+            traverse = _node_ => {
+                // An unset checked state counts as checked.
+                _nodeList.Add(new GUIItemStatus(_node_.LinkedItem.Id, _node_.Desc, _node_.IsChecked ?? true));
+                // Depth-first, so each parent comes before its children.
+                _node_.Children.ForEach(traverse);
+            };
+
+            // Only the first root and its descendants are collected. An empty list throws
+            // ArgumentOutOfRangeException.
+            traverse(nodes[0]);
+
+            return _nodeList;
+        }
+    }
+}

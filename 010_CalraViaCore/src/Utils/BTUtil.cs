@@ -1,0 +1,62 @@
+using System;
+using System.IO;
+
+namespace CalraVia.Core.Utils
+{
+    /// <summary>
+    /// Helpers shared by the product's modules.
+    /// </summary>
+    public static class BTUtil
+    {
+        /// <summary>
+        /// What ClearFolder removes.
+        /// </summary>
+        [Flags]
+        public enum DeleteOptions
+        {
+            /// <summary>Every file and subfolder of the folder; the folder itself stays.</summary>
+            All = 1
+        }
+
+        #region Folders
+
+        /// <summary>
+        /// Empties a folder as the options say; a missing folder is left missing.
+        /// </summary>
+        public static void ClearFolder(string path, DeleteOptions options)
+        {
+            if (!Directory.Exists(path))
+                return;
+
+            if ((options & DeleteOptions.All) == DeleteOptions.All)
+            {
+                foreach (string file in Directory.GetFiles(path))
+                    File.Delete(file);
+                foreach (string folder in Directory.GetDirectories(path))
+                    Directory.Delete(folder, true);
+            }
+        }
+
+        /// <summary>
+        /// Creates a folder and the folders above it that are missing.
+        /// </summary>
+        public static void CreateFolder(string path)
+        {
+            Directory.CreateDirectory(path);
+        }
+
+        /// <summary>
+        /// Copies the content of a folder, subfolders included, into another, overwriting files.
+        /// </summary>
+        public static void CopyFolder(string sourcePath, string destPath)
+        {
+            Directory.CreateDirectory(destPath);
+            foreach (string file in Directory.GetFiles(sourcePath))
+                File.Copy(file, Path.Combine(destPath, Path.GetFileName(file)), true);
+            foreach (string folder in Directory.GetDirectories(sourcePath))
+                CopyFolder(folder, Path.Combine(destPath, Path.GetFileName(folder)));
+        }
+
+        #endregion
+    }
+}

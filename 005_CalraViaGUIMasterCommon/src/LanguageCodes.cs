@@ -53,7 +53,7 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// LC_ID for Slovak
         /// </summary>
-        public const string Slovak = "sl";
+        public const string Slovak = "sk";
 
         /// <summary>
         /// LC_ID for Hungarian

@@ -126,8 +126,7 @@ namespace CalraVia.SVM.Utility
                 {
                     valueNode = n;
                 }
-                // InnerXml is used, so markup inside the node is kept as text in the value.
-                value = valueNode.InnerXml;
+                value = valueNode.InnerText;
 
                 addInfo = nid.GetAdditionalInfo(n);
 

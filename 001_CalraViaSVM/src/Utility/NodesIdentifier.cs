@@ -110,7 +110,7 @@ namespace CalraVia.SVM.Utility
                 case AdditionalInfoType.Attribute:
                     return n.Attributes[AddInfo.ElementName].Value;
                 case AdditionalInfoType.SubNode:
-                    return n.SelectSingleNode(AddInfo.ElementName).InnerXml;
+                    return n.SelectSingleNode(AddInfo.ElementName).InnerText;
                 default:
                     return null;
             }
@@ -170,9 +170,8 @@ namespace CalraVia.SVM.Utility
                 return false;
             }
 
-            // Only the upper bound is checked here; in reverse mode an End larger than the length
-            // makes start negative.
-            if (end > l)
+            // In reverse mode an End larger than the length makes start negative.
+            if (end > l || start < 0)
             {
                 newValue = null;
                 return false;

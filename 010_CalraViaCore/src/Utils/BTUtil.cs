@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using CalraVia.Core.Resources;
 
 namespace CalraVia.Core.Utils
 {
@@ -16,6 +17,19 @@ namespace CalraVia.Core.Utils
         {
             /// <summary>Every file and subfolder of the folder; the folder itself stays.</summary>
             All = 1
+        }
+
+        /// <summary>
+        /// The text of the key from the module's table, else from the master's table, else the key
+        /// itself. Either table may be null.
+        /// </summary>
+        public static string GetStringFromMultipleDictionary(string key, TxtResourceManager master, TxtResourceManager module)
+        {
+            string text = module != null ? module.GetString(key) : null;
+            if (text == null && master != null)
+                text = master.GetString(key);
+
+            return text ?? key;
         }
 
         #region Folders

@@ -21,9 +21,9 @@ namespace CalraVia.SVM.Model.RulesImplementation
             nodeIdentifierList = new List<NodesIdentifierForAddressOverlap>();
             foreach (XmlNode n in node.ChildNodes)
             {
-                // Text and comment children are skipped; each element describes one source of
-                // addresses.
-                if (n.NodeType == XmlNodeType.Element)
+                // Text and comment children, and the wrongLeaf read by Rule, are skipped; each other
+                // element describes one source of addresses.
+                if (n.NodeType == XmlNodeType.Element && n.Name != "wrongLeaf")
                 {
                     NodesIdentifier lowerBound = RuleParser.ParseNodeIdentifier(n, "lowerBound");
                     NodesIdentifier upperBound = RuleParser.ParseNodeIdentifier(n, "upperBound");
@@ -61,9 +61,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
                 {
                     ValidityItem item = new ValidityItem();
                     item.ItemId = overlap.Id;
-                    // Severity is always Error here, whatever the severity attribute in the rule
-                    // says.
-                    item.Severity = Severity.Error;
+                    item.Severity = GetSeverity();
 
                     string[] sa = { overlap.Value };
                     item.ItemValidityDescription = GetErrorMessage(sa);

@@ -30,8 +30,8 @@ namespace CalraVia.SVM.Model.RulesImplementation.DependencyRules
             string slaveLeaf = _slave.GetWrongLeaf();
             string masterLeaf = _master.GetWrongLeaf();
 
-            // slaveLeaf, masterLeaf
-            if (!Check(doc, slaveLeaf, masterLeaf))
+            // slaveLeaf, masterLeaf: the paths of the leaves inside their items are checked
+            if (!Check(doc, _slave.GetLeafXPath(), _master.GetLeafXPath()))
             {
                 ValidityItem vi = new ValidityItem();
                 vi.Severity = GetSeverity();

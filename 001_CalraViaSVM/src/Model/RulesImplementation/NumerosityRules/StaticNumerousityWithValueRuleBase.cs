@@ -23,7 +23,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
             _numberOfOccurrencies = 0;
             foreach (XmlNode n in nl)
             {
-                if (n.InnerXml.Equals(_compareValue)) { _numberOfOccurrencies++; }
+                if (n.InnerText.Equals(_compareValue)) { _numberOfOccurrencies++; }
             }
 
             return Check(count, _numberOfOccurrencies);

@@ -14,8 +14,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
         internal ExclusionInclusionRuleBase(XmlNode n, RuleType type)
             : base(n, type)
         {
-            // Both bounds must be unsigned integers; the error message names only the lower bound,
-            // even when the upper one is the bad value.
+            // Both bounds must be unsigned integers; the error message names the bad one.
             if (
                 (
                     ! ulong.TryParse(n.SelectSingleNode(SVMConstants.SVM_XML_LOWERBOUND).InnerText, out _lowerBound) ||
@@ -27,7 +26,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
                     string.Format(
                         Localize.GetString(
                             "err.IntegerValueRequired"),
-                            SVMConstants.SVM_XML_LOWERBOUND));
+                            ulong.TryParse(n.SelectSingleNode(SVMConstants.SVM_XML_LOWERBOUND).InnerText, out _lowerBound) ? SVMConstants.SVM_XML_UPPERBOUND : SVMConstants.SVM_XML_LOWERBOUND));
             }
 
             // Equal bounds are allowed and give a one-value range.

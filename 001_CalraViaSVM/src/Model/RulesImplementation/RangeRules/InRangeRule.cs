@@ -1,7 +1,6 @@
 using System.Xml;
 
 using CalraVia.Core.Validation.ProjectsValidity;
-using CalraVia.SVM.Exceptions;
 using CalraVia.SVM.Localization;
 using CalraVia.SVM.Parser;
 using CalraVia.SVM.Utility;

@@ -464,7 +464,7 @@ errorHandler:
                                 ' then each byte as two characters and a space.
                                 ' WriteRangeDevMemPIC reads the address from columns 1-6 and byte
                                 ' j from column j*3+8, so this layout must stay in step with it.
-                                Do While lRECByteIndex < lRECLenW
+                                Do While lRECByteIndex < addrHex + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -477,7 +477,7 @@ errorHandler:
                             Case &H20
                                 lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < lRECLenW
+                                Do While lRECByteIndex < addrHex + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -490,7 +490,7 @@ errorHandler:
                             Case &H30
                                 lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < lRECLenW
+                                Do While lRECByteIndex < addrHex + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -505,7 +505,7 @@ errorHandler:
                                 ' added to the address.
                                 lRECAddress = lRECleftLimit And &HFFF0
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < lRECLenW
+                                Do While lRECByteIndex < addrHex + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "

@@ -298,7 +298,7 @@ MakeMSG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg5) To UBound(Arg6)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 6 Then
                     Bout(i) = Arg6(z)
                 Else
                     Bout(i) = Arg6(z) + &H80
@@ -418,7 +418,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg6) To UBound(Arg6)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 6 Then
                     Bout(i) = Arg6(z)
                 Else
                     Bout(i) = Arg6(z) + &H80
@@ -433,7 +433,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg7) To UBound(Arg7)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 7 Then
                     Bout(i) = Arg7(z)
                 Else
                     Bout(i) = Arg7(z) + &H80
@@ -448,7 +448,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg8) To UBound(Arg8)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 8 Then
                     Bout(i) = Arg8(z)
                 Else
                     Bout(i) = Arg8(z) + &H80
@@ -463,7 +463,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg9) To UBound(Arg9)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 9 Then
                     Bout(i) = Arg9(z)
                 Else
                     Bout(i) = Arg9(z) + &H80
@@ -478,7 +478,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg10) To UBound(Arg10)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 10 Then
                     Bout(i) = Arg10(z)
                 Else
                     Bout(i) = Arg10(z) + &H80
@@ -493,7 +493,7 @@ MakeMSG_6ARG_ERR:
             ReDim Preserve Bout(y)
             For z = LBound(Arg11) To UBound(Arg11)
                 i += 1
-                If ArgNocEncode = 5 Then
+                If ArgNocEncode = 11 Then
                     Bout(i) = Arg11(z)
                 Else
                     Bout(i) = Arg11(z) + &H80
@@ -542,8 +542,12 @@ MakeMSG_11MSG_ERR:
             COMMObj.Handshake = System.IO.Ports.Handshake.None
             COMMObj.BaudRate = glComSettings ' comNumBaudRate
             ' DiscardNull = False keeps 0x00 bytes in the received data instead of dropping them.
-            COMMObj.DiscardNull = False
-            COMMObj.ParityReplace = 0 ' defaults
+            ' Mono's SerialPort does not implement these two settings; its defaults are the same.
+            Try
+                COMMObj.DiscardNull = False
+                COMMObj.ParityReplace = 0 ' defaults
+            Catch exNotImpl As NotImplementedException
+            End Try
             COMMObj.WriteBufferSize = 2048
             COMMObj.ReadBufferSize = 2048
 
@@ -580,7 +584,7 @@ MakeMSG_11MSG_ERR:
             COMMObj.Write(BuffOUT, 0, BuffOUT.Length)
         End If
         ' The port is closed whether or not the open succeeded.
-        OKOP = ProtPI_ClosePort(ComPort, COMMObj, ERROUT)
+        ProtPI_ResetDevice = OKOP And ProtPI_ClosePort(ComPort, COMMObj, ERROUT)
     End Function
     '-----------------------------------------------------------------------------------------------------
     Public Function ProtPI_ClosePort(ByRef ComPort As Short, ByRef COMMObj As System.IO.Ports.SerialPort, ByRef ERROUT As String) As Boolean
@@ -1785,8 +1789,11 @@ ValidateFrame_ERR:
             COMMObj.StopBits = System.IO.Ports.StopBits.One
             COMMObj.Handshake = System.IO.Ports.Handshake.None
             COMMObj.BaudRate = glComSettings ' comNumBaudRate
-            COMMObj.DiscardNull = False
-            COMMObj.ParityReplace = 0 ' defaults
+            Try
+                COMMObj.DiscardNull = False
+                COMMObj.ParityReplace = 0 ' defaults
+            Catch exNotImpl As NotImplementedException
+            End Try
             COMMObj.WriteBufferSize = 2048
             COMMObj.ReadBufferSize = 2048
             COMMObj.PortName = "COM" & CStr(ComPort)

@@ -51,7 +51,7 @@ namespace CalraVia.Tests
     /// The harness's device library: two ends of a serial cable talking through it.
     /// </summary>
     [Collection("Pelsario")]
-    public class PelsarioCommTests : IClassFixture<SerialPairFixture>
+    public class PelsarioCommTests
     {
         private const string FastAcks = "<PELSARIO><Communication><BaudRate>115200</BaudRate><AckTimeout>300</AckTimeout></Communication></PELSARIO>";
         private readonly SerialPairFixture _pair;

@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Threading;
+using Xunit;
 
 namespace CalraVia.Tests
 {
@@ -40,5 +41,10 @@ namespace CalraVia.Tests
             Process.Start("kill", _pair.Id.ToString()).WaitForExit();
             _pair.WaitForExit();
         }
+    }
+
+    [CollectionDefinition("Pelsario")]
+    public class PelsarioCollection : ICollectionFixture<SerialPairFixture>
+    {
     }
 }

@@ -34,4 +34,10 @@ namespace Nit.Pelsario.Comm.Command
     {
         public AskConfigurationDescription() : base(Type.Ask, 0x06, 0) { }
     }
+
+    /// <summary>Asks the state of the device (answered by ResponseStateElement).</summary>
+    public class AskStateElement : Message
+    {
+        public AskStateElement() : base(Type.Ask, 0x09, 0) { }
+    }
 }

@@ -10,8 +10,14 @@ namespace Nit.Pelsario.Comm.CommandManager
     /// </summary>
     public static class CommandController
     {
+        /// <summary>
+        /// Carries a firmware file: INFO is the module id, the load address (4 bytes), the file's
+        /// version, release and build, then the file; sent in blocks.
+        /// </summary>
+        public const string FIRMWARE_UPGRADE = "ExecuteFirmwareUpgrade";
+
         private static readonly Dictionary<string, IMessage> _commands = Register(
-            new AskObjectModel(), new AskFwVersion(), new AskHwVersion(), new AskBuffer(), new AskLingGroup(), new AskConfigurationDescription(),
+            new AskObjectModel(), new AskFwVersion(), new AskHwVersion(), new AskBuffer(), new AskLingGroup(), new AskConfigurationDescription(), new AskStateElement(),
             new ExecuteAck(), AckContinue(), new ExecuteNack(), new ExecuteTryConnection(), new ExecuteInit(), new ExecuteTestVideo(),
             new ExecuteShowState(), new ExecuteMuteVolume(),
             new Execute("ExecuteTextualMessage", 0x20, 3), new Execute("ExecuteTextualMessageEx", 0x21, 3),
@@ -20,7 +26,7 @@ namespace Nit.Pelsario.Comm.CommandManager
             new Execute("ExecuteBWIconBig", 0x34, 3), new Execute("ExecuteGrayIconBig", 0x35, 3),
             new Execute("ExecuteColorIconRGBBig", 0x36, 3), new Execute("ExecuteColorIconYCbCr422Big", 0x37, 3),
             new Execute("ExecuteAudioTrack", 0x40, 3), new Execute("ExecuteAudioTrackEx", 0x41, 5), new Execute("ExecuteLangAudioTrack", 0x42, 3),
-            new ExecuteFontChar(),
+            new ExecuteFontChar(), new Execute(FIRMWARE_UPGRADE, 0x50, 1),
             new Ack(), new Nack(), new ResponseObjectModel(), new ResponseFwVersion(), new ResponseHwVersion(), new ResponseBuffer(),
             new ResponseLingGroup(), new ResponseConfigurationDescription(), new ResponseBufferFree(), new PermisionNackToHOST(),
             new ResponseStateElement(), new ResponseClearStateRegion(), new ResponseClearState(), new ResponseStateElementId(),

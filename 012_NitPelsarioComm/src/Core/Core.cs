@@ -59,6 +59,7 @@ namespace Nit.Pelsario.Comm.Core
         private readonly CommandStatus _status = new CommandStatus();
         private readonly AutoResetEvent _acknowledged = new AutoResetEvent(false);
         private BlockingCollection<Message[]> _queue = new BlockingCollection<Message[]>();
+        private readonly HashSet<Message[]> _blocked = new HashSet<Message[]>();
         private SerialPort _port;
         private Thread _receiver;
         private Thread _sender;
@@ -175,7 +176,7 @@ namespace Nit.Pelsario.Comm.Core
         /// </summary>
         public void SendMessage(object msg)
         {
-            Enqueue(new[] { (Message)msg });
+            Enqueue(new[] { (Message)msg }, false);
         }
 
         /// <summary>
@@ -185,7 +186,7 @@ namespace Nit.Pelsario.Comm.Core
         /// </summary>
         public void SendBlockedMessage(object msg, int maxByte)
         {
-            Enqueue(Split((Message)msg, maxByte));
+            Enqueue(Split((Message)msg, maxByte), true);
         }
 
         /// <summary>
@@ -264,13 +265,16 @@ namespace Nit.Pelsario.Comm.Core
             return body.Length < 5 ? null : Message.Parse(body.Skip(2).ToArray(), body[0], body[1]);
         }
 
-        private void Enqueue(Message[] frames)
+        private void Enqueue(Message[] frames, bool blocked)
         {
             if (!IsConnected)
             {
                 Raise(OnError, Error.PortNotOpen);
                 return;
             }
+            if (blocked)
+                lock (_blocked)
+                    _blocked.Add(frames);
             _queue.Add(frames);
         }
 
@@ -289,14 +293,18 @@ namespace Nit.Pelsario.Comm.Core
                         continue;
                     }
 
+                    // the frames of a blocked message each wait for their ACK
+                    bool blocked;
+                    lock (_blocked)
+                        blocked = _blocked.Remove(frames);
                     bool ok = true;
                     for (int i = 0; i < frames.Length && ok && _running; i++)
                     {
-                        ok = Transmit(frames[i], frames.Length > 1 ? Math.Max(SendRetryCount, 1) : SendRetryCount);
-                        if (frames.Length > 1)
+                        ok = Transmit(frames[i], SendRetryCount, blocked);
+                        if (blocked)
                             Raise(OnProgressStepsSending, i + 1, frames.Length);
                     }
-                    if (frames.Length > 1 && OnBlockedMessagesEndSending != null)
+                    if (blocked && OnBlockedMessagesEndSending != null)
                         OnBlockedMessagesEndSending(ok);
                 }
             }
@@ -307,10 +315,11 @@ namespace Nit.Pelsario.Comm.Core
         }
 
         /// <summary>
-        /// Writes a frame; one that needs an acknowledgement waits for it, up to retries more
-        /// tries. True when it went out and, if it waited, was acknowledged with an ACK.
+        /// Writes a frame; one that needs an acknowledgement (with retries, or a block) waits for
+        /// it, up to retries more tries. True when it went out and, if it waited, was acknowledged
+        /// with an ACK.
         /// </summary>
-        private bool Transmit(Message msg, int retries)
+        private bool Transmit(Message msg, int retries, bool wait)
         {
             bool isAck = IsAcknowledgement(msg);
             if (!isAck)
@@ -324,7 +333,7 @@ namespace Nit.Pelsario.Comm.Core
                 if (isAck)
                     return true;
                 Raise(OnDataSended, msg);
-                if (retries == 0)
+                if (retries == 0 && !wait)
                     return true;
                 if (_acknowledged.WaitOne(_ackTimeout) && _running)
                     return _lastAckPositive;
@@ -344,7 +353,7 @@ namespace Nit.Pelsario.Comm.Core
                 return;
 
             _status.ShouldRetransmit = false;
-            Transmit(pending, Math.Max(_status.RetryCounter - 1, 0));
+            Transmit(pending, Math.Max(_status.RetryCounter - 1, 0), true);
         }
 
         private bool Write(Message msg)

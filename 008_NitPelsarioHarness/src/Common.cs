@@ -16,6 +16,10 @@ namespace Nit.Pelsario.Harness
     /// </summary>
     public class Common
     {
+        /// <summary>
+        /// Separator put before the values appended to a log line.
+        /// </summary>
+        public const string Sp = " ";
 
         /// <summary>
         /// Returns the whole file as a MemoryStream rewound to position 0, or null when the path is

@@ -409,6 +409,7 @@ namespace Nit.Pelsario.Harness
 			List<string> list = new List<string>();
 			listManager = new Dictionary<string, IMessage>();
 			
+			if (CommandController.CommandsListSoft == null) return list;
 			//Generic list object command try to cast in IParse type	
 			foreach (KeyValuePair<string, IMessageSoft> kvp in CommandController.CommandsListSoft)
 			{
@@ -652,7 +653,7 @@ namespace Nit.Pelsario.Harness
 								// Each glyph payload is the 2 byte code, height, width and height
 								// again, then the glyph bits, making 5 header bytes plus the
 								// bitmap.
-								short dataLenght = Convert.ToInt16(fileByteArray.Length + 5);
+								ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 5);
 								cmd.FieldFT = (byte)Command.ProtocolType.MOBILE_ACK;
 								cmd.FieldFC = new byte[1];
 								cmd.FieldFC[0] = 0x69;
@@ -797,7 +798,7 @@ namespace Nit.Pelsario.Harness
 					
 					byte[] fileByteArray = font.ByteArray;
 					//Set PD
-					short dataLenght = Convert.ToInt16(fileByteArray.Length + PD_INFOBYTEFONTCHAR);
+					ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTEFONTCHAR);
 					
 					pd[2] = (byte)dataLenght;
 					pd[1] = (byte)(dataLenght >> 8);
@@ -856,7 +857,7 @@ namespace Nit.Pelsario.Harness
 				// with icon null.
 				byte[] fileByteArray = icon.ByteArray;
 				//Set PD
-				short dataLenght = Convert.ToInt16(fileByteArray.Length + PD_INFOBYTEICON);
+				ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTEICON);
 				
 				pd[2] = (byte)dataLenght;
 				pd[1] = (byte)(dataLenght >> 8);

@@ -9,13 +9,8 @@ using Nit.Pelsario.Comm.CommandManager;
 using Nit.Pelsario.Comm.SessionManager;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Comm.Command;
-using Nit.Pelsario.Comm.SessionManager.SessionArgument;
 using Nit.Pelsario.UpdateLib;
 using Nit.Pelsario.MultimediaHelper;
-using Nit.Pelsario.MultimediaHelper.Graphics;
-using Nit.Pelsario.MultimediaLib.Icons;
-using Nit.Pelsario.MultimediaLib.Audio.Midi;
-using Nit.Pelsario.MultimediaLib.Audio;
 using Message = Nit.Pelsario.Comm.Command.Message;
 
 namespace Nit.Pelsario.Harness
@@ -633,7 +628,7 @@ namespace Nit.Pelsario.Harness
 
 				if (this.mh != null)
 				{
-					this.mh.OnNFZBlockedMessagesEndSending -= new OnNFZBlockedMessagesEndSendingEventHandler(mh_OnNFZBlockedMessagesEndSending);
+					this.mh.OnNFZBlockedMessagesEndSending -= new MultimediaHelper.Graphics.OnNFZBlockedMessagesEndSendingEventHandler(mh_OnNFZBlockedMessagesEndSending);
 					this.mh.Close();
 					this.mh = null;
 				}
@@ -782,9 +777,8 @@ namespace Nit.Pelsario.Harness
 				if (!string.IsNullOrEmpty(e.Item.Text))
 				{
 					propGridInfo.SelectedObject = null;
-					// The index of the flow item is used as the index into listCommands, so the
-					// two lists must stay in step. clearLists empties both.
-					propGridInfo.SelectedObject = listCommands[e.ItemIndex];
+					// Each row keeps the object it was logged for.
+					propGridInfo.SelectedObject = e.Item.Tag;
 				}
 			}
 		}

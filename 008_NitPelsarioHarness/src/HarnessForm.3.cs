@@ -15,6 +15,7 @@ namespace Nit.Pelsario.Harness
     using Nit.Pelsario.Comm.SessionManager;
     using Nit.Pelsario.MultimediaHelper;
     using Nit.Pelsario.MultimediaLib;
+    using Message = Nit.Pelsario.Comm.Command.Message;
 
     #endregion using directives
 
@@ -160,8 +161,8 @@ namespace Nit.Pelsario.Harness
         }
 
         /// <summary>
-        /// Sends every block of blockedMessage in index order. When the count is zero, it reports
-        /// the end of the blocked set and clears it.
+        /// Sends the next block of blockedMessage; the ACK of each block sends the one after. When
+        /// the count is zero, it reports the end of the blocked set and clears it.
         /// </summary>
         private void sendBlockedFrames()
         {
@@ -181,24 +182,16 @@ namespace Nit.Pelsario.Harness
             }
             else
             {
-                // countBlockedFrames yields 0..n-1 and then -1. For n = 3 this gives 0, 1, 2, -1,
-                // and the -1 is skipped.
-                foreach (int numBlockToSend in countBlockedFrames())
-                {
-                    if (numBlockToSend != -1)
-                    {
-                        // Sending is disabled before each block so another click cannot interleave
-                        // a message.
-                        EnableSendMessage(false);
-                        createSendMessage(this.blockedMessage[numBlockToSend]);
-                    }
-                }
+                // Sending is disabled before the block so another click cannot interleave a
+                // message. ackNackBlockedFrames counts the blocks not sent yet.
+                EnableSendMessage(false);
+                createSendMessage(this.blockedMessage[this.blockedMessage.Length - this.ackNackBlockedFrames]);
             }
         }
 
         /// <summary>
-        /// Same walk as sendBlockedFrames for NFZ char messages, but the current index is kept in
-        /// the numBlockToSend field so createSendNFZBlockMessage can spot the last one.
+        /// Same as sendBlockedFrames for NFZ char messages, but the current index is kept in the
+        /// numBlockToSend field so createSendNFZBlockMessage can spot the last one.
         /// </summary>
         private void sendBlockedNFZFrames()
         {
@@ -208,24 +201,16 @@ namespace Nit.Pelsario.Harness
             {
                 this.blockedMessage = null;
                 isNfzBlockActive = false;
-                // -2 marks that no NFZ block is in progress. The -1 sentinel from
-                // countBlockedFrames is also turned into -2.
+                // -2 marks that no NFZ block is in progress.
                 numBlockToSend = -2;
             }
             else
             {
-                foreach (int numBlockToSend in countBlockedFrames())
-                {
-                    // The field is written before the send because createSendNFZBlockMessage
-                    // compares it with msgNFZ.Count - 1.
-                    this.numBlockToSend = numBlockToSend;
-                    if (numBlockToSend != -1)
-                    {
-                        EnableSendMessage(false);
-                        createSendNFZBlockMessage(this.blockedMessage[numBlockToSend]);
-                    }
-                    else this.numBlockToSend = -2;
-                }
+                // The field is written before the send because createSendNFZBlockMessage compares
+                // it with msgNFZ.Count - 1.
+                this.numBlockToSend = this.blockedMessage.Length - this.ackNackBlockedFrames;
+                EnableSendMessage(false);
+                createSendNFZBlockMessage(this.blockedMessage[this.numBlockToSend]);
             }
         }
 

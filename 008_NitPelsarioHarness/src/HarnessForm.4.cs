@@ -8,15 +8,10 @@ using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Comm.SessionManager;
 using Nit.Pelsario.Comm.Command;
 using System.IO.Ports;
-using Nit.Pelsario.Comm.Command.Signals;
 using System.IO;
-using System.Runtime.Remoting.Messaging;
-using Nit.Pelsario.Multimedia;
 using System.Runtime.CompilerServices;
 using System.Xml.Serialization;
 using Nit.Pelsario.Comm.CommandManager;
-using Nit.Pelsario.Comm.Command.Messages;
-using Nit.Pelsario.Comm.Command.Alarm;
 using Nit.Pelsario.UpdateLib;
 
 namespace Nit.Pelsario.Harness
@@ -106,9 +101,9 @@ namespace Nit.Pelsario.Harness
                     session = sc.CreateSessionFromXml(xmlSessions);
                     setRetrySendMessage();
                     int maxByte = 0;
-                    if (!String.IsNullOrEmpty(txtSendMaxByteHC.Text))
+                    if (!String.IsNullOrEmpty(txtSendMaxByteHS.Text))
                     {
-                        if (!int.TryParse(txtSendMaxByteHC.Text, out maxByte))
+                        if (!int.TryParse(txtSendMaxByteHS.Text, out maxByte))
                         {
                             MessageBox.Show("The value must be a number", this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                             return;
@@ -128,9 +123,8 @@ namespace Nit.Pelsario.Harness
                     action = StartingAction.None;
                     EnableSendMessage(true);
                     endWorkingSession();
-                    // sc can be null here if the exception came before the controller was created,
-                    // and then this check throws outside the try.
-                    if (sc.SessionInExecution)
+                    // sc is null when the exception came before the controller was created.
+                    if (sc != null && sc.SessionInExecution)
                     {
                         session = null;
                         sc = null;
@@ -323,7 +317,7 @@ namespace Nit.Pelsario.Harness
                     action = StartingAction.None;
                     EnableSendMessage(true);
                     endWorkingSession();
-                    if (sc.SessionInExecution)
+                    if (sc != null && sc.SessionInExecution)
                     {
                         session = null;
                         sc = null;
@@ -351,22 +345,16 @@ namespace Nit.Pelsario.Harness
             {
                 if (chkCloseCommSectionHC.Checked)
                 {
-                    if (coreObj != null)
-                    {
-                        coreObj.Close();
-                        coreObj = null;
-                    }
+                    // closeSerial also unhooks the core's handlers, so the next open hooks them once
+                    closeSerial();
                 }
             }
             else if (this.Text == CAPTION_SIMULATOR)
             {
                 if (chkCloseCommSectionHS.Checked)
                 {
-                    if (coreObj != null)
-                    {
-                        coreObj.Close();
-                        coreObj = null;
-                    }
+                    // closeSerial also unhooks the core's handlers, so the next open hooks them once
+                    closeSerial();
                 }
             }
             action = StartingAction.None;

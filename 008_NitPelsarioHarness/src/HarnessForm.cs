@@ -11,6 +11,7 @@
   using System.Diagnostics; // for Debug.WriteLine()
   using Nit.Pelsario.Comm.CommandManager;
   using Message = Nit.Pelsario.Comm.Command.Message;
+  using Version = Nit.Pelsario.UpdateLib.Version;
   
   // Updater
   using Nit.Pelsario.UpdateLib;
@@ -54,7 +55,7 @@ namespace Nit.Pelsario.Harness
         private Button btnSearchFileHC;
         private TextBox txtXmlFileNameHC;
         private Label label10;
-        private Label lblCationDortevexFileHC;
+        private Label lblCationNosbaFileHC;
         private Label lblCommands;
         private ListBox lstboxCommandsHC;
         private Label btnBrowse;
@@ -65,7 +66,7 @@ namespace Nit.Pelsario.Harness
         private TabPage tabpgDeviceSimulator;
         private Panel pnlSimulatorH;
         private Button btnCloseCommHS;
-        private Label lblCationDortevexFileHS;
+        private Label lblCationNosbaFileHS;
         private Button btnSearchFileHS;
         private TextBox txtXmlFileNameHS;
         private Label label13;
@@ -150,7 +151,7 @@ namespace Nit.Pelsario.Harness
             : this()
         {
             Application.ApplicationExit += new EventHandler(this.OnApplicationExit);
-            Application.ThreadException += new ThreadExceptionEventHandler(this.AppUnhandledException);
+            Application.ThreadException += new ThreadExceptionEventHandler(HarnessForm.AppUnhandledException);
             isLogActive = logArg;
         }
         #endregion
@@ -251,6 +252,17 @@ namespace Nit.Pelsario.Harness
 
         // MH
         private Nit.Pelsario.MultimediaHelper.Graphics mh = null;                 // Manejador de imagenes.
+
+        // State of the frame last sent, kept by the core.
+        private CommandStatus commandManager { get { return coreObj.CommandManager; } }
+        // Pause between messages asked by the device (PermisionNackToHOST).
+        private UInt16 PeriodMsgsPause = 0;
+        // Sends of a register segment the device refused.
+        private const int MaxRetries = 3;
+        // Hardware version and the two process-data bytes of a received AskObjectModel.
+        private TextBox txtHardCv = new TextBox();
+        private TextBox txtbApO = new TextBox();
+        private TextBox txtbApX = new TextBox();
         #endregion
         private void showExceptionMessageBoxDialog(string exceptionMessage, StartingAction action)
         {
@@ -882,9 +894,10 @@ namespace Nit.Pelsario.Harness
                                                         ", REV= ", Convert.ToString(rfwv.RevisionCountFW));
                             // The updater, the device information and the version label all
                             // receive the same firmware version, so they stay in step.
-                            upd.FwV = fwV;
-
-                            dev.FwV = fwV;
+                            if (upd != null)
+                                upd.FwV = fwV;
+                            if (dev != null)
+                                dev.FwV = fwV;
                             VersionLbl.Text = fwV.ToString();
                             message = string.Concat(message, " ", ver);
                         }
@@ -905,8 +918,10 @@ namespace Nit.Pelsario.Harness
                                                    Minor = ((ResponseHwVersion)r).FieldMinorVersionHW };
                         // The hardware version goes into the device information and the updater
                         // before it is shown in the text box.
-                        dev.HwV = hwV;
-                        upd.HwV = hwV;
+                        if (dev != null)
+                            dev.HwV = hwV;
+                        if (upd != null)
+                            upd.HwV = hwV;
                         buildListViewItem(listViewComunicationFlow, message, StartingAction.Response, listViewComunicationFlow.Font, View.Details, true);
                         txtHardCv.Text = hwV.ToString();
                     }
@@ -1095,6 +1110,24 @@ namespace Nit.Pelsario.Harness
             action = StartingAction.None;
         }
 
+        /// <summary>
+        /// Shows the process-data bytes of a received AskObjectModel.
+        /// </summary>
+        private void SetValueProcessDataAskObjectModel(byte pd0, byte pd1)
+        {
+            txtbApO.Text = pd0.ToString();
+            txtbApX.Text = pd1.ToString();
+        }
+
+        /// <summary>
+        /// Where the updater started by ExecuteMuteVolume writes: the log.
+        /// </summary>
+        private void textoutArg(string text)
+        {
+            addObjectToListCommand(text);
+            buildListViewItem(listViewComunicationFlow, text, StartingAction.None, listViewComunicationFlow.Font, View.Details, true);
+        }
+
         private void addObjectToListCommand(object obj)
         {
             // Null objects are ignored. The list is recreated if it was cleared to null, so adding
@@ -1121,6 +1154,8 @@ namespace Nit.Pelsario.Harness
                                                                   DateTime.Now.ToString() },
                                                                   0, getForeColor(action), Color.WhiteSmoke, f);
 
+                // the object stored last is the one this row shows
+                lvItem.Tag = listCommands.Count > 0 ? listCommands[listCommands.Count - 1] : null;
                 lv.Items.Add(lvItem);
                 // Columns are resized to their content after every added row, so long frames stay
                 // readable.
@@ -1163,6 +1198,8 @@ namespace Nit.Pelsario.Harness
                                                                   strResultAux},
                                                                   0, foreColorMessage, Color.WhiteSmoke, f);
 
+                // the object stored last is the one this row shows
+                lvItem.Tag = listCommands.Count > 0 ? listCommands[listCommands.Count - 1] : null;
                 lv.Items.Add(lvItem);
                 lv.AutoResizeColumns(ColumnHeaderAutoResizeStyle.ColumnContent);
                 // clear all selected items from listview

@@ -138,3 +138,33 @@ public class pelsarioFirmware {
         }
     }
 }
+
+[System.CodeDom.Compiler.GeneratedCodeAttribute("btc", "2.0.50727.3038")]
+[System.SerializableAttribute()]
+[System.Diagnostics.DebuggerStepThroughAttribute()]
+[System.ComponentModel.DesignerCategoryAttribute("code")]
+[System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true)]
+public class pelsarioUpgrade {
+    
+    private bool nocheckField;
+    
+    private int progressstepsField;
+    
+    public bool nocheck {
+        get {
+            return this.nocheckField;
+        }
+        set {
+            this.nocheckField = value;
+        }
+    }
+    
+    public int progresssteps {
+        get {
+            return this.progressstepsField;
+        }
+        set {
+            this.progressstepsField = value;
+        }
+    }
+}

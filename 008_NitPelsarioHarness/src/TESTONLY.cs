@@ -64,6 +64,19 @@ namespace Nit.Pelsario.Harness
         StartSection,
         StartNFZSending,
         EndNFZSending,
+        ResponseLBinfo,
+        ResponseLBmtu,
+        AskLB,
+        ResponseBF,
+        ResponseNHP,
+        ResponseCd,
+        ResponseItgd,
+        ResponseAgd,
+        ResponseFgd,
+        ResponseFw,
+        ExecuteTestVideo,
+        ExecuteMuteVolume,
+        ExecuteInit,
     }
 
     public enum WorkingAs

@@ -71,8 +71,18 @@ namespace Nit.Pelsario.Comm.Command
             set { _info = value ?? new byte[0]; }
         }
 
+        private byte[] _fcs;
+
         [Category("Frame")]
-        public byte[] FieldFCS { get; private set; }
+        public byte[] FieldFCS
+        {
+            get
+            {
+                if (_fcs == null)
+                    CalculateFCS();
+                return _fcs;
+            }
+        }
 
         [Browsable(false)]
         public virtual object FactoryInfo
@@ -96,7 +106,7 @@ namespace Nit.Pelsario.Comm.Command
         public void CalculateFCS()
         {
             ushort fcs = Crc16(Body());
-            FieldFCS = new byte[] { (byte)(fcs >> 8), (byte)fcs };
+            _fcs = new byte[] { (byte)(fcs >> 8), (byte)fcs };
         }
 
         public byte[] ToByteArray()

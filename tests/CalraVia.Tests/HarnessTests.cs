@@ -1,0 +1,172 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Ports;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using Nit.Pelsario.Comm.Command;
+using Nit.Pelsario.Comm.CommandManager;
+using Nit.Pelsario.Comm.Core;
+using Nit.Pelsario.Harness;
+using Xunit;
+
+namespace CalraVia.Tests
+{
+    using Core = Nit.Pelsario.Comm.Core.Core;
+
+    /// <summary>
+    /// The harness's own code where it is not bound to the screen: its command lists, the block
+    /// split, its configuration files, and the block transfer of the form.
+    /// </summary>
+    [Collection("Pelsario")]
+    public class HarnessTests
+    {
+        private readonly SerialPairFixture _pair;
+
+        public HarnessTests(SerialPairFixture pair)
+        {
+            _pair = pair;
+        }
+
+        [Fact]
+        public void CommandLists_SplitHarnessAndSimulatorCommands()
+        {
+            Dictionary<string, IMessage> harness, icons, audio, fonts, texts, simulator;
+            List<string> harnessNames = CommonForCommands.GetListHarnessCommands(out harness, out icons, out audio, out fonts, out texts);
+            Assert.Contains("AskFwVersion", harnessNames);
+            Assert.Contains("ExecuteFontChar", fonts.Keys);
+            Assert.Equal(8, icons.Count);
+            Assert.DoesNotContain("ResponseFwVersion", harnessNames);
+
+            // with no soft commands loaded the simulator list still fills
+            CoreFactory.GetCore().SetupConfiguration("<PELSARIO/>");
+            List<string> simulatorNames = CommonForCommands.GetListSimulatorCommands(out simulator, true, true);
+            Assert.Contains("ResponseFwVersion", simulatorNames);
+            Assert.Contains("ExecuteAck", simulatorNames);
+            Assert.DoesNotContain("AskFwVersion", simulatorNames);
+
+            CoreFactory.GetCore().SetupConfiguration("<PELSARIO><command name='ResponseSerial' ft='7F' fc='60' pd='' info='0102'/></PELSARIO>");
+            try
+            {
+                Assert.Contains("ResponseSerial", CommonForCommands.GetListSimulatorCommands(out simulator, true, true));
+                Assert.Equal(new byte[] { 1, 2 }, simulator["ResponseSerial"].FieldINFO);
+            }
+            finally
+            {
+                CoreFactory.GetCore().SetupConfiguration("<PELSARIO/>");
+            }
+        }
+
+        [Fact]
+        public void BlockSplit_CountsDownAndCarriesEachSlice()
+        {
+            IMessage icon = (IMessage)CommandController.CommandsList["ExecuteBWIcon"].Clone();
+            icon.FieldINFO = Enumerable.Range(0, 25).Select(i => (byte)i).ToArray();
+
+            // 20 bytes less FT, FC, a 5-byte PD and the FCS leave 11 bytes a block
+            IMessage[] blocks = CommonForCommands.getBlockMessages(icon, 20);
+            Assert.Equal(new[] { 11, 11, 3 }, blocks.Select(b => b.FieldINFO.Length));
+            Assert.Equal(new byte[] { 0x10, 0, 3, 0, 11 }, ((IParse)blocks[0]).FieldPD);
+            Assert.Equal(new byte[] { 0x10, 0, 1, 0, 3 }, ((IParse)blocks[2]).FieldPD);
+            Assert.Equal(icon.FieldINFO, blocks.SelectMany(b => b.FieldINFO));
+            Assert.All(blocks, b => Assert.True(b.ToByteArray().Length <= 20));
+
+            Assert.Same(icon, CommonForCommands.getBlockMessages(icon, 100).Single());
+            Assert.Throws<Exception>(() => CommonForCommands.getBlockMessages(icon, 9));
+        }
+
+        [Fact]
+        public void ConfigurationFiles_ForUpgradeAndValidation()
+        {
+            string upgrade = Path.GetTempFileName();
+            File.WriteAllText(upgrade, "<pelsario><device><moduleid>2</moduleid><buffdim>128</buffdim><baseAddr>4096</baseAddr></device>" +
+                "<firmware><pathname>fw.bin</pathname><fileversion>3</fileversion><filerelease>4</filerelease><filebuild>55</filebuild></firmware>" +
+                "<upgrade><nocheck>true</nocheck><progresssteps>10</progresssteps></upgrade></pelsario>");
+            pelsario config = Common.parseXML(upgrade);
+            Assert.Equal(128, config.device.buffdim);
+            Assert.Equal(55, config.firmware.filebuild);
+            Assert.True(config.upgrade.nocheck);
+            Assert.Equal(10, config.upgrade.progresssteps);
+
+            string validation = Path.GetTempFileName();
+            File.WriteAllText(validation, "<FWValidation><firmware><objModel>17</objModel><FWversion>3</FWversion><FWrelease>4</FWrelease>" +
+                "<FWbuild>54</FWbuild><state>5</state></firmware><validation><nocheck>false</nocheck></validation></FWValidation>");
+            FWValidation expected = Common.parseXMLValidation(validation);
+            Assert.Equal(17, expected.firmware.objModel);
+            Assert.Equal(5, expected.firmware.state);
+            Assert.False(expected.validation.nocheck);
+        }
+
+        /// <summary>Runs on a thread of its own, so a message box left open fails the test instead of hanging it.</summary>
+        private static void OnFormThread(Action body)
+        {
+            Exception failure = null;
+            Thread thread = new Thread(() =>
+            {
+                try { body(); }
+                catch (Exception ex) { failure = ex; }
+            }) { IsBackground = true };
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.Start();
+            Assert.True(thread.Join(30000), "the form is waiting on a dialog");
+            if (failure != null)
+                throw new Exception("form thread", failure);
+        }
+
+        [Fact]
+        public void BlockTransfer_SendsOneNewBlockForEachAck()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Func<string, object[], object> call = (name, args) =>
+                    typeof(HarnessForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(form, args);
+                Action<string, object> set = (name, value) =>
+                    typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(form, value);
+                call("Form1_Load", new object[] { form, EventArgs.Empty });
+
+                Core core = CoreFactory.GetCore();
+                core.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                using (SerialPort device = new SerialPort(_pair.Port2, 115200) { ReadTimeout = 2000 })
+                {
+                    device.Open();
+                    Assert.True(core.Open(_pair.Port1, false));
+                    try
+                    {
+                        Message message = new Message { FieldFT = 125, FieldFC = new byte[] { 0x70 }, FieldPD = new byte[] { 0 }, FieldINFO = new byte[25] };
+                        IMessage[] blocks = CommonForCommands.getBlockMessages(message, 20);
+                        set("coreObj", core);
+                        set("blockedMessage", blocks);
+                        set("ackNackBlockedFrames", blocks.Length);
+
+                        List<byte> counters = new List<byte>();
+                        call("sendBlockedFrames", new object[0]);
+                        for (int ack = 0; ack < 3; ack++)
+                        {
+                            // the block's frame, between STX and ETX
+                            List<byte> body = new List<byte>();
+                            int b;
+                            device.ReadByte();
+                            while ((b = device.ReadByte()) != Core.ETX)
+                                body.Add(b == Core.DLE ? (byte)(device.ReadByte() ^ 0x20) : (byte)b);
+                            counters.Add(((IParse)Core.Unframe(body.ToArray())).FieldPD[2]);
+                            Thread.Sleep(200);
+                            Assert.Equal(0, device.BytesToRead);
+
+                            // what the form does on an ACK during a transfer
+                            call("EnableSendMessage", new object[] { true });
+                            call("decrementackNackBlockedFrames", new object[0]);
+                            call("sendBlockedFrames", new object[0]);
+                        }
+                        Assert.Equal(new byte[] { 3, 2, 1 }, counters);
+                    }
+                    finally
+                    {
+                        core.Close();
+                    }
+                }
+            });
+        }
+    }
+}

@@ -105,14 +105,20 @@ namespace Nit.Pelsario.Comm.Command
         /// </summary>
         public void CalculateFCS()
         {
-            ushort fcs = Crc16(Body());
-            _fcs = new byte[] { (byte)(fcs >> 8), (byte)fcs };
+            CalculateFCS(Body());
         }
 
         public byte[] ToByteArray()
         {
-            CalculateFCS();
-            return Body().Concat(FieldFCS).ToArray();
+            byte[] body = Body();
+            CalculateFCS(body);
+            return body.Concat(_fcs).ToArray();
+        }
+
+        private void CalculateFCS(byte[] body)
+        {
+            ushort fcs = Crc16(body);
+            _fcs = new byte[] { (byte)(fcs >> 8), (byte)fcs };
         }
 
         public object Clone()

@@ -58,8 +58,8 @@ namespace Nit.Pelsario.Comm.Core
 
         private readonly CommandStatus _status = new CommandStatus();
         private readonly AutoResetEvent _acknowledged = new AutoResetEvent(false);
-        private BlockingCollection<Message[]> _queue = new BlockingCollection<Message[]>();
-        private readonly HashSet<Message[]> _blocked = new HashSet<Message[]>();
+        private BlockingCollection<Transfer> _queue = new BlockingCollection<Transfer>();
+        private readonly object _logLock = new object();
         private SerialPort _port;
         private Thread _receiver;
         private Thread _sender;
@@ -143,7 +143,7 @@ namespace Nit.Pelsario.Comm.Core
             }
 
             _running = true;
-            _queue = new BlockingCollection<Message[]>();
+            _queue = new BlockingCollection<Transfer>();
             _receiver = new Thread(Receive) { IsBackground = true, Name = "Pelsario receiver" };
             _sender = new Thread(Send) { IsBackground = true, Name = "Pelsario sender" };
             _receiver.Start();
@@ -194,7 +194,7 @@ namespace Nit.Pelsario.Comm.Core
         /// </summary>
         public void FlushQueueMessages()
         {
-            Message[] dropped;
+            Transfer dropped;
             while (_queue.TryTake(out dropped))
             {
             }
@@ -272,10 +272,17 @@ namespace Nit.Pelsario.Comm.Core
                 Raise(OnError, Error.PortNotOpen);
                 return;
             }
-            if (blocked)
-                lock (_blocked)
-                    _blocked.Add(frames);
-            _queue.Add(frames);
+            _queue.Add(new Transfer { Frames = frames, Blocked = blocked });
+        }
+
+        /// <summary>
+        /// Frames queued together; those of a blocked message each wait for their ACK and report
+        /// progress.
+        /// </summary>
+        private class Transfer
+        {
+            public Message[] Frames;
+            public bool Blocked;
         }
 
         #region sending thread
@@ -286,17 +293,15 @@ namespace Nit.Pelsario.Comm.Core
             {
                 while (_running)
                 {
-                    Message[] frames;
-                    if (!_queue.TryTake(out frames, 50))
+                    Transfer transfer;
+                    if (!_queue.TryTake(out transfer, 50))
                     {
                         Retransmit();
                         continue;
                     }
 
-                    // the frames of a blocked message each wait for their ACK
-                    bool blocked;
-                    lock (_blocked)
-                        blocked = _blocked.Remove(frames);
+                    Message[] frames = transfer.Frames;
+                    bool blocked = transfer.Blocked;
                     bool ok = true;
                     for (int i = 0; i < frames.Length && ok && _running; i++)
                     {
@@ -462,7 +467,7 @@ namespace Nit.Pelsario.Comm.Core
         {
             if (_logFile == null)
                 return;
-            lock (_queue)
+            lock (_logLock)
             {
                 File.AppendAllText(_logFile, DateTime.Now.ToString("HH:mm:ss.fff ") + line + Environment.NewLine);
             }

@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using CalraVia.Core.Resources;
 
@@ -31,6 +33,55 @@ namespace CalraVia.Core.Utils
 
             return text ?? key;
         }
+
+        #region Images
+
+        private static readonly Dictionary<string, List<Image>> _images = new Dictionary<string, List<Image>>();
+
+        /// <summary>
+        /// Loads an image file, keeping it under the caller's id until SafeDisposeImages releases it;
+        /// null when the file is missing or is not an image.
+        /// </summary>
+        public static Image SafeLoadImage(string callerId, string path)
+        {
+            Image image;
+            try
+            {
+                // read from a copy in memory, so the file is not locked while the image lives
+                image = Image.FromStream(new MemoryStream(File.ReadAllBytes(path)));
+            }
+            catch (Exception)
+            {
+                return null;
+            }
+
+            lock (_images)
+            {
+                if (!_images.ContainsKey(callerId))
+                    _images.Add(callerId, new List<Image>());
+                _images[callerId].Add(image);
+            }
+
+            return image;
+        }
+
+        /// <summary>
+        /// Disposes the images loaded under the caller's id.
+        /// </summary>
+        public static void SafeDisposeImages(string callerId)
+        {
+            List<Image> images;
+            lock (_images)
+            {
+                if (!_images.TryGetValue(callerId, out images))
+                    return;
+                _images.Remove(callerId);
+            }
+
+            images.ForEach(image => image.Dispose());
+        }
+
+        #endregion
 
         #region Folders
 

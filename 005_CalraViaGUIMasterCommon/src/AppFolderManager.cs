@@ -124,6 +124,22 @@ namespace CalraVia.GUIMasterCommon
                 Folder pluginsDataRepositoryFolder = new Folder(FolderTypes.PluginsDataRepository, Path.Combine(AppDataFolder, "pluginsData"), FolderAttributes.Permanent);
                 _foldersDB.Add(pluginsDataRepositoryFolder.FolderType, pluginsDataRepositoryFolder);
 
+                Folder projectTmpFolder = new Folder(FolderTypes.ProjectTmpFolder, Path.Combine(AppDataFolder, "prjTmp"), FolderAttributes.Temporary);
+                _foldersDB.Add(projectTmpFolder.FolderType, projectTmpFolder);
+
+                // the folder of the program itself
+                Folder installationFolder = new Folder(FolderTypes.InstallationFolder, AppDomain.CurrentDomain.BaseDirectory, FolderAttributes.Permanent);
+                _foldersDB.Add(installationFolder.FolderType, installationFolder);
+
+                Folder exportFolder = new Folder(FolderTypes.ExportFolder, Path.Combine(AppDataFolder, "export"), FolderAttributes.Temporary);
+                _foldersDB.Add(exportFolder.FolderType, exportFolder);
+
+                Folder uploadFolder = new Folder(FolderTypes.UploadFolder, Path.Combine(AppDataFolder, "upload"), FolderAttributes.Temporary);
+                _foldersDB.Add(uploadFolder.FolderType, uploadFolder);
+
+                Folder extraTxFolder = new Folder(FolderTypes.ExtraTxFolder, Path.Combine(AppDataFolder, "extraTx"), FolderAttributes.Temporary);
+                _foldersDB.Add(extraTxFolder.FolderType, extraTxFolder);
+
                 _inited = true;
             }
         }
@@ -175,6 +191,14 @@ namespace CalraVia.GUIMasterCommon
                 LogManager.LogException(ex, "[AppFolderManager][ClearFolder]");
                 throw new BTException((int)ErrorCodes.cantCancelTmpDir);
             }
+        }
+
+        /// <summary>
+        /// Erases the content of a folder.
+        /// </summary>
+        public static void ClearFolder(FolderTypes folder)
+        {
+            ClearFolder(folder, BTUtil.DeleteOptions.All);
         }
 
         public static void InitAppFolders()

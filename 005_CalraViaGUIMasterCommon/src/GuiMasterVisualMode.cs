@@ -23,6 +23,10 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// Only Project and Plant manager screen will be visualized on PC
         /// </summary>
-        ProjectAndPlantManager
+        ProjectAndPlantManager,
+
+        None = Undefined,
+        MultidimensionalMatrix = Sdc,
+        MultidimensionalIntList = ProjectAndPlantManager
     }
 }

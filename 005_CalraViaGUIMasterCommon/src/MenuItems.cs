@@ -7,6 +7,8 @@ namespace CalraVia.GUIMasterCommon
     [Flags]
     public enum MenuItems
     {
+        None = 0,
+
         /// <summary>
         /// project menu pannel
         /// </summary>
@@ -50,6 +52,13 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// MatricialDigital menu pannel
         /// </summary>
-        MatricialDigitalOperations = 256
+        MatricialDigitalOperations = 256,
+
+        File = ProjectOperations,
+        Parameters = DeviceOperations,
+        Language = Languages,
+        Help = Info,
+        Modbus = ModBusOperations,
+        Matricial = MatricialDigitalOperations
     }
 }

@@ -26,6 +26,16 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// Current project has some modifications, but it has never been saved with thi new modification
         /// </summary>
-        Modified = 4
+        Modified = 4,
+
+        /// <summary>
+        /// No status given: what shows the status stays as it is
+        /// </summary>
+        None = Undefined,
+
+        /// <summary>
+        /// Project has been saved and modified since
+        /// </summary>
+        SavedModified = Saved | Modified
     }
 }

@@ -20,5 +20,15 @@ namespace CalraVia.Core.Resources
             string text = base.GetString(key);
             return TextID && text != null ? key : text;
         }
+
+        /// <summary>
+        /// The text of the key filled with the arguments; "NOSTRING" and the key when the table
+        /// has no such key.
+        /// </summary>
+        public string GetString(string key, string[] args)
+        {
+            string text = GetString(key);
+            return text == null ? "NOSTRING " + key : string.Format(text, args);
+        }
     }
 }

@@ -1,8 +1,14 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Text;
+using System.Text.RegularExpressions;
 using CalraVia.Core.Resources;
+using Ionic.Zip;
 
 namespace CalraVia.Core.Utils
 {
@@ -18,7 +24,20 @@ namespace CalraVia.Core.Utils
         public enum DeleteOptions
         {
             /// <summary>Every file and subfolder of the folder; the folder itself stays.</summary>
-            All = 1
+            All = 1,
+
+            /// <summary>As All, clearing the read-only attribute of what is deleted.</summary>
+            ClearReadOnlyAttributes = All | 2,
+
+            /// <summary>As All, clearing the hidden attribute of what is deleted.</summary>
+            ClearHiddenAttributes = All | 4,
+
+            // the names the modules use for the same
+            CLEAR_BOTH = All,
+            DELETE_READONLY = ClearReadOnlyAttributes,
+            DELETE_FILES = All,
+            SomeFiles = All,
+            RECREATE = All
         }
 
         /// <summary>
@@ -95,6 +114,11 @@ namespace CalraVia.Core.Utils
 
             if ((options & DeleteOptions.All) == DeleteOptions.All)
             {
+                if ((options & (DeleteOptions.ClearReadOnlyAttributes | DeleteOptions.ClearHiddenAttributes)) != DeleteOptions.All)
+                {
+                    foreach (string file in Directory.GetFiles(path, "*", SearchOption.AllDirectories))
+                        File.SetAttributes(file, FileAttributes.Normal);
+                }
                 foreach (string file in Directory.GetFiles(path))
                     File.Delete(file);
                 foreach (string folder in Directory.GetDirectories(path))
@@ -120,6 +144,192 @@ namespace CalraVia.Core.Utils
                 File.Copy(file, Path.Combine(destPath, Path.GetFileName(file)), true);
             foreach (string folder in Directory.GetDirectories(sourcePath))
                 CopyFolder(folder, Path.Combine(destPath, Path.GetFileName(folder)));
+        }
+
+        /// <summary>
+        /// Copies the content of a folder into another (see CopyFolder).
+        /// </summary>
+        public static void copyDirectory(string sourcePath, string destPath)
+        {
+            CopyFolder(sourcePath, destPath);
+        }
+
+        /// <summary>
+        /// Deletes a file; a missing file is not an error.
+        /// </summary>
+        public static void SafeDeleteFile(string path)
+        {
+            if (File.Exists(path))
+            {
+                File.SetAttributes(path, FileAttributes.Normal);
+                File.Delete(path);
+            }
+        }
+
+        /// <summary>
+        /// Deletes a folder with its content; a missing folder is not an error.
+        /// </summary>
+        public static void SafeDeleteDirectory(string path)
+        {
+            if (Directory.Exists(path))
+                Directory.Delete(path, true);
+        }
+
+        /// <summary>
+        /// Writes the content of a stream to a file.
+        /// </summary>
+        public static void Copy(Stream source, string destFile)
+        {
+            using (FileStream dest = File.Create(destFile))
+            {
+                source.CopyTo(dest);
+            }
+        }
+
+        #endregion
+
+        #region Zip
+
+        /// <summary>
+        /// Zips the files of a folder (subfolders included) that match the filter, with a password
+        /// (none when empty). The zip file itself is left out when it lies in the folder.
+        /// </summary>
+        public static void Zip(string zipFile, string password, string folder, string filter)
+        {
+            string fullZip = Path.GetFullPath(zipFile);
+            using (ZipFile zip = new ZipFile())
+            {
+                if (!string.IsNullOrEmpty(password))
+                    zip.Password = password;
+                foreach (string file in Directory.GetFiles(folder, filter, SearchOption.AllDirectories))
+                {
+                    if (Path.GetFullPath(file) == fullZip)
+                        continue;
+                    string relativeDir = Path.GetDirectoryName(file).Substring(folder.TrimEnd(Path.DirectorySeparatorChar).Length).Trim(Path.DirectorySeparatorChar);
+                    zip.AddFile(file, relativeDir);
+                }
+                zip.Save(fullZip + ".tmp");
+            }
+            SafeDeleteFile(fullZip);
+            File.Move(fullZip + ".tmp", fullZip);
+        }
+
+        /// <summary>
+        /// Extracts every entry of a zip into a folder, overwriting files.
+        /// </summary>
+        public static void UnzipAll(string zipFile, string password, string destFolder)
+        {
+            Unzip(zipFile, password, destFolder, string.Empty, true);
+        }
+
+        /// <summary>
+        /// Extracts the entries whose name matches the filter (a file name pattern; empty for all),
+        /// overwriting files; without full path, the entries land in the folder itself.
+        /// </summary>
+        public static void Unzip(string zipFile, string password, string destFolder, string filter, bool extractWithFullPath)
+        {
+            using (ZipFile zip = ZipFile.Read(zipFile))
+            {
+                foreach (ZipEntry entry in zip.Entries.Where(e => !e.IsDirectory).ToList())
+                {
+                    string name = Path.GetFileName(entry.FileName);
+                    if (!string.IsNullOrEmpty(filter) && !MatchesFilter(name, filter))
+                        continue;
+
+                    string dest = Path.Combine(destFolder, extractWithFullPath ? entry.FileName : name);
+                    Directory.CreateDirectory(Path.GetDirectoryName(dest));
+                    using (FileStream output = File.Create(dest))
+                    {
+                        if (string.IsNullOrEmpty(password))
+                            entry.Extract(output);
+                        else
+                            entry.ExtractWithPassword(output, password);
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Extracts one file of a zip into a folder.
+        /// </summary>
+        public static void UnzipSingleFile(string zipFile, string password, string destFolder, string fileName)
+        {
+            UnzipSingleFile(zipFile, password, destFolder, fileName, false, true);
+        }
+
+        /// <summary>
+        /// Extracts one file of a zip into a folder, by its name in any subfolder of the zip,
+        /// matched with or without case; an existing file is replaced only with overwrite.
+        /// </summary>
+        public static void UnzipSingleFile(string zipFile, string password, string destFolder, string fileName, bool caseSensitive, bool overwrite)
+        {
+            using (ZipFile zip = ZipFile.Read(zipFile))
+            {
+                ZipEntry entry = zip.Entries.FirstOrDefault(e => string.Equals(Path.GetFileName(e.FileName), fileName,
+                    caseSensitive ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase));
+                if (entry == null)
+                    throw new FileNotFoundException(fileName + " not found in " + zipFile, fileName);
+
+                string dest = Path.Combine(destFolder, Path.GetFileName(entry.FileName));
+                if (File.Exists(dest) && !overwrite)
+                    return;
+                using (FileStream output = File.Create(dest))
+                {
+                    if (string.IsNullOrEmpty(password))
+                        entry.Extract(output);
+                    else
+                        entry.ExtractWithPassword(output, password);
+                }
+            }
+        }
+
+        private static bool MatchesFilter(string name, string filter)
+        {
+            string pattern = "^" + Regex.Escape(filter).Replace("\\*", ".*").Replace("\\?", ".") + "$";
+            return Regex.IsMatch(name, pattern, RegexOptions.IgnoreCase);
+        }
+
+        #endregion
+
+        #region Misc
+
+        /// <summary>
+        /// Finds an assembly that the runtime could not resolve in the given folders.
+        /// </summary>
+        public static Assembly ResolveAssembly(object sender, ResolveEventArgs args, List<string> folders)
+        {
+            string fileName = new AssemblyName(args.Name).Name + ".dll";
+            foreach (string folder in folders ?? new List<string>())
+            {
+                string path = Path.Combine(folder, fileName);
+                if (File.Exists(path))
+                    return Assembly.LoadFrom(path);
+            }
+
+            return null;
+        }
+
+        /// <summary>
+        /// One regular expression that accepts a text made only of the characters of the Unicode
+        /// ranges ("0020-007E", or a single code "00A0"; hex).
+        /// </summary>
+        public static string ConvertToSingleRegExpr(List<string> unicodeRanges)
+        {
+            StringBuilder set = new StringBuilder();
+            foreach (string range in unicodeRanges)
+            {
+                string[] codes = range.Split('-');
+                set.Append(ToRegexChar(codes[0]));
+                if (codes.Length > 1)
+                    set.Append('-').Append(ToRegexChar(codes[1]));
+            }
+
+            return "^[" + set + "]*$";
+        }
+
+        private static string ToRegexChar(string hexCode)
+        {
+            return "\\u" + int.Parse(hexCode.Trim(), NumberStyles.HexNumber).ToString("X4");
         }
 
         #endregion

@@ -124,6 +124,18 @@ namespace CalraVia.GUIMasterCommon
                 Folder pluginsDataRepositoryFolder = new Folder(FolderTypes.PluginsDataRepository, Path.Combine(AppDataFolder, "pluginsData"), FolderAttributes.Permanent);
                 _foldersDB.Add(pluginsDataRepositoryFolder.FolderType, pluginsDataRepositoryFolder);
 
+                Folder currentProject = new Folder(FolderTypes.CurrentProject, Path.Combine(AppDataFolder, "currentProject"), FolderAttributes.Session);
+                _foldersDB.Add(currentProject.FolderType, currentProject);
+
+                Folder applicationDataEvs = new Folder(FolderTypes.ApplicationDataEvs, Path.Combine(AppDataFolder, "evs"), FolderAttributes.Permanent);
+                _foldersDB.Add(applicationDataEvs.FolderType, applicationDataEvs);
+
+                Folder commonDataEvs = new Folder(FolderTypes.CommonDataEvs, Path.Combine(AppDataFolder, "commonEvs"), FolderAttributes.Permanent);
+                _foldersDB.Add(commonDataEvs.FolderType, commonDataEvs);
+
+                Folder sharedDoc = new Folder(FolderTypes.SharedDoc, Path.Combine(MyDocumentsFolder, "sharedDoc"), FolderAttributes.Permanent);
+                _foldersDB.Add(sharedDoc.FolderType, sharedDoc);
+
                 _inited = true;
             }
         }

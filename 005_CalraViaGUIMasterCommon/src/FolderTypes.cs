@@ -10,7 +10,7 @@ namespace CalraVia.GUIMasterCommon
     {
         /// <summary>
         /// Each value is a single bit so that types can be combined into the exclude mask of
-        /// InitAppFolders. New values need an unused power of two; 8192 is not taken.
+        /// InitAppFolders. New values need an unused power of two.
         /// </summary>
         TemporaryFolder = 1,
         ServicePackFolder = 2,
@@ -25,6 +25,7 @@ namespace CalraVia.GUIMasterCommon
         BabelFishFolder = 1024,
         GuiTemplateWorkingFolder = 2048,
         GuiTemplateWorkingFolderLocalizer = 4096,
+        CurrentProject = 8192,
         Localizer = 16384,
         SkinsRepository = 32768,
         SkinContentFolder = 65536,
@@ -34,6 +35,10 @@ namespace CalraVia.GUIMasterCommon
         LpzContent = 1048576,
         BabelFishFolderTmp = 2097152,
         StaticResources = 4194304,
-        PluginsDataRepository = 8388608
+        StaticData = StaticResources,
+        PluginsDataRepository = 8388608,
+        ApplicationDataEvs = 16777216,
+        CommonDataEvs = 33554432,
+        SharedDoc = 67108864
     }
 }

@@ -27,14 +27,12 @@ using CalraVia.GalviVex;
 using CalraVia.Core.SDCCore.Interfaces;
 using CalraVia.BTTree.Factory;
 using CalraVia.GalviVex.Factory;
-using CalraVia.SDC.Factory;
 using CalraVia.Core.Validation;
 using CalraVia.Core.Logging;
 using CalraVia.GUI.Template.v2;
-using CalraVia.SDC.SDCComponentConfigurator;
 using CalraVia.BTGUI;
 using CalraVia.Core.Validation.ProjectsValidity;
-using CalraVia.SDC.Manager.Exceptions;
+using ProjectModifiedEventHandler = CalraVia.Core.SDCCore.Interfaces.ProjectModifiedEventHandler;
 
 namespace CalraVia.SDC
 {

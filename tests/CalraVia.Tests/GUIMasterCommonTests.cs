@@ -29,7 +29,7 @@ namespace CalraVia.Tests
             Assert.Empty(Directory.GetFiles(tmp));
             Assert.True(File.Exists(Path.Combine(ini, "app.ini")));
 
-            var registered = Enum.GetValues(typeof(FolderTypes)).Cast<FolderTypes>().Where(f => f != FolderTypes.ModbasXmlFilePath).ToList();
+            var registered = Enum.GetValues(typeof(FolderTypes)).Cast<FolderTypes>().Distinct().Where(f => f != FolderTypes.ModbasXmlFilePath).ToList();
             Assert.Equal(registered.Count, registered.Select(AppFolderManager.GetFolder).Where(Directory.Exists).Distinct().Count());
         }
 

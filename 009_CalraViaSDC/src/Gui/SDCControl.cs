@@ -1,18 +1,12 @@
 using System.Windows.Forms;
 using CalraVia.Core.SDCCore;
 using CalraVia.Core.Utils;
-using CalraVia.Core.Log;
 using CalraVia.SDC.Manager;
 using CalraVia.SDC.Utility;
 
-using CalraVia.SDC.Control;
 using System.Drawing.Drawing2D;
-using CalraVia.Core.SDC.Control;
 using System.Resources;
 using CalraVia.SDC.Model;
-using Janus.Windows.UI.Dock;
-
-using DevComponents.DotNetBar2;
 namespace CalraVia.SDC.Gui
 {
     public partial class SDCControl : UserControl

@@ -1,11 +1,8 @@
 using System;
 using System.Collections.Generic;
-using CalraVia.SDC.Specific_Components;
 using CalraVia.Core.SDCCore;
 using System.Linq;
 using CalraVia.BTTree.Manager;
-using CalraVia.Core.Interfaces;
-using CalraVia.ModBusCurve;
 using CalraVia.Core.SDCCore.Interfaces;
 using CalraVia.GalviVex;
 using CalraVia.BTGUI;
@@ -13,6 +10,7 @@ using CalraVia.Core.Validation.ProjectsValidity;
 using CalraVia.SDC.Utility;
 using System.Xml;
 using System.Collections;
+using ProjectModifiedEventHandler = CalraVia.Core.SDCCore.Interfaces.ProjectModifiedEventHandler;
 
 namespace CalraVia.SDC.Manager
 {

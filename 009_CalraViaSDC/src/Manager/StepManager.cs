@@ -4,7 +4,6 @@ using System.IO;
 using System.Text;
 using System.Xml;
 using CalraVia.Core.Exceptions;
-using CalraVia.Core.Log;
 using CalraVia.GUIMasterCommon;
 using CalraVia.SDC.Model;
 using System.Linq;

@@ -98,7 +98,8 @@ namespace CalraVia.SDC.Model
 
         /// <summary>
         /// Unlike Column, parse errors here are not wrapped, so a missing panel1/panel2 child or
-        /// attribute escapes as the raw framework exception. Id is never set and stays 0.
+        /// attribute escapes as the raw framework exception. The splitter has no id of its own: it
+        /// takes the id of its first panel, which no column shares.
         /// </summary>
         internal SplitterColumn(XmlNode node, Int32 order)
         {
@@ -110,6 +111,7 @@ namespace CalraVia.SDC.Model
             Width = width;
             XmlNode panel1Node = node.SelectSingleNode(SDC_XML_PANEL1);
             Panel1Id = Int32.Parse(panel1Node.Attributes["id"].Value);
+            Id = Panel1Id;
             Int32 panelWidth = 0;
             Panel1WidthType = Utility.SDCUtility.GetWidthAndType(panel1Node.Attributes["startWidth"].Value, out panelWidth);
             Panel1StartSize = panelWidth;
@@ -158,7 +160,7 @@ namespace CalraVia.SDC.Model
                 if (c != null)
                 {
                     // Hashtable.Add throws on a duplicate Id, so two columns sharing an id stop
-                    // the load; a splitter's Id is 0 and clashes with a column whose id is 0.
+                    // the load.
                     _htColumns.Add(c.Id, c);
                 }
             }

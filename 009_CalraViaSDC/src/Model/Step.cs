@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Collections;
 using System.Linq;
 using System.Text;
-using CalraVia.SDC.Control;
-using CalraVia.Core.Log;
 using System.Xml;
 using CalraVia.SDC.Utility;
 using CalraVia.Core.Exceptions;

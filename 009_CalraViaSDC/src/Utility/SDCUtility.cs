@@ -60,10 +60,11 @@ namespace CalraVia.SDC.Utility
         internal static void FormatSplitContainer(SplitContainer c, SplitterColumn column, int parentWidth)
         {
             int tempSplitterDistance;
-            if (column.WType == WidthType.Fixed)
+            int splitterWidth = column.WType == WidthType.Fixed ? column.Width : parentWidth * column.Width / 100;
+            if (column.Panel1WidthType == WidthType.Fixed)
                 tempSplitterDistance = (column.Panel1StartSize);
             else
-                tempSplitterDistance = parentWidth * column.Panel1StartSize / 100;
+                tempSplitterDistance = splitterWidth * column.Panel1StartSize / 100;
 
             // The splitter distance is set before the splitter width, so the distance is not
             // adjusted for the new width.
@@ -77,8 +78,9 @@ namespace CalraVia.SDC.Utility
             return (LanguageManager.InitLanguage("SDC.Resources", tempTableName, langCode));
         }
         /// <summary>
-        /// Entries of ht2 are merged into ht1 itself, which is also returned; matching keys append
-        /// their string lists to the list already in ht1, and a null ht2 leaves ht1 unchanged.
+        /// Entries of ht2 are merged into ht1 itself, which is also returned; a new key gets a copy of
+        /// its string list, a matching key appends to the list already in ht1, and a null ht2 leaves
+        /// ht1 unchanged.
         /// </summary>
         internal static System.Collections.Hashtable MergeLeafDescriptionHashtable(System.Collections.Hashtable ht1, System.Collections.Hashtable ht2)
         {
@@ -93,7 +95,7 @@ namespace CalraVia.SDC.Utility
                     }
                     else
                     {
-                        result.Add(item.Key, item.Value);
+                        result.Add(item.Key, new List<string>(item.Value as List<string>));
                     }
                 }
             }

@@ -361,9 +361,10 @@ namespace CalraVia.GalviVex
 		}
 
 		public void ExportCSV(string defaultPath) {
-			// Same precondition: without a scenario-editor parameter _editorScenarioManager is
-			// null and this call throws.
-			_editorScenarioManager.MakeCSV(defaultPath);
+			// Without a scenario-editor parameter there is no scenario to export.
+			if (_editorScenarioManager != null) {
+				_editorScenarioManager.MakeCSV(defaultPath);
+			}
 		}	
 
 		private void _propertyGridManager_ErrorCollected(object sender, Exception exception) {
@@ -609,8 +610,6 @@ namespace CalraVia.GalviVex
 			// Statuses are reset first so that entities with no matching validity item end up
 			// cleared rather than keeping an old status.
 			_modelInstance.ResetEntitiesStatus();
-			// Get only the 0 position! Update from a serie of projects, yet imposible because the only one project updated is the 0 position!!!!!
-			ProjectValidity prjValidity = prjValidityGroup.GetProjectValidityList()[0];
 			// <= MEV#43587 - Creare il validity checter delle modifiche al progetto per tabella
 
 			// MEV#46140 - Validazione engineering maschera centrali

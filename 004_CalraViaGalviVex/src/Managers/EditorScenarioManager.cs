@@ -147,8 +147,7 @@ namespace CalraVia.GalviVex.Managers
                 // so settings never carry over between sessions.
                 CreateEditorScenario();
                 _isEditorScenarioRunning = true;
-                // Brands other than CalraVia and Calberix show nothing, yet the flag set just
-                // above stays true and blocks later calls.
+                // Brands other than CalraVia and Calberix show nothing.
                 if (BrandHelper.IsBrandCalraVia(_brand))
                 {
                     bt_scenEd.Reset();
@@ -175,10 +174,11 @@ namespace CalraVia.GalviVex.Managers
             		}
                     DisposeLGScenEd();
                 }
-                
+                _isEditorScenarioRunning = false;
             }
             catch(Exception ex)
             {
+                _isEditorScenarioRunning = false;
                 // BTExceptions pass through unchanged; any other failure, including COM errors,
                 // becomes a localized BTException without the inner exception.
                 if (ex is BTException) { throw ex; }

@@ -75,7 +75,7 @@ namespace CalraVia.GalviVex.Managers
             // Each handler added here must be removed in UnassignEventHandler; removing a new
             // delegate for the same method matches the one added.
             _pGrid.PropertyButtonIsClicked += new PropertyButtonClicked_EventHandler(_grid_PropertyButtonClicked);
-            _pGrid.PropertyChanged += new PropertyGrid.PropertyChangedEventHandler(_grid_PropertyChanged);
+            _pGrid.PropertyChanged += new PGParametersManager.PropertyChangedEventHandler(_grid_PropertyChanged);
             _pGrid.DisplayValuesNeeded += new DisplayValuesNeeded_EventHandler(_grid_DisplayValuesNeeded);
         }
 
@@ -85,7 +85,7 @@ namespace CalraVia.GalviVex.Managers
         private void UnassignEventHandler()
         {
             _pGrid.PropertyButtonIsClicked -= new PropertyButtonClicked_EventHandler(_grid_PropertyButtonClicked);
-            _pGrid.PropertyChanged -= new PropertyGrid.PropertyChangedEventHandler(_grid_PropertyChanged);
+            _pGrid.PropertyChanged -= new PGParametersManager.PropertyChangedEventHandler(_grid_PropertyChanged);
             _pGrid.DisplayValuesNeeded -= new DisplayValuesNeeded_EventHandler(_grid_DisplayValuesNeeded);
         }
 

@@ -1,6 +1,5 @@
 using CalraVia.GalviVex.Managers;
 using CalraVia.GalviVex.Utility;
-using Janus.Windows.UI.Dock;
 namespace CalraVia.GalviVex.Model
 {
     /// <summary>

@@ -806,7 +806,7 @@ namespace CalraVia.GalviVex.Parser
             }
             else
             {
-                throw new BTException("Invalid trackbar max, min value not specified");
+                throw new BTException("Invalid trackbar max, max value not specified");
             }
 
             bool isPercentage;
@@ -1470,7 +1470,7 @@ namespace CalraVia.GalviVex.Parser
                 {
                     throw e;
                 }
-                throw new BTException(Localize.GetString(""));
+                throw new BTException(Localize.GetString("err.UnableParseDynamicNode") + "\n" + Localize.GetString("err.exceptionMsg") + e.Message);
             }
         }
 
@@ -1518,7 +1518,7 @@ namespace CalraVia.GalviVex.Parser
                 {
                     throw e;
                 }
-                throw new BTException(Localize.GetString(""));
+                throw new BTException(Localize.GetString("err.UnableParseDynamicNode") + "\n" + Localize.GetString("err.exceptionMsg") + e.Message);
             }
         }
 
@@ -1570,7 +1570,7 @@ namespace CalraVia.GalviVex.Parser
                 {
                     throw e;
                 }
-                throw new BTException(Localize.GetString(""));
+                throw new BTException(Localize.GetString("err.UnableParseDynamicNode") + "\n" + Localize.GetString("err.exceptionMsg") + e.Message);
             }
         }
 
@@ -1728,7 +1728,7 @@ namespace CalraVia.GalviVex.Parser
                 {
                     throw e;
                 }
-                throw new BTException(Localize.GetString(""));
+                throw new BTException(Localize.GetString("err.UnableParseDynamicNode") + "\n" + Localize.GetString("err.exceptionMsg") + e.Message);
             }
         }
 

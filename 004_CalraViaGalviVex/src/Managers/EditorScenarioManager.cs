@@ -379,8 +379,8 @@ namespace CalraVia.GalviVex.Managers
             if (lg_scenEd != null)
             {
                 // ReleaseComObject drops the runtime callable wrapper reference at once instead of
-                // waiting for garbage collection.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(lg_scenEd);
+                // waiting for garbage collection; an editor that is not a COM object is left to it.
+                if (Marshal.IsComObject(lg_scenEd)) { Marshal.ReleaseComObject(lg_scenEd); }
                 lg_scenEd = null;
             }
         }
@@ -389,7 +389,7 @@ namespace CalraVia.GalviVex.Managers
         {
             if (bt_scenEd != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(bt_scenEd);
+                if (Marshal.IsComObject(bt_scenEd)) { Marshal.ReleaseComObject(bt_scenEd); }
                 bt_scenEd = null;
             }
         }

@@ -140,6 +140,15 @@ namespace CalraVia.GUIMasterCommon
                 Folder extraTxFolder = new Folder(FolderTypes.ExtraTxFolder, Path.Combine(AppDataFolder, "extraTx"), FolderAttributes.Temporary);
                 _foldersDB.Add(extraTxFolder.FolderType, extraTxFolder);
 
+                Folder applicationDataEvs = new Folder(FolderTypes.ApplicationDataEvs, Path.Combine(AppDataFolder, "evs"), FolderAttributes.Permanent);
+                _foldersDB.Add(applicationDataEvs.FolderType, applicationDataEvs);
+
+                Folder commonDataEvs = new Folder(FolderTypes.CommonDataEvs, Path.Combine(AppDataFolder, "commonEvs"), FolderAttributes.Permanent);
+                _foldersDB.Add(commonDataEvs.FolderType, commonDataEvs);
+
+                Folder sharedDoc = new Folder(FolderTypes.SharedDoc, Path.Combine(MyDocumentsFolder, "sharedDoc"), FolderAttributes.Permanent);
+                _foldersDB.Add(sharedDoc.FolderType, sharedDoc);
+
                 _inited = true;
             }
         }

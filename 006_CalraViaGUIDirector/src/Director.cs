@@ -68,7 +68,7 @@ namespace CalraVia.GUIDirector
 
             _validityManager = (ValidityManager)new ValidityManagerFactory().GetModule(Localize.ResManager, AppAttributes.Language, AppFolderManager.GetFolder(FolderTypes.LogFolder), LogManager.GetLogLevel());
             _validityManager.ErrorCollected += ModuleErrorCollected;
-            _validityManager.ValidityItemDoubleClicked += item => _sdc.ValidityItemDoubleClick(item);
+            _validityManager.ValidityItemDoubleClick += item => _sdc.ValidityItemDoubleClick(item);
 
             _sdc = (SDCManager)new SDCFactory().GetModule(GenericUtilities.ThemeParser, AppAttributes.Brand, AppAttributes.SoftwareFriendlyName, AppFolderManager.AppDataFolder,
                 AppFolderManager.GetFolder(FolderTypes.ExchangeFolder), GlobalProperties.GetMHZFileName, GlobalProperties.GetTmpMHZFileName, AppAttributes.SdcXmlFileName,
@@ -178,7 +178,7 @@ namespace CalraVia.GUIDirector
         private void ShowValidity(ProjectValidityGroup prjValidity)
         {
             _sdc.ProjectValidated(prjValidity);
-            _validityManager.SetProjectValidity(prjValidity);
+            _validityManager.ProjectValidated(prjValidity);
             _appController.SetProjectValidity(prjValidity.IsProjectValid());
         }
 

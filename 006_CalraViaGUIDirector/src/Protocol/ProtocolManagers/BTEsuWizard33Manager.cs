@@ -19,8 +19,7 @@ using calravia.BtESUWizard.model;
 using calravia.BtESUWizard.parameters;
 
 using CalraVia.Protocol.ProtocolManager;
-using CalraVia.Protocol.ProtocolManager.Parameters;
-using CalraVia.Protocol.ProtocolManager.Providers;
+using ParametersUpdatedhandler = CalraVia.Protocol.ProtocolManager.Providers.ParametersUpdatedhandler;
 
 using System.Windows.Forms;
 using System.Xml;
@@ -366,6 +365,55 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             ProtocolHelper.AddOperationWithReset(opInfo);
             _btesuWiz.RunEmbedded(parent, GenericUtilities.ThemeParser, AppAttributes.SoftwareFriendlyName, AppAttributes.Language, AppAttributes.Brand, AppFolderManager.GetFolder(FolderTypes.ResFolder), AppFolderManager.GetFolder(FolderTypes.PluginUsrTool), AppHelper.Mdev_BTEsuWiz33, UPNPSelectionMode.A, AppFolderManager.GetFolder(FolderTypes.LogFolder), (short)LogManager.GetLogLevel(), AppAttributes.TimeZone, GlobalProperties.GetCheckMode(), out cancel);
         }
+        #endregion
+
+        #region IProtocolManager, what the wizard does not support
+
+        public bool RunInitOperation(Form parent, bool cancelMeansApplicationExit)
+        {
+            throw new NotSupportedException();
+        }
+
+        public void RecreateProtocolInstance()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void StopMonitoring()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void StartMonitoring()
+        {
+            throw new NotSupportedException();
+        }
+
+        public CalraVia.Protocol.ProtocolManager.ProtocolManager GetProtocolManagerInstance()
+        {
+            throw new NotSupportedException();
+        }
+
+        public object GetDataForControl(object obj)
+        {
+            throw new NotSupportedException();
+        }
+
+        public string PrintToFile()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void CloseSession()
+        {
+            throw new NotSupportedException();
+        }
+
+        public void ActivateLogging(bool active)
+        {
+            throw new NotSupportedException();
+        }
+
         #endregion
 
         #region Utility Methods

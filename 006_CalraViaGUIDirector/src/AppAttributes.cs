@@ -9,8 +9,6 @@ using CalraVia.Core;
 using calravia.common.babelfishreader.core;
 using CalraVia.GUIDirector.Localization;
 using System.Drawing;
-using CalraVia.GUIDirector.BusinessTasks;
-using CalraVia.Core.Misc;
 using CalraVia.Core.FileManagement;
 using calravia.BtESUWizard.parameters;
 using CalraVia.GUIDirector.BabelFishDataImport;

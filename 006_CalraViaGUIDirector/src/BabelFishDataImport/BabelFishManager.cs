@@ -11,7 +11,6 @@ using calravia.common.babelfishreader.core;
 using System.Xml.XPath;
 using System.Runtime.InteropServices;
 using CalraVia.Protocol.ProtocolManager.Parameters;
-using CalraVia.Core.Misc;
 using CalraVia.Core.FileManagement;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 

@@ -1,8 +1,6 @@
-using CalraVia.Core.Error;
 using CalraVia.Core.Resources;
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUI.Template.v2;
-using CalraVia.MatricialDigital.Wizard;
 using CalraVia.Core.Logging;
 using CalraVia.GUIDirector.BabelFishDataImport;
 

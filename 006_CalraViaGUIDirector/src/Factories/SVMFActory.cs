@@ -1,5 +1,4 @@
 using System.Xml.XPath;
-using CalraVia.Core.Error;
 using CalraVia.Core.Resources;
 using CalraVia.GUI.Template.v2;
 using CalraVia.GUIMasterCommon;

@@ -1,7 +1,6 @@
 using CalraVia.GUIMasterCommon;
 using CalraVia.Core.Resources;
 using System.Xml.XPath;
-using CalraVia.Core.Error;
 using CalraVia.BTValidityManager;
 
 namespace CalraVia.GUIDirector.Factories

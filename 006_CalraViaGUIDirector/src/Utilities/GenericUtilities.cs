@@ -9,28 +9,19 @@ using System.Runtime.Remoting.Channels;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
-using BabelFish.ReaderCore;
 using CalraVia.Core;
-using CalraVia.Core.CoreDevice.XConfIO;
 using CalraVia.Core.FileManagement;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.Utils;
-using CalraVia.Converters.XmlToXml.Converter;
 using CalraVia.GUI.CommonComponents;
 using CalraVia.GUI.Template.v2;
 using CalraVia.GUI.Plugins;
 using CalraVia.GUIDirector.BabelFishDataImport;
-using CalraVia.GUIDirector.Services;
 using CalraVia.GUIDirector.Managers;
-using CalraVia.GUIDirector.Database;
 using CalraVia.GUIMasterCommon;
 using CalraVia.Protocol.ProtocolManager.Model;
 using CalraVia.Protocol.ProtocolManager.Parameters;
-using BTValidityManagerLib;
 using CalraVia.Protocol.ProtocolManager;
-using CalraVia.LocalizerControl;
-using CalraVia.GUIDirector.Datasets;
-using SVMLib;
 
 
 namespace CalraVia.GUIDirector.Utilities

@@ -6,7 +6,7 @@ using System.Xml;
 
 using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Utilities;
-using PropertyParser = CalraVia.GUIDirector.Utilities.GenericUtilities.PropertyParser;
+using static CalraVia.GUIDirector.Utilities.GenericUtilities;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Properties;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;

@@ -7,7 +7,6 @@ using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 using CalraVia.GUIDirector.Protocol.ProtocolManagers;
 using CalraVia.GUIDirector.Utilities;
-using CalraVia.GUIDirector.SoftwareProfile.GenericLibrary;
 
 
 using CalraVia.Core;

@@ -9,7 +9,7 @@ using CalraVia.Core.FileManagement;
 using CalraVia.Core.Utils;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
-using CalraVia.GUIDirector.Utilities.GenericUtilities;
+using static CalraVia.GUIDirector.Utilities.GenericUtilities;
 using CalraVia.GUIMasterCommon;
 using CalraVia.Protocol.ProtocolManager.Parameters;
 using CalraVia.Protocol.ProtocolManager;

@@ -7,17 +7,14 @@ using System.Xml.Serialization;
 
 using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.FileManagement;
-using CalraVia.Core.UploaderDownloader;
 using CalraVia.Core.Utils;
 using CalraVia.Protocol.ProtocolManager;
 using CalraVia.Protocol.ProtocolManager.Parameters;
-using CalraVia.Protocol.ProtocolManager.Utilities;
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.Protocol.ProtocolManager.Providers;
 using CalraVia.Protocol.ProtocolManager.Model;
-using CalraVia.GUIDirector.Forms;
 
 namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 	/// <summary>

@@ -56,10 +56,18 @@ namespace CalraVia.GUIDirector
         internal void Start()
         {
             GenericUtilities.InitAppAttributes();
+            Init();
+        }
+
+        /// <summary>
+        /// The start after the settings file is in place (InitAppAttributes).
+        /// </summary>
+        internal void Init()
+        {
             GenericUtilities.GetAppAttributes();
             AppAttributes.MatricialDigitalMode = AppAttributes.AppContext == "MatricialDigital";
             GenericUtilities.InitApplication();
-            BTUtil.CopyFolder(Path.Combine(Application.StartupPath, APP_DATA_FOLDER), AppFolderManager.AppDataFolder);
+            BTUtil.CopyFolder(Path.Combine(Path.GetDirectoryName(typeof(Director).Assembly.Location), APP_DATA_FOLDER), AppFolderManager.AppDataFolder);
             Localize.InitLanguage(AppAttributes.Language);
 
             _protocolHelper = ProtocolHelper.GetInstance();

@@ -14,7 +14,7 @@ namespace CalraVia.Protocol.ProtocolManager
     /// <summary>
     /// Runs the operations queued on the device information in a modal dialog.
     /// </summary>
-    public class ProtocolManager
+    public partial class ProtocolManager
     {
         public ProtocolManager()
         {

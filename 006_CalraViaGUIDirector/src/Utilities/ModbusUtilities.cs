@@ -1,7 +1,9 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.SDCCore;
+using CalraVia.Protocol.ProtocolManager.Model;
 
 namespace CalraVia.GUIDirector.Utilities
 {
@@ -27,6 +29,25 @@ namespace CalraVia.GUIDirector.Utilities
             traverse(nodes[0]);
 
             return _nodeList;
+        }
+
+        /// <summary>
+        /// The values of the parameters of the tree by parameter id, as the step panel's
+        /// UpdateValues takes them (the categories have none).
+        /// </summary>
+        internal static Hashtable GetParameterValues(ParametersTree parameters)
+        {
+            Hashtable values = new Hashtable();
+            Action<GenericTreeItem> traverse = null;
+            traverse = node => {
+                ModbusParameter parameter = node.LinkedItem as ModbusParameter;
+                if (parameter != null)
+                    values[parameter.Id] = parameter.Value;
+                node.Children.ForEach(traverse);
+            };
+            parameters.NodesTreeWithCategoriesAndParameters.ForEach(traverse);
+
+            return values;
         }
     }
 }

@@ -84,13 +84,14 @@ namespace CalraVia.GUIDirector
 
         #region GUIDirector/GUIMaster constants
         /// <summary>
-        /// Application.ProductVersion must parse as a Version here, or the type initializer fails.
+        /// Application.ProductVersion must parse as a Version once its build metadata ("+...") is
+        /// left out, or the type initializer fails.
         /// SoftwareNameWithVersion stays empty until SetApplicationVersion or the
         /// SoftwareFriendlyName setter runs.
         /// </summary>
         static AppAttributes()
         {
-            _ver = new System.Version(Application.ProductVersion);
+            _ver = new System.Version(Application.ProductVersion.Split('+')[0]);
         }
 
         public static string Brand

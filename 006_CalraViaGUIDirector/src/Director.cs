@@ -7,6 +7,7 @@ using System.Xml;
 
 using CalraVia.BTValidityManager;
 using CalraVia.Core.Exceptions;
+using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.SDCCore.Interfaces;
 using CalraVia.Core.Utils;
 using CalraVia.Core.Validation.ProjectsValidity;
@@ -17,6 +18,7 @@ using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Protocol;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
+using CalraVia.Protocol.ProtocolManager.Model;
 using CalraVia.SDC;
 using calravia.GUIMaster.Managers;
 
@@ -108,6 +110,13 @@ namespace CalraVia.GUIDirector
 
             _sdc.GoToStep(0);
             PushProject(SetProjectXmlAction.First);
+
+            if (AppAttributes.Protocol == ManagedProtocolProvider.MODBUS)
+            {
+                _protocolHelper.ParametersUpdated += ProtocolHelper_ParametersUpdated;
+                _appController.SetModbusCommandStatus();
+                InitDevice();
+            }
         }
 
         /// <summary>
@@ -131,6 +140,12 @@ namespace CalraVia.GUIDirector
             _appController.ImportRequested += (sender, arg) => Execute(() => Import((string)arg));
             _appController.CSVExportRequested += (sender, arg) => Execute(() => _sdc.ExportCSV(AppFolderManager.MyDocumentsFolder));
             _appController.ActivateLoggingRequested += (sender, arg) => Execute(() => ActivateLogging((bool)arg));
+            _appController.PrintToFileRequested += (sender, arg) => Execute(PrintToFile);
+            _appController.BeginMonitoringRequested += (sender, arg) => Execute(() => { _protocolHelper.StartMonitoring(); _sdc.StartComponents(); });
+            _appController.StopMonitoringRequested += (sender, arg) => Execute(() => { _protocolHelper.StopMonitoring(); _sdc.StopComponents(); });
+            _appController.ChangeDeviceRequested += (sender, arg) => Execute(ChangeDevice);
+            _appController.TestSelectionAndExecutionRequested += (sender, arg) => Execute(RunTests);
+            _appController.ModBusNodesVisibilityChanged += (sender, nodes) => Execute(() => _sdc.SetGuiItemsStatus(ModbusUtilities.GetTreeNodeStatus(nodes)));
             _appController.ConfirmLanguageChangedRequested += ConfirmLanguageChange;
             _appController.LanguageChanged += ChangeLanguage;
             _appController.MainFormClosed += MainFormClosed;
@@ -263,6 +278,7 @@ namespace CalraVia.GUIDirector
 
         private void MainFormClosed(object sender, bool doSave)
         {
+            _protocolHelper.Dispose();
             if (doSave)
                 Execute(() => SaveProject(false));
 
@@ -318,6 +334,53 @@ namespace CalraVia.GUIDirector
 
         #endregion
 
+        #region Modbus
+
+        /// <summary>
+        /// Reads the device's parameters: the Modbus nodes the user may hide.
+        /// </summary>
+        private void InitDevice()
+        {
+            if (_protocolHelper.RunInitOperation(_guiMaster.MainForm, false))
+                _appController.SetModBusNodeList(GenericUtilities.GetModbusNodeList());
+        }
+
+        private void ChangeDevice()
+        {
+            _sdc.StopComponents();
+            _protocolHelper.CloseSession();
+            _protocolHelper.RecreateProtocolInstance();
+            InitDevice();
+        }
+
+        /// <summary>
+        /// The device's values reach the step panel on the window's thread.
+        /// </summary>
+        private void ProtocolHelper_ParametersUpdated(ParametersTree pars)
+        {
+            Hashtable values = ModbusUtilities.GetParameterValues(pars);
+            Form form = _guiMaster.MainForm;
+            if (form.IsHandleCreated && form.InvokeRequired)
+                form.BeginInvoke(new Action(() => _sdc.UpdateValues(values)));
+            else
+                _sdc.UpdateValues(values);
+        }
+
+        private void PrintToFile()
+        {
+            string fileName = _protocolHelper.PrintToFile();
+            MessageBox.Show(_guiMaster.MainForm, Localize.GetString("printToFile.done", fileName), AppAttributes.SoftwareFriendlyName.Replace('_', ' '),
+                MessageBoxButtons.OK, MessageBoxIcon.Information);
+        }
+
+        private void RunTests()
+        {
+            CalraVia.Protocol.ProtocolManager.ProtocolManager protocolManager = _protocolHelper.GetProtocolManagerInstance();
+            _appController.SelectAndExecuteTests(protocolManager, protocolManager.GetTests());
+        }
+
+        #endregion
+
         #region Application
 
         private void ShowAppInfo()
@@ -329,6 +392,9 @@ namespace CalraVia.GUIDirector
 
         private void ActivateLogging(bool active)
         {
+            if (AppAttributes.Protocol == ManagedProtocolProvider.MODBUS)
+                _protocolHelper.ActivateLogging(active);
+
             int level = active ? 1 : 0;
             GenericUtilities.ActivateLogs(level);
             IniFileManager.SetLogLevel(level.ToString());
@@ -357,6 +423,8 @@ namespace CalraVia.GUIDirector
                 if (_svm != null)
                     _svm.ChangeLanguage(languageCode, Localize.ResManager, _sdc.GetLeafDescriptionMapping());
                 Validate();
+                if (AppAttributes.ChangeLanguageAction == OnChangeLanguageAction.ChangeDevice)
+                    ChangeDevice();
                 return true;
             }
             catch (Exception ex)

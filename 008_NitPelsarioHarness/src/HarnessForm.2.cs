@@ -130,6 +130,7 @@ namespace Nit.Pelsario.Harness
 			{
 				this.Invoke((MethodInvoker)delegate
 				{
+					this.createSendedMessage(messageSended);
 					if (sc.CurrentCommand.RetryCount == 0 || sc.CurrentCommand.ResultReceived == false)
 						sendAutomaticAck();
 					else
@@ -453,6 +454,9 @@ namespace Nit.Pelsario.Harness
 				this.isFirstRetry = false;
 				return;
 			}
+
+			// the count the box shows: 0 unless a checked Retry gives one below
+			this.coreObj.SendRetryCount = 0;
 
 			if (this.Text == HarnessForm.CAPTION_HARNESS)
 			{

@@ -215,6 +215,7 @@ namespace Nit.Pelsario.Harness
 
         private void sc_OnSessionResult(Session sessionResult)
         {
+            showQueueSession(sessionResult.CommandsQueue);
             endWorkingSession();
         }
 
@@ -305,6 +306,7 @@ namespace Nit.Pelsario.Harness
                     // The counter starts at 0 of the number of queued commands and is advanced
                     // elsewhere as commands are sent.
                     SessionCmdNumLbl.Text = "Session actual command: 0/" + session.CommandsQueue.Count.ToString();
+                    actCommandNum = 0;
                     // execute a single session
                     isSessionInExecution = sc.Execute(session);
                 }

@@ -5,6 +5,7 @@ using System.IO.Ports;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
+using System.Windows.Forms;
 using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.CommandManager;
 using Nit.Pelsario.Comm.Core;
@@ -14,6 +15,7 @@ using Xunit;
 namespace CalraVia.Tests
 {
     using Core = Nit.Pelsario.Comm.Core.Core;
+    using Message = Nit.Pelsario.Comm.Command.Message;
 
     /// <summary>
     /// The harness's own code where it is not bound to the screen: its command lists, the block
@@ -114,16 +116,25 @@ namespace CalraVia.Tests
                 throw new Exception("form thread", failure);
         }
 
+        /// <summary>Calls a private method of the form, chosen by the types of the arguments.</summary>
+        private static object Call(HarnessForm form, string name, params object[] args)
+        {
+            return typeof(HarnessForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(form, args);
+        }
+
+        private static FieldInfo Field(string name)
+        {
+            return typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
+        }
+
         [Fact]
         public void BlockTransfer_SendsOneNewBlockForEachAck()
         {
             OnFormThread(() =>
             {
                 HarnessForm form = new HarnessForm();
-                Func<string, object[], object> call = (name, args) =>
-                    typeof(HarnessForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(form, args);
-                Action<string, object> set = (name, value) =>
-                    typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(form, value);
+                Func<string, object[], object> call = (name, args) => Call(form, name, args);
+                Action<string, object> set = (name, value) => Field(name).SetValue(form, value);
                 call("Form1_Load", new object[] { form, EventArgs.Empty });
 
                 Core core = CoreFactory.GetCore();
@@ -165,6 +176,99 @@ namespace CalraVia.Tests
                     {
                         core.Close();
                     }
+                }
+            });
+        }
+
+        [Fact]
+        public void UncheckedRetry_SendsOnce()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                CheckBox retry = (CheckBox)Field("chkRetryCmdHC").GetValue(form);
+                TextBox retries = (TextBox)Field("txtRetryHC").GetValue(form);
+
+                Core core = CoreFactory.GetCore();
+                core.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate><AckTimeout>100</AckTimeout></Communication></PELSARIO>");
+                using (SerialPort device = new SerialPort(_pair.Port2, 115200))
+                {
+                    device.Open();
+                    Assert.True(core.Open(_pair.Port1, false));
+                    int sent = 0;
+                    Core.OnDataSendedEventHandler count = msg => Interlocked.Increment(ref sent);
+                    core.OnDataSended += count;
+                    try
+                    {
+                        Field("coreObj").SetValue(form, core);
+                        // Retry 2 reaches the core; then Retry is unchecked and the box shows 0
+                        retry.Checked = true;
+                        retries.Text = "2";
+                        Call(form, "setRetrySendMessage");
+                        retry.Checked = false;
+
+                        Call(form, "createSendMessage", (object)new AskFwVersion());
+                        Thread.Sleep(600);
+                        Assert.Equal("0", retries.Text);
+                        Assert.Equal(1, sent);
+                    }
+                    finally
+                    {
+                        core.Close();
+                        core.OnDataSended -= count;
+                    }
+                }
+            });
+        }
+
+        [Fact]
+        public void Session_LogsItsSentFramesAndItsQueue()
+        {
+            string script = Path.GetTempFileName();
+            File.WriteAllText(script, "<PELSARIO><session timeout='3000'><item direction='Sending' command='AskFwVersion'/>" +
+                "<item direction='Sending' command='AskHwVersion'/></session></PELSARIO>");
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                Core device = new Core();
+                device.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                // the device acknowledges each frame that is not an acknowledgement
+                device.OnDataReceived += msg =>
+                {
+                    if (!Core.IsAcknowledgement((Message)msg))
+                        device.SendMessage(new ExecuteAck());
+                };
+                Assert.True(device.Open(_pair.Port2, false));
+                ComboBox port = new ComboBox();
+                port.Items.Add(_pair.Port1);
+                port.SelectedIndex = 0;
+                try
+                {
+                    Assert.True((bool)Call(form, "openSerial", "<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>", port));
+                    Field("fileScriptPath").SetValue(form, script);
+                    Call(form, "btnStartSessionHC_Click", form, EventArgs.Empty);
+
+                    ListView log = (ListView)Field("listViewComunicationFlow").GetValue(form);
+                    Func<List<string>> rows = () => log.Items.Cast<ListViewItem>().Select(r => r.SubItems[0].Text + " " + r.SubItems[1].Text).ToList();
+                    DateTime end = DateTime.Now.AddSeconds(10);
+                    while (!rows().Contains("AskHwVersion StartSection") && DateTime.Now < end)
+                    {
+                        Application.DoEvents();
+                        Thread.Sleep(10);
+                    }
+                    // each frame when it went out, then the session's queue when it completed
+                    Assert.Contains("AskFwVersion Ask", rows());
+                    Assert.Contains("AskHwVersion Ask", rows());
+                    Assert.Contains("AskFwVersion StartSection", rows());
+                    Assert.Equal("Session actual command: 2/2", ((Label)Field("SessionCmdNumLbl").GetValue(form)).Text);
+                }
+                finally
+                {
+                    Call(form, "closeSerial");
+                    device.Close();
                 }
             });
         }

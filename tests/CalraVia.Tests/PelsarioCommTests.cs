@@ -3,6 +3,7 @@ using System.Collections.Concurrent;
 using System.IO.Ports;
 using System.Linq;
 using System.Text;
+using System.Threading;
 using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Comm.SessionManager;
@@ -143,6 +144,48 @@ namespace CalraVia.Tests
                 finally
                 {
                     host.Close();
+                }
+            }
+        }
+
+        [Fact]
+        public void Ack_IsCountedWhileTheReceiveHandlerIsBusy()
+        {
+            Core[] cores = OpenBoth();
+            using (ManualResetEventSlim busy = new ManualResetEventSlim(false), release = new ManualResetEventSlim(false))
+            {
+                bool inAck = false;
+                // the host's handler holds the ACK as a dialog would
+                Core.OnDataReceivedEventHandler hold = msg =>
+                {
+                    inAck = cores[0].CommandManager.IsInAck(new[] { Message.Type.Ask });
+                    busy.Set();
+                    release.Wait(5000);
+                };
+                cores[0].OnDataReceived += hold;
+                try
+                {
+                    var sent = new BlockingCollection<object>();
+                    var errors = new BlockingCollection<Core.Error>();
+                    cores[1].OnDataReceived += msg => cores[1].SendMessage(new ExecuteAck());
+                    cores[0].OnDataSended += sent.Add;
+                    cores[0].OnError += errors.Add;
+                    cores[0].SendRetryCount = 2;
+
+                    cores[0].SendMessage(new AskFwVersion());
+                    Assert.True(busy.Wait(5000));
+                    // three tries of 300 ms would have run out here
+                    Core.Error error;
+                    Assert.False(errors.TryTake(out error, 1200), "reported " + error);
+                    Assert.Single(sent);
+                    Assert.True(inAck);
+                }
+                finally
+                {
+                    release.Set();
+                    cores[0].Close();
+                    cores[0].OnDataReceived -= hold;
+                    cores[1].Close();
                 }
             }
         }

@@ -35,5 +35,17 @@ namespace Nit.Pelsario.Comm.CommandManager
             get { lock (_lock) { return _pending; } }
             set { lock (_lock) { _pending = value; } }
         }
+
+        /// <summary>
+        /// Ends the wait for this frame's acknowledgement, unless another frame went out since.
+        /// </summary>
+        internal void Acknowledged(Message msg)
+        {
+            lock (_lock)
+            {
+                if (_pending == msg)
+                    _pending = null;
+            }
+        }
     }
 }

@@ -443,13 +443,19 @@ namespace Nit.Pelsario.Comm.Core
                 return;
             }
 
-            Raise(OnDataReceived, msg);
-            if (IsAcknowledgement(msg))
+            // the acknowledgement is counted before the frame is handed on, so a handler that
+            // takes its time (a dialog) does not leave the sender waiting; the frame stays pending
+            // for IsInAck until the handlers are done
+            bool isAck = IsAcknowledgement(msg);
+            Message acknowledged = _status.Pending;
+            if (isAck)
             {
                 _lastAckPositive = msg is Ack || msg.FieldFC[0] == 1;
-                _status.Pending = null;
                 _acknowledged.Set();
             }
+            Raise(OnDataReceived, msg);
+            if (isAck)
+                _status.Acknowledged(acknowledged);
         }
 
         #endregion

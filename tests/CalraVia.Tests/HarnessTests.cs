@@ -196,9 +196,6 @@ namespace CalraVia.Tests
                 {
                     device.Open();
                     Assert.True(core.Open(_pair.Port1, false));
-                    int sent = 0;
-                    Core.OnDataSendedEventHandler count = msg => Interlocked.Increment(ref sent);
-                    core.OnDataSended += count;
                     try
                     {
                         Field("coreObj").SetValue(form, core);
@@ -211,12 +208,14 @@ namespace CalraVia.Tests
                         Call(form, "createSendMessage", (object)new AskFwVersion());
                         Thread.Sleep(600);
                         Assert.Equal("0", retries.Text);
-                        Assert.Equal(1, sent);
+                        int framesOnTheLine = 0;
+                        while (device.BytesToRead > 0)
+                            framesOnTheLine += device.ReadByte() == Core.ETX ? 1 : 0;
+                        Assert.Equal(1, framesOnTheLine);
                     }
                     finally
                     {
                         core.Close();
-                        core.OnDataSended -= count;
                     }
                 }
             });
@@ -252,17 +251,17 @@ namespace CalraVia.Tests
                     Call(form, "btnStartSessionHC_Click", form, EventArgs.Empty);
 
                     ListView log = (ListView)Field("listViewComunicationFlow").GetValue(form);
-                    Func<List<string>> rows = () => log.Items.Cast<ListViewItem>().Select(r => r.SubItems[0].Text + " " + r.SubItems[1].Text).ToList();
+                    Func<string, int> rows = text => log.Items.Cast<ListViewItem>().Count(r => r.Text == text);
                     DateTime end = DateTime.Now.AddSeconds(10);
-                    while (!rows().Contains("AskHwVersion StartSection") && DateTime.Now < end)
+                    while (rows("AskHwVersion") < 2 && DateTime.Now < end)
                     {
                         Application.DoEvents();
                         Thread.Sleep(10);
                     }
                     // each frame when it went out, then the session's queue when it completed
-                    Assert.Contains("AskFwVersion Ask", rows());
-                    Assert.Contains("AskHwVersion Ask", rows());
-                    Assert.Contains("AskFwVersion StartSection", rows());
+                    Assert.Equal(2, rows("AskFwVersion"));
+                    Assert.Equal(2, rows("AskHwVersion"));
+                    Assert.Equal(2, log.Items.Cast<ListViewItem>().Count(r => r.SubItems[1].Text == "StartSection"));
                     Assert.Equal("Session actual command: 2/2", ((Label)Field("SessionCmdNumLbl").GetValue(form)).Text);
                 }
                 finally

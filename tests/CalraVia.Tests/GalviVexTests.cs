@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core.SDCCore;
@@ -122,22 +121,6 @@ namespace CalraVia.Tests
             return c;
         }
 
-        /// <summary>Runs on a thread of its own, so a dialog left open fails the test instead of hanging it.</summary>
-        private static void OnFormThread(Action body)
-        {
-            Exception failure = null;
-            Thread thread = new Thread(() =>
-            {
-                try { body(); }
-                catch (Exception ex) { failure = ex; }
-            }) { IsBackground = true };
-            thread.SetApartmentState(ApartmentState.STA);
-            thread.Start();
-            Assert.True(thread.Join(60000), "the grid is waiting on a dialog");
-            if (failure != null)
-                throw new Exception("form thread", failure);
-        }
-
         /// <summary>
         /// Answers the next dialog of that type (and caption) the thread shows, as a user would.
         /// </summary>
@@ -180,7 +163,7 @@ namespace CalraVia.Tests
         [Fact]
         public void SetProjectXml_ReadsTheValuesAndTellsTheTreeAndTheHost()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 Assert.Empty(c.Errors);
@@ -200,7 +183,7 @@ namespace CalraVia.Tests
         [Fact]
         public void Edit_RunsItsEventsWritesTheLeafAndNotifies()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 c.Events.Clear();
@@ -225,7 +208,7 @@ namespace CalraVia.Tests
         [Fact]
         public void FormalErrors_OutOfRangeAndAgainstTheRegularExpression()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 Assert.Empty(c.Manager.GetCustomErrors().Items);
@@ -247,7 +230,7 @@ namespace CalraVia.Tests
         [Fact]
         public void GridNode_RowAddedAndCellChangedAreWrittenBack()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 c.Events.Clear();
@@ -274,7 +257,7 @@ namespace CalraVia.Tests
         [Fact]
         public void FilterValidationAndLanguage()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 Assert.True(c.Manager.IsFilterable());
@@ -302,13 +285,16 @@ namespace CalraVia.Tests
                 c.Manager.ChangeLanguage("it", null);
                 Assert.NotNull(Find<Button>(c.Form, b => b.Text == "Aggiungi riga"));
                 Assert.Equal("Non configurato", c.Shown("scen"));
+
+                c.Manager.Dispose();
+                Assert.True(c.Manager.TheControl == null && c.Form.Controls.Count == 0);
             });
         }
 
         [Fact]
         public void PluginAndScenarioEditors()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create();
                 Answer<PluginEditorForm>(dialog =>
@@ -352,7 +338,7 @@ namespace CalraVia.Tests
         [Fact]
         public void Init_FailsWithTheMessageOfAMissingAttribute()
         {
-            OnFormThread(() =>
+            HarnessTests.OnFormThread(() =>
             {
                 Component c = Create(Parameters.Replace("<parameter id='level' idCat='adv'", "<parameter id='level'"), false);
                 Assert.Equal("The parameter level has no attribute idCat.", Assert.Single(c.Errors).Message);

@@ -99,7 +99,7 @@ namespace CalraVia.Tests
         }
 
         /// <summary>Runs on a thread of its own, so a message box left open fails the test instead of hanging it.</summary>
-        private static void OnFormThread(Action body)
+        internal static void OnFormThread(Action body)
         {
             Exception failure = null;
             Thread thread = new Thread(() =>

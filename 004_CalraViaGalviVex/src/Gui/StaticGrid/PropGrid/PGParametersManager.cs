@@ -95,9 +95,12 @@ namespace CalraVia.GalviVex.Gui.StaticGrid.PropGrid
 
         #endregion
 
+        /// <summary>
+        /// Clears the marks (bold labels) of the parameters.
+        /// </summary>
         internal void ResetTags()
         {
-            _gridRows.ForEach(row => row.PropEnum.Property.Bold = false);
+            _gridRows.FindAll(row => row.Entity is Parameter).ForEach(row => row.PropEnum.Property.Bold = false);
         }
 
         internal void SetCommentVisibility(bool visible)

@@ -111,20 +111,6 @@ namespace CalraVia.Tests
             get { return ProjectFileManager.GetInstance(null, null, null); }
         }
 
-        private static T Find<T>(Control root, Func<T, bool> match) where T : Control
-        {
-            foreach (Control child in root.Controls)
-            {
-                T found = child as T;
-                if (found != null && match(found))
-                    return found;
-                found = Find(child, match);
-                if (found != null)
-                    return found;
-            }
-            return null;
-        }
-
         /// <summary>
         /// The user types a value in the parameter grid shown now.
         /// </summary>
@@ -132,7 +118,7 @@ namespace CalraVia.Tests
         {
             _program.OnWindow(() =>
             {
-                PGParametersManager grid = Find<PGParametersManager>(_program.Window, g => g.Visible && g.GetPropertyEnum(parameterId) != null);
+                PGParametersManager grid = GalviVexTests.Find<PGParametersManager>(_program.Window, g => g.Visible && g.GetPropertyEnum(parameterId) != null);
                 grid.CommitEdit(grid.GetPropertyEnum(parameterId), text);
             });
         }
@@ -143,33 +129,16 @@ namespace CalraVia.Tests
         }
 
         /// <summary>
-        /// Answers the next modal dialog of the window's thread, as a user would.
-        /// </summary>
-        private static void Answer(Action<Form> answer)
-        {
-            System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
-            timer.Tick += (sender, e) =>
-            {
-                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.Modal);
-                if (dialog == null)
-                    return;
-                timer.Dispose();
-                answer(dialog);
-            };
-            timer.Start();
-        }
-
-        /// <summary>
         /// Runs a command that shows a file dialog, answering it with the file.
         /// </summary>
         private void WithFile(string fileName, Action command)
         {
             _program.OnWindow(() =>
             {
-                Answer(dialog =>
+                GalviVexTests.Answer<Form>(dialog =>
                 {
                     // the file name box: not the folder box, not the file type box
-                    Find<ComboBox>(dialog, box => box.GetType() == typeof(ComboBox) && !box.Text.Contains("*.")).Text = fileName;
+                    GalviVexTests.Find<ComboBox>(dialog, box => box.GetType() == typeof(ComboBox) && !box.Text.Contains("*.")).Text = fileName;
                     ((Button)dialog.AcceptButton).PerformClick();
                 });
                 command();
@@ -203,8 +172,8 @@ namespace CalraVia.Tests
                 MenuStrip menus = (MenuStrip)_program.Window.MainMenuStrip;
                 Assert.Equal(new[] { "File", "Device", "Language", "Info" }, menus.Items.Cast<ToolStripItem>().Where(m => m.Visible).Select(m => m.Text));
                 // the steps, the tree and the grid of the shipped module, on the default project
-                Assert.NotNull(Find<TabControl>(_program.Window, t => t.TabPages.Cast<TabPage>().Select(p => p.Text).SequenceEqual(new[] { "Device", "Network", "Monitoring" })));
-                Assert.NotNull(Find<TreeView>(_program.Window, t => t.Nodes[0].Text == "Device"));
+                Assert.NotNull(GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Cast<TabPage>().Select(p => p.Text).SequenceEqual(new[] { "Device", "Network", "Monitoring" })));
+                Assert.NotNull(GalviVexTests.Find<TreeView>(_program.Window, t => t.Nodes[0].Text == "Device"));
             });
             Assert.Equal("New plant", _program.StartProjectName);
             Assert.Equal(2, LogManager.GetLogLevel());
@@ -214,7 +183,7 @@ namespace CalraVia.Tests
         public void Project_SavedAndOpenedAgain_KeepsTheEditedValue_OthersRefused()
         {
             string file = Path.Combine(Path.GetTempPath(), "director-" + Guid.NewGuid().ToString("N") + ".prj");
-            Janus.Windows.UI.StatusBar.UIStatusBar bar = Find<Janus.Windows.UI.StatusBar.UIStatusBar>(_program.Window, b => true);
+            Janus.Windows.UI.StatusBar.UIStatusBar bar = GalviVexTests.Find<Janus.Windows.UI.StatusBar.UIStatusBar>(_program.Window, b => true);
 
             Edit("projectName", "Villa Test");
             Assert.True(Project.IsModified());
@@ -231,7 +200,7 @@ namespace CalraVia.Tests
             WithFile(file, () => Commands.OpenProject());
             Assert.Equal("Villa Test 2", At("configurator/setup/projectName"));
             // the grid shows the project opened
-            Assert.Equal("Villa Test 2", _program.OnWindow(() => Find<PGParametersManager>(_program.Window, g => g.Visible).GetPropertyEnum("projectName").Property.Value.DisplayString));
+            Assert.Equal("Villa Test 2", _program.OnWindow(() => GalviVexTests.Find<PGParametersManager>(_program.Window, g => g.Visible).GetPropertyEnum("projectName").Property.Value.DisplayString));
 
             _program.Errors.Clear();
             WithFile(MakeProject("Another_Program", "1.0.0"), () => Commands.OpenProject());
@@ -246,7 +215,7 @@ namespace CalraVia.Tests
         public void BadValue_FillsTheValidityList_DoubleClickGoesToItsNode()
         {
             ListView list = (ListView)ValidityManager.GetInstance(null, null, null, 0).BTValidityGUI.Controls[0];
-            TabControl steps = Find<TabControl>(_program.Window, t => t.TabPages.Count == 3);
+            TabControl steps = GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Count == 3);
 
             Edit("brightness", "5");
             WaitFor(() => _program.OnWindow(() => list.Items.Count == 1));
@@ -258,7 +227,7 @@ namespace CalraVia.Tests
                 list.Items[0].Selected = true;
                 typeof(Control).GetMethod("OnDoubleClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
                 Assert.Equal(0, steps.SelectedIndex);
-                PGParametersManager grid = Find<PGParametersManager>(_program.Window, g => g.Visible);
+                PGParametersManager grid = GalviVexTests.Find<PGParametersManager>(_program.Window, g => g.Visible);
                 Assert.Equal("brightness", grid.GetIdParameter(grid.SelectedProperty.Property.Id.ToString()));
             });
 
@@ -277,7 +246,7 @@ namespace CalraVia.Tests
                 _program.OnWindow(() =>
                 {
                     Assert.Equal("Dispositivo", _program.Window.MainMenuStrip.Items[1].Text);
-                    Assert.NotNull(Find<TreeView>(_program.Window, t => t.Nodes[0].Text == "Dispositivo"));
+                    Assert.NotNull(GalviVexTests.Find<TreeView>(_program.Window, t => t.Nodes[0].Text == "Dispositivo"));
                     Assert.Equal("Gravità", ((ListView)ValidityManager.GetInstance(null, null, null, 0).BTValidityGUI.Controls[0]).Columns[0].Text);
                 });
             }

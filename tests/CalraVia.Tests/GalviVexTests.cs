@@ -124,7 +124,7 @@ namespace CalraVia.Tests
         /// <summary>
         /// Answers the next dialog of that type (and caption) the thread shows, as a user would.
         /// </summary>
-        private static void Answer<T>(Action<T> answer, string caption = null) where T : Form
+        internal static void Answer<T>(Action<T> answer, string caption = null) where T : Form
         {
             System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
             timer.Tick += (sender, e) =>
@@ -138,7 +138,7 @@ namespace CalraVia.Tests
             timer.Start();
         }
 
-        private static T Find<T>(Control root, Func<T, bool> match) where T : Control
+        internal static T Find<T>(Control root, Func<T, bool> match) where T : Control
         {
             foreach (Control child in root.Controls)
             {

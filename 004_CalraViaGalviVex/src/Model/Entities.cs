@@ -229,13 +229,14 @@ namespace CalraVia.GalviVex.Model
         #region Values and statuses
 
         /// <summary>
-        /// Puts back the default values and empties the grid nodes, before another project is read.
+        /// Puts back the default values and empties the grid nodes, before another project is read;
+        /// a parameter with no leaf is not the project's (e.g. a device's value) and keeps its value.
         /// </summary>
         internal void Clear()
         {
             _parameters.ForEach(p =>
             {
-                if (p.DefaultValue != null)
+                if (p.DefaultValue != null && p.Leaf.Trim().Length > 0)
                     p.Value = p.DefaultValue;
                 p.Modified = false;
                 p.FormalValidity = null;

@@ -88,7 +88,7 @@ namespace VisualHint.SmartPropertyGrid
         /// </summary>
         public PropertyEnumerator AppendCategory(PropertyEnumerator parent, int id, string text, string comment)
         {
-            return Append(new Property(this, id, Depth(parent), text, comment, null, null, PropertyFeel.Text));
+            return Append(new Property(this, id, Depth(parent), text, comment, null, null, PropertyFeel.Text), parent);
         }
 
         /// <summary>
@@ -96,7 +96,7 @@ namespace VisualHint.SmartPropertyGrid
         /// </summary>
         public PropertyEnumerator AppendProperty(PropertyEnumerator category, int id, string text, object container, string memberName, PropertyFeel feel, string comment)
         {
-            return Append(new Property(this, id, Depth(category), text, comment, container, memberName, feel));
+            return Append(new Property(this, id, Depth(category), text, comment, container, memberName, feel), category);
         }
 
         /// <summary>
@@ -205,9 +205,18 @@ namespace VisualHint.SmartPropertyGrid
                 _comment.Text = property.Comment;
         }
 
-        private PropertyEnumerator Append(Property property)
+        /// <summary>
+        /// A row shows when its property and each category above it are visible.
+        /// </summary>
+        internal void ShowRows()
+        {
+            _items.ForEach(item => item.Property.Row.Visible = item.Property.Shown);
+        }
+
+        private PropertyEnumerator Append(Property property, PropertyEnumerator parent)
         {
             PropertyEnumerator propEnum = new PropertyEnumerator(property);
+            property.Parent = parent == null ? null : parent.Property;
             property.Enumerator = propEnum;
             property.Row.Width = RowWidth();
             _items.Add(propEnum);
@@ -333,8 +342,18 @@ namespace VisualHint.SmartPropertyGrid
             set
             {
                 _visible = value;
-                Row.Visible = value;
+                _grid.ShowRows();
             }
+        }
+
+        /// <summary>
+        /// The category the property is under, null at the root.
+        /// </summary>
+        internal Property Parent { get; set; }
+
+        internal bool Shown
+        {
+            get { return _visible && (Parent == null || Parent.Shown); }
         }
 
         /// <summary>

@@ -109,7 +109,8 @@ namespace CalraVia.GUIDirector
             _appController.SetProjectStatus(ProjectStatus.NotSaved);
 
             _sdc.GoToStep(0);
-            PushProject(SetProjectXmlAction.First);
+            if (_projectFileManager.GetProjectXml() != null)
+                PushProject(SetProjectXmlAction.First);
 
             if (AppAttributes.Protocol == ManagedProtocolProvider.MODBUS)
             {
@@ -131,6 +132,7 @@ namespace CalraVia.GUIDirector
         {
             _appController.NewProjectRequested += (sender, arg) => Execute(NewProject);
             _appController.OpenProjectRequested += (sender, arg) => Execute(OpenProject);
+            _appController.InitialMenuMatricialRequested += (sender, arg) => Execute(InitialMenuMatricial);
             _appController.SaveProjectRequested += (sender, arg) => Execute(() => SaveProject((bool)arg));
             _appController.AppInfoRequested += (sender, arg) => ShowAppInfo();
             _appController.UploadRequested += (sender, arg) => Execute(Upload);
@@ -377,6 +379,34 @@ namespace CalraVia.GUIDirector
         {
             CalraVia.Protocol.ProtocolManager.ProtocolManager protocolManager = _protocolHelper.GetProtocolManagerInstance();
             _appController.SelectAndExecuteTests(protocolManager, protocolManager.GetTests());
+        }
+
+        #endregion
+
+        #region Matricial
+
+        /// <summary>
+        /// The start menu of a MatricialDigital system: open its project (Yes) or upload it from
+        /// the master entry point (No, as the Upload command does).
+        /// </summary>
+        private void InitialMenuMatricial()
+        {
+            DialogResult choice = MessageBox.Show(_guiMaster.MainForm, Localize.GetString("matricialMenu.text"), AppAttributes.SoftwareFriendlyName.Replace('_', ' '),
+                MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question);
+            if (choice == DialogResult.No)
+            {
+                Upload();
+                return;
+            }
+
+            string fileName;
+            if (choice != DialogResult.Yes || !SaveIfModified()
+                || !_projectFileManager.Open(_guiMaster.MainForm, ProjectFileManager.OpenProjectModes.OnOpenMatricialDigital, out fileName))
+                return;
+
+            _projectFileManager.SetFileName(fileName);
+            _projectFileManager.SetSavedProjectStatus();
+            PushProject(SetProjectXmlAction.First);
         }
 
         #endregion

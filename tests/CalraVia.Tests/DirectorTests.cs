@@ -145,6 +145,15 @@ namespace CalraVia.Tests
             });
         }
 
+        /// <summary>
+        /// File > Import MHZ with the file, the confirmation answered OK.
+        /// </summary>
+        private void Import(string fileName)
+        {
+            _program.OnWindow(() => GalviVexTests.Answer<Form>(box => ((Button)box.AcceptButton).PerformClick(), "Import"));
+            WithFile(fileName, () => Commands.Import());
+        }
+
         private static string MakeProject(string creator, string version)
         {
             string folder = Path.Combine(Path.GetTempPath(), "prj-" + Guid.NewGuid().ToString("N"));
@@ -208,6 +217,23 @@ namespace CalraVia.Tests
             Assert.Equal(new[] { "The project was not made with Pelsario_Configurator.", "The project was made with a newer version of Pelsario_Configurator." },
                 _program.Errors.Select(e => e.Message));
             Assert.Equal("Villa Test 2", At("configurator/setup/projectName"));
+            _program.Errors.Clear();
+        }
+
+        [Fact]
+        public void Import_TakesTheProjectNameOfAnMhzFile_OthersRefused()
+        {
+            _program.OnWindow(() => Project.SetSavedProjectStatus());
+            Import(Path.Combine(Path.Combine(AppFolderManager.AppDataFolder, "samples"), "sample.mhz"));
+            Assert.Equal("Villa Rossi", At("configurator/setup/projectName"));
+            Assert.True(Project.IsModified());
+
+            string other = Path.Combine(Path.GetTempPath(), "director-" + Guid.NewGuid().ToString("N") + ".mhz");
+            File.WriteAllText(other, "<project name=\"Other\"/>");
+            _program.Errors.Clear();
+            Import(other);
+            Assert.Equal(CalraVia.GUIDirector.Localization.Localize.GetString("err.BabelFishGenericError"), Assert.Single(_program.Errors).Message);
+            Assert.Equal("Villa Rossi", At("configurator/setup/projectName"));
             _program.Errors.Clear();
         }
 

@@ -292,6 +292,25 @@ namespace CalraVia.Tests
         }
 
         [Fact]
+        public void Update_ShowsValuesById_AProjectReadKeepsThoseWithNoLeaf()
+        {
+            HarnessTests.OnFormThread(() =>
+            {
+                Component c = Create(Parameters.Replace("filterable='true'", "filterable='true' updatable='true'")
+                    .Replace("<parameter id='scen'", "<parameter id='rpm' idCat='net' tag='Revolutions'/><parameter id='scen'"));
+                Assert.True(c.Manager.IsUpdatable());
+                c.Manager.Update(new System.Collections.Hashtable { { "rpm", "1450" }, { "name", "Villa Blu" } }, true);
+                Assert.Equal("1450", c.Shown("rpm"));
+                Assert.Equal("Villa Blu", c.Shown("name"));
+
+                c.Manager.SetProjectXml(c.Project, SetProjectXmlAction.First);
+                c.Manager.Draw();
+                Assert.Equal("1450", c.Shown("rpm"));
+                Assert.Equal("Villa Rosa", c.Shown("name"));
+            });
+        }
+
+        [Fact]
         public void PluginAndScenarioEditors()
         {
             HarnessTests.OnFormThread(() =>

@@ -67,9 +67,7 @@ namespace CalraVia.GUIDirector.Managers
                                     null);
             LogManager.Log("[LocalizerManager][LaunchLocalizer] StartWaitForm executed correctly");
             if (result == null) { LogManager.Log("[LocalizerManager][LaunchLocalizer] The result is null"); }
-            // This line is still reached when the result is null, because the check above only
-            // logs.
-            if (result.OperationResult == Result.CANCELED)
+            else if (result.OperationResult == Result.CANCELED)
             {
                 Cancel = true;
             }

@@ -49,12 +49,17 @@ namespace CalraVia.Core.FileManagement
             }
         }
 
+        /// <summary>
+        /// A file by its folder and name, with an empty descriptor (an extra's is read by
+        /// CreateExtraXMLFileInfo), so lists matched by descriptor may hold a configuration archive.
+        /// </summary>
         public BTFileInfo(string folder, string name, string pwd, BTFileType type)
         {
             Folder = folder;
             Name = name;
             Pwd = pwd;
             FileType = type;
+            ExtraXmlInfo = new ExtraXmlInfo();
         }
 
         #endregion

@@ -109,7 +109,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 			// The restore files are read from the application folder and their setup depends on
 			// the current project password, so this must run after that password is known.
-			btesuSingleDeviceInfo.SetCfgRestoreFiles(AppFolderManager.GetFolder(FolderTypes.AppFolder), "<extra-files-password>", AppAttributes.ProjectPassword, true);
+			btesuSingleDeviceInfo.SetCfgRestoreFiles(AppFolderManager.GetFolder(FolderTypes.AppFolder), AppAttributes.ExtraPwd, AppAttributes.ProjectPassword, true);
 
 			btesuSingleDeviceInfo.SetDeviceCodes(protInfo.DeviceCodeEthOpen, protInfo.DeviceCodeUSB, protInfo.DeviceID);
 
@@ -277,11 +277,11 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 					
 					String scriptZipFile = CalraVia.Core.FileManagement.ExtraFileManager.BuildExtraFile(AppFolderManager.GetFolder(FolderTypes.TempFolder),
 					                                                                               AppFolderManager.GetFolder(FolderTypes.ExtraFolder),
-					                                                                               "<extra-files-password>",
+					                                                                               AppAttributes.ExtraPwd,
 					                                                                               xmlInfo, true, false,
 					                                                                               "tiwebscript.osj");
 					
-					scriptFileInfo = new CalraVia.Core.FileManagement.BTFileInfo(scriptZipFile, "<extra-files-password>");
+					scriptFileInfo = new CalraVia.Core.FileManagement.BTFileInfo(scriptZipFile, AppAttributes.ExtraPwd);
 					scriptFileInfo.CreateExtraXMLFileInfo();
 					
 					ExtraFilesManager.UpdateTxList(scriptFileInfo);

@@ -148,7 +148,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             //Unzip in a working dir
             String defaultPrjPath = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP_PROJECT), AppAttributes.DefaultProjectFileName);
-            BTUtil.UnzipSingleFile(defaultPrjPath, "<project-archive-password>", AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml");
+            BTUtil.UnzipSingleFile(defaultPrjPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml");
           
             String tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), confFileName);
             // TMP was recreated empty above. File.Move would throw if conf.xml already existed
@@ -162,13 +162,13 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             eXmlInfo.Type = "project";
             eXmlInfo.Ver = "1.0.0";
 
-            String encFile = ExtraFileManager.BuildExtraFile(AppFolderManager.GetFolder(FolderTypes.TMP), AppFolderManager.GetFolder(FolderTypes.TMP_CONF), "<extra-file-password>", eXmlInfo, false, false, confFileName);
-            fi = new BTFileInfo(encFile, "<extra-file-password>");
+            String encFile = ExtraFileManager.BuildExtraFile(AppFolderManager.GetFolder(FolderTypes.TMP), AppFolderManager.GetFolder(FolderTypes.TMP_CONF), AppAttributes.ExtraPwd, eXmlInfo, false, false, confFileName);
+            fi = new BTFileInfo(encFile, AppAttributes.ExtraPwd);
             fi.CreateExtraXMLFileInfo();
             ExtraFilesManager.UpdateTxList(fi);
             
             //Extra Files
-            skinFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), "resources.xtz"), "<extra-file-password>");
+            skinFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), "resources.xtz"), AppAttributes.ExtraPwd);
             skinFile.CreateExtraXMLFileInfo();
 
             // The first operation of a run goes through AddOperationWithReset and the later ones
@@ -298,24 +298,24 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // The converted configuration is wrapped as the "project" extra file. It is the first
             // entry in the transmit list, and the project entry the upload path later looks for by
             // Dir "project".
-            String encFile = ExtraFileManager.BuildExtraFile(AppFolderManager.GetFolder(FolderTypes.TMP), AppFolderManager.GetFolder(FolderTypes.TMP_CONF), "<extra-file-password>", eXmlInfo, false, false, confFileName);
-            fi = new BTFileInfo(encFile, "<extra-file-password>");
+            String encFile = ExtraFileManager.BuildExtraFile(AppFolderManager.GetFolder(FolderTypes.TMP), AppFolderManager.GetFolder(FolderTypes.TMP_CONF), AppAttributes.ExtraPwd, eXmlInfo, false, false, confFileName);
+            fi = new BTFileInfo(encFile, AppAttributes.ExtraPwd);
             fi.CreateExtraXMLFileInfo();
             ExtraFilesManager.UpdateTxList(fi);
             
             //Extra Files
             //FROM DOWNLOAD FOLDER!!
-            skinFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), "resources.xtz"), "<extra-file-password>");
+            skinFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), "resources.xtz"), AppAttributes.ExtraPwd);
             skinFile.CreateExtraXMLFileInfo();
 
 
             // The language package is chosen by LanguageGroup and read from the UPGRADE folder.
             // The skin and resources packages come from the DOWNLOAD folder.
-            langFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.UPGRADE), String.Format("{0}.xtz", AppAttributes.LanguageGroup)), "<extra-file-password>");
+            langFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.UPGRADE), String.Format("{0}.xtz", AppAttributes.LanguageGroup)), AppAttributes.ExtraPwd);
             langFile.CreateExtraXMLFileInfo();
 
             // skinFileName is the skin package. It is sent together with resources.xtz.
-            tsFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), skinFileName), "<extra-file-password>");
+            tsFile = new BTFileInfo(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DOWNLOAD), skinFileName), AppAttributes.ExtraPwd);
             tsFile.CreateExtraXMLFileInfo();
 
             //CHECK IF RINGTONES EXISTS: IF FALSE DO NOT SEND IFG TO THE PRODUCT (e.g. NO SOUND CARD INSTALLED)
@@ -354,8 +354,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
                 // The ringtone package is written to TMP_CONF, outside the working folder. That is
                 // why the working folder can be deleted right after.
-                String ringtonePath = ExtraFileManager.BuildExtraFile(workingFolder, AppFolderManager.GetFolder(FolderTypes.TMP_CONF), "<extra-file-password>", extraRingtonesInfo);
-                ringtonesFiles = new BTFileInfo(ringtonePath, "<extra-file-password>");
+                String ringtonePath = ExtraFileManager.BuildExtraFile(workingFolder, AppFolderManager.GetFolder(FolderTypes.TMP_CONF), AppAttributes.ExtraPwd, extraRingtonesInfo);
+                ringtonesFiles = new BTFileInfo(ringtonePath, AppAttributes.ExtraPwd);
                 ringtonesFiles.CreateExtraXMLFileInfo();
                 ExtraFilesManager.UpdateTxList(ringtonesFiles);
                 
@@ -365,7 +365,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             }
             
             ProtocolOperationInfo downloadConfFileInfo = new ProtocolOperationInfo(OperationType.UPGRADE_FILE,
-                                                                new List<BTFileInfo>() { skinFile, langFile, tsFile, ringtonesFiles});
+                                                                new List<BTFileInfo>() { skinFile, langFile, tsFile });
             ProtocolHelper.AddOperationWithReset(downloadConfFileInfo);
 
             OperationType operationType = OperationType.DOWNLOAD_MY_UPGRADE;

@@ -309,13 +309,17 @@ namespace CalraVia.GUIDirector
             if (AppAttributes.LocalizerPresent)
             {
                 bool cancel;
+                AppAttributes.DeviceLang = _projectFileManager.GetDeviceLanguage();
                 LocalizerManager.GetInstance().LaunchLocalizer(out cancel, _guiMaster.MainForm);
                 if (cancel)
                     return;
                 _projectFileManager.SetDeviceLanguage();
+                _projectFileManager.SetModifiedProjectStatus();
+                PushProject(SetProjectXmlAction.None);
             }
 
-            _projectFileManager.SetTimeZone();
+            // the time zone the device is given is the project's
+            AppAttributes.TimeZone = _projectFileManager.GetTimeZone();
             bool completed;
             _protocolHelper.DownloadConfiguration(_projectFileManager.GetProjectXml(), _guiMaster.MainForm, out completed);
         }

@@ -131,7 +131,7 @@ namespace CalraVia.GUIDirector
         private void AssignCommands()
         {
             _appController.NewProjectRequested += (sender, arg) => Execute(NewProject);
-            _appController.OpenProjectRequested += (sender, arg) => Execute(OpenProject);
+            _appController.OpenProjectRequested += (sender, arg) => Execute(() => OpenProject(ProjectFileManager.OpenProjectModes.OnOpen));
             _appController.InitialMenuMatricialRequested += (sender, arg) => Execute(InitialMenuMatricial);
             _appController.SaveProjectRequested += (sender, arg) => Execute(() => SaveProject((bool)arg));
             _appController.AppInfoRequested += (sender, arg) => ShowAppInfo();
@@ -225,20 +225,31 @@ namespace CalraVia.GUIDirector
             if (!SaveIfModified())
                 return;
 
+            OpenUnsavedProject(ProjectFileManager.OpenProjectModes.OnInit);
+        }
+
+        /// <summary>
+        /// A project that has no file yet: the default one (OnInit) or the one just uploaded.
+        /// </summary>
+        private void OpenUnsavedProject(ProjectFileManager.OpenProjectModes mode)
+        {
             string fileName;
-            _projectFileManager.Open(_guiMaster.MainForm, ProjectFileManager.OpenProjectModes.OnInit, out fileName);
+            _projectFileManager.Open(_guiMaster.MainForm, mode, out fileName);
             _projectFileManager.SetNotSavedProjectStatus();
             _projectFileManager.ResetFileName();
             PushProject(SetProjectXmlAction.First);
         }
 
-        private void OpenProject()
+        /// <summary>
+        /// A project file the user chooses (OnOpen, OnOpenMatricialDigital).
+        /// </summary>
+        private void OpenProject(ProjectFileManager.OpenProjectModes mode)
         {
             if (!SaveIfModified())
                 return;
 
             string fileName;
-            if (!_projectFileManager.Open(_guiMaster.MainForm, out fileName))
+            if (!_projectFileManager.Open(_guiMaster.MainForm, mode, out fileName))
                 return;
 
             _projectFileManager.SetFileName(fileName);
@@ -299,11 +310,7 @@ namespace CalraVia.GUIDirector
             if (!completed)
                 return;
 
-            string fileName;
-            _projectFileManager.Open(_guiMaster.MainForm, ProjectFileManager.OpenProjectModes.OnUpload, out fileName);
-            _projectFileManager.SetNotSavedProjectStatus();
-            _projectFileManager.ResetFileName();
-            PushProject(SetProjectXmlAction.First);
+            OpenUnsavedProject(ProjectFileManager.OpenProjectModes.OnUpload);
         }
 
         private void Download()
@@ -403,14 +410,8 @@ namespace CalraVia.GUIDirector
                 return;
             }
 
-            string fileName;
-            if (choice != DialogResult.Yes || !SaveIfModified()
-                || !_projectFileManager.Open(_guiMaster.MainForm, ProjectFileManager.OpenProjectModes.OnOpenMatricialDigital, out fileName))
-                return;
-
-            _projectFileManager.SetFileName(fileName);
-            _projectFileManager.SetSavedProjectStatus();
-            PushProject(SetProjectXmlAction.First);
+            if (choice == DialogResult.Yes)
+                OpenProject(ProjectFileManager.OpenProjectModes.OnOpenMatricialDigital);
         }
 
         #endregion

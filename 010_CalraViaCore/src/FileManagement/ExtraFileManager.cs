@@ -27,26 +27,13 @@ namespace CalraVia.Core.FileManagement
         public static string BuildExtraFile(string srcDir, string outDir, string pwd, ExtraXmlInfo info, bool recursive, bool keepFolders, string filter)
         {
             string extraPath = Path.Combine(outDir, info.Name + BTFileInfo.ExtraExtension);
-            string fullExtraPath = Path.GetFullPath(extraPath);
             using (ZipFile zip = new ZipFile())
             {
-                if (!string.IsNullOrEmpty(pwd))
-                    zip.Password = pwd;
-                foreach (string file in Directory.GetFiles(srcDir, filter, recursive ? SearchOption.AllDirectories : SearchOption.TopDirectoryOnly))
-                {
-                    if (Path.GetFullPath(file) == fullExtraPath)
-                        continue;
-                    string entryDir = keepFolders ? Path.GetDirectoryName(file).Substring(srcDir.TrimEnd(Path.DirectorySeparatorChar).Length).Trim(Path.DirectorySeparatorChar) : string.Empty;
-                    zip.AddFile(file, entryDir);
-                }
-
-                string descriptorFolder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-                Directory.CreateDirectory(descriptorFolder);
-                zip.AddFile(info.Save(descriptorFolder), string.Empty);
+                BTUtil.AddFolder(zip, pwd, srcDir, filter, recursive, keepFolders, Path.GetFullPath(extraPath));
+                zip.AddEntry(ExtraXmlInfo.DescriptorName, info.ToXml());
 
                 BTUtil.SafeDeleteFile(extraPath);
                 zip.Save(extraPath);
-                BTUtil.SafeDeleteDirectory(descriptorFolder);
             }
 
             return extraPath;

@@ -1,4 +1,3 @@
-using System.IO;
 using System.Xml;
 
 namespace CalraVia.Core.FileManagement
@@ -49,10 +48,10 @@ namespace CalraVia.Core.FileManagement
         }
 
         /// <summary>
-        /// Writes this descriptor as <see cref="DescriptorName"/> into the folder, for the archive of
-        /// an extra being built.
+        /// This descriptor as the content of <see cref="DescriptorName"/>, for the archive of an extra
+        /// being built.
         /// </summary>
-        internal string Save(string folder)
+        internal string ToXml()
         {
             XmlDocument doc = new XmlDocument();
             XmlElement extra = doc.CreateElement("extra");
@@ -62,9 +61,7 @@ namespace CalraVia.Core.FileManagement
             extra.SetAttribute("type", Type ?? string.Empty);
             extra.SetAttribute("ver", Ver ?? string.Empty);
             doc.AppendChild(extra);
-            string path = Path.Combine(folder, DescriptorName);
-            doc.Save(path);
-            return path;
+            return doc.OuterXml;
         }
     }
 }

@@ -199,19 +199,29 @@ namespace CalraVia.Core.Utils
             string fullZip = Path.GetFullPath(zipFile);
             using (ZipFile zip = new ZipFile())
             {
-                if (!string.IsNullOrEmpty(password))
-                    zip.Password = password;
-                foreach (string file in Directory.GetFiles(folder, filter, SearchOption.AllDirectories))
-                {
-                    if (Path.GetFullPath(file) == fullZip)
-                        continue;
-                    string relativeDir = Path.GetDirectoryName(file).Substring(folder.TrimEnd(Path.DirectorySeparatorChar).Length).Trim(Path.DirectorySeparatorChar);
-                    zip.AddFile(file, relativeDir);
-                }
+                AddFolder(zip, password, folder, filter, true, true, fullZip);
                 zip.Save(fullZip + ".tmp");
             }
             SafeDeleteFile(fullZip);
             File.Move(fullZip + ".tmp", fullZip);
+        }
+
+        /// <summary>
+        /// Adds the files of a folder that match the filter to a zip, with a password (none when
+        /// empty), the subfolders when recursive (in their folders of the zip with keepFolders);
+        /// the file leftOut (a full path) is not added.
+        /// </summary>
+        internal static void AddFolder(ZipFile zip, string password, string folder, string filter, bool recursive, bool keepFolders, string leftOut)
+        {
+            if (!string.IsNullOrEmpty(password))
+                zip.Password = password;
+            foreach (string file in Directory.GetFiles(folder, filter, recursive ? SearchOption.AllDirectories : SearchOption.TopDirectoryOnly))
+            {
+                if (Path.GetFullPath(file) == leftOut)
+                    continue;
+                string entryDir = keepFolders ? Path.GetDirectoryName(file).Substring(folder.TrimEnd(Path.DirectorySeparatorChar).Length).Trim(Path.DirectorySeparatorChar) : string.Empty;
+                zip.AddFile(file, entryDir);
+            }
         }
 
         /// <summary>
@@ -238,13 +248,7 @@ namespace CalraVia.Core.Utils
 
                     string dest = Path.Combine(destFolder, extractWithFullPath ? entry.FileName : name);
                     Directory.CreateDirectory(Path.GetDirectoryName(dest));
-                    using (FileStream output = File.Create(dest))
-                    {
-                        if (string.IsNullOrEmpty(password))
-                            entry.Extract(output);
-                        else
-                            entry.ExtractWithPassword(output, password);
-                    }
+                    Extract(entry, password, dest);
                 }
             }
         }
@@ -273,13 +277,21 @@ namespace CalraVia.Core.Utils
                 string dest = Path.Combine(destFolder, Path.GetFileName(entry.FileName));
                 if (File.Exists(dest) && !overwrite)
                     return;
-                using (FileStream output = File.Create(dest))
-                {
-                    if (string.IsNullOrEmpty(password))
-                        entry.Extract(output);
-                    else
-                        entry.ExtractWithPassword(output, password);
-                }
+                Extract(entry, password, dest);
+            }
+        }
+
+        /// <summary>
+        /// Writes an entry to the file dest, with the password (none when empty).
+        /// </summary>
+        private static void Extract(ZipEntry entry, string password, string dest)
+        {
+            using (FileStream output = File.Create(dest))
+            {
+                if (string.IsNullOrEmpty(password))
+                    entry.Extract(output);
+                else
+                    entry.ExtractWithPassword(output, password);
             }
         }
 

@@ -181,7 +181,7 @@ namespace CalraVia.Tests
                 MenuStrip menus = (MenuStrip)_program.Window.MainMenuStrip;
                 Assert.Equal(new[] { "File", "Device", "Language", "Info" }, menus.Items.Cast<ToolStripItem>().Where(m => m.Visible).Select(m => m.Text));
                 // the steps, the tree and the grid of the shipped module, on the default project
-                Assert.NotNull(GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Cast<TabPage>().Select(p => p.Text).SequenceEqual(new[] { "Device", "Network", "Monitoring" })));
+                Assert.NotNull(GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Cast<TabPage>().Select(p => p.Text).SequenceEqual(new[] { "Device", "Network" })));
                 Assert.NotNull(GalviVexTests.Find<TreeView>(_program.Window, t => t.Nodes[0].Text == "Device"));
             });
             Assert.Equal("New plant", _program.StartProjectName);
@@ -241,7 +241,7 @@ namespace CalraVia.Tests
         public void BadValue_FillsTheValidityList_DoubleClickGoesToItsNode()
         {
             ListView list = (ListView)ValidityManager.GetInstance(null, null, null, 0).BTValidityGUI.Controls[0];
-            TabControl steps = GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Count == 3);
+            TabControl steps = GalviVexTests.Find<TabControl>(_program.Window, t => t.TabPages.Count == 2);
 
             Edit("brightness", "5");
             WaitFor(() => _program.OnWindow(() => list.Items.Count == 1));

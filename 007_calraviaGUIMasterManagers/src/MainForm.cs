@@ -54,6 +54,7 @@ namespace calravia.GUIMaster
             AddMenu("info", (menuItems & MenuItems.Help) != 0,
                 Command("About", () => _controller.ShowAppInfo()),
                 Command("Logging", () => _controller.DoActivateLogs(_items["Logging"].Checked = !_items["Logging"].Checked)));
+            _items["Logging"].Checked = LogManager.GetLogLevel() > 0;
             AddMenu(MODBUS_MENU, (menuItems & MenuItems.Modbus) != 0,
                 Command("BeginMonitoring", () => _controller.BeginMonitoring()),
                 Command("StopMonitoring", () => _controller.StopMonitoring()),

@@ -94,7 +94,8 @@ namespace FolderDevice
         /// <summary>
         /// An upload: copies into destFolder, and adds to received, the files held that are asked
         /// for: the configuration archive when withConfiguration, and the extras of the directories
-        /// the receive rules Get (with no rules, the directories of the files asked).
+        /// the receive rules Get (with no rules, the directories of the files asked). Fails when
+        /// the device holds none of them.
         /// </summary>
         public string Fetch(IEnumerable<BTFileInfo> asked, IList<DeviceRule> rxRules, bool withConfiguration, string destFolder, List<BTFileInfo> received)
         {
@@ -112,9 +113,11 @@ namespace FolderDevice
                 }
             }
 
-            return received.Count == 0
-                ? "The device holds none of the files asked for"
-                : "Received " + string.Join(", ", received.Select(f => f.Name));
+            if (received.Count == 0)
+            {
+                throw new InvalidOperationException("The device holds none of the files asked for");
+            }
+            return "Received " + string.Join(", ", received.Select(f => f.Name));
         }
 
         /// <summary>

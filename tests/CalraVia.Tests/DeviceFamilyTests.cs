@@ -5,7 +5,6 @@ using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using calravia.common.BTLocalizer;
-using CalraVia.Core.Exceptions;
 using CalraVia.Core.Utils;
 using CalraVia.GUIDirector;
 using CalraVia.GUIDirector.Localization;
@@ -101,19 +100,15 @@ namespace CalraVia.Tests
         }
 
         [Fact]
-        public void Upload_FromAnEmptyDevice_GivesNoProject()
+        public void Upload_FromAnEmptyDevice_Fails()
         {
             HarnessTests.OnFormThread(() =>
             {
-                ProjectFileManager project = Start("appParams.btesu.xml", null);
+                Start("appParams.xml", null);
                 bool done;
                 ProtocolHelper.GetInstance().UploadConfiguration(null, out done);
-                Assert.True(done);
+                Assert.False(done);
                 Assert.Contains("The device holds none of the files asked for", _results.Single());
-
-                string fileName;
-                BTException refused = Assert.Throws<BTException>(() => project.Open(null, ProjectFileManager.OpenProjectModes.OnUpload, out fileName));
-                Assert.StartsWith(Localize.GetString("err.UnableLoadConfXml"), refused.Message);
                 _answers.Dispose();
             });
         }

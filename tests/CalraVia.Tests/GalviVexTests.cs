@@ -251,6 +251,12 @@ namespace CalraVia.Tests
                 Assert.Equal("Boss", grid.Rows[1].Cells["Name"].Value);
                 Assert.Equal("anna", c.At("plant/users/item[@id='1']/name"));
                 Assert.Contains("project 20", c.Events);
+
+                // the node redrawn, as a validation does, while a name is being edited: the grid stays
+                grid.CurrentCell = grid.Rows[0].Cells["Name"];
+                grid.BeginEdit(true);
+                c.Manager.Draw();
+                Assert.Same(grid, Find<DataGridView>(c.Form, g => true));
             });
         }
 

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
@@ -108,18 +109,30 @@ namespace CalraVia.GalviVex.Managers
         /// </summary>
         internal void Draw(DynamicNode node)
         {
+            bool drawn = IsDrawn(node);
             _node = node;
             _drawing = true;
             try
             {
-                while (_tabs.TabPages.Count > 0)
-                    _tabs.TabPages[0].Dispose();
-                _help.Text = node.EntityModel.TagCom == null ? string.Empty : Localize.GetString(node.EntityModel.TagCom);
-                foreach (PMTabPage page in node.TabPages.OrderBy(p => p.Order))
+                // The tabs already show these rows: the grids stay, as one of them may be in an
+                // edit (Mono's TabControl ends the program on a page disposed under the focus),
+                // and show the values again.
+                if (drawn)
                 {
-                    TabPage tab = new TabPage(page.Name) { Tag = page };
-                    tab.Controls.Add(CreateGrid(page));
-                    _tabs.TabPages.Add(tab);
+                    foreach (TabPage tab in _tabs.TabPages)
+                        ShowRows((DataGridView)tab.Controls[0]);
+                }
+                else
+                {
+                    while (_tabs.TabPages.Count > 0)
+                        _tabs.TabPages[0].Dispose();
+                    _help.Text = node.EntityModel.TagCom == null ? string.Empty : Localize.GetString(node.EntityModel.TagCom);
+                    foreach (PMTabPage page in node.TabPages.OrderBy(p => p.Order))
+                    {
+                        TabPage tab = new TabPage(page.Name) { Tag = page };
+                        tab.Controls.Add(CreateGrid(page));
+                        _tabs.TabPages.Add(tab);
+                    }
                 }
             }
             finally
@@ -131,11 +144,27 @@ namespace CalraVia.GalviVex.Managers
             TabSelected();
         }
 
+        /// <summary>
+        /// True when the tabs show the pages of the node with their rows, as editable as the node is.
+        /// </summary>
+        private bool IsDrawn(DynamicNode node)
+        {
+            List<PMTabPage> pages = node.TabPages.OrderBy(p => p.Order).ToList();
+            return node == _node && _tabs.TabPages.Count == pages.Count && _tabs.TabPages.Cast<TabPage>().Zip(pages, (tab, page) =>
+            {
+                DataGridView grid = (DataGridView)tab.Controls[0];
+                return tab.Tag == page && grid.ReadOnly == !node.Enabled && grid.Rows.Cast<DataGridViewRow>().Select(row => row.Tag).SequenceEqual(node.GetRows(page));
+            }).All(same => same);
+        }
+
         internal void ChangeLanguage()
         {
             SetButtonTexts();
-            if (_node != null)
-                Draw(_node);
+            // the texts of the tabs and columns change: the tabs are built again
+            DynamicNode node = _node;
+            _node = null;
+            if (node != null)
+                Draw(node);
         }
 
         internal void Dispose()

@@ -49,7 +49,7 @@ namespace CalraVia.GUIMasterCommon
         Tmp = ProjectTmpFolder,
         Conf = DefaultProjectFolder,
         TMP_PROJECT = DefaultProjectFolder,
-        DesignerFiles = GuiTemplateWorkingFolder,
+        DesignerFiles = ExchangeFolder,
         CurrentProject = GuiTemplateWorkingFolder,
         StaticData = StaticResources,
         Mhz = BabelFishFolder,

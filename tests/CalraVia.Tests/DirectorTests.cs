@@ -194,6 +194,9 @@ namespace CalraVia.Tests
             string file = Path.Combine(Path.GetTempPath(), "director-" + Guid.NewGuid().ToString("N") + ".prj");
             Janus.Windows.UI.StatusBar.UIStatusBar bar = GalviVexTests.Find<Janus.Windows.UI.StatusBar.UIStatusBar>(_program.Window, b => true);
 
+            // the scenarios script, where the scenario editor writes it, goes with the project
+            string script = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ExchangeFolder), "tiwebscript.osj");
+            File.WriteAllText(script, "Good night;lights off");
             Edit("projectName", "Villa Test");
             Assert.True(Project.IsModified());
             WithFile(file, () => Commands.SaveProject(true));
@@ -206,8 +209,10 @@ namespace CalraVia.Tests
 
             _program.OnWindow(() => Commands.NewProject());
             Assert.Equal("New plant", At("configurator/setup/projectName"));
+            Assert.False(File.Exists(script));
             WithFile(file, () => Commands.OpenProject());
             Assert.Equal("Villa Test 2", At("configurator/setup/projectName"));
+            Assert.Equal("Good night;lights off", File.ReadAllText(script));
             // the grid shows the project opened
             Assert.Equal("Villa Test 2", _program.OnWindow(() => GalviVexTests.Find<PGParametersManager>(_program.Window, g => g.Visible).GetPropertyEnum("projectName").Property.Value.DisplayString));
 

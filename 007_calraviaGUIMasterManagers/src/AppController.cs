@@ -135,17 +135,19 @@ namespace calravia.GUIMaster.Managers
         {
             // The selector works on the current list; the list is replaced only when the dialog is
             // not cancelled.
-            TreeParamSelector gridParam = new TreeParamSelector(GenericUtilities.AppLanguage, ((BTResourceManager)GenericUtilities.ResourceManager).TextID);
-            gridParam.Theme = GenericUtilities.ThemeParser;
-            gridParam.UICulture = System.Threading.Thread.CurrentThread.CurrentUICulture;
-            gridParam.SetData(_modBusNodes);
-            gridParam.ShowDialog();
-            if (gridParam.DialogResult == System.Windows.Forms.DialogResult.Cancel)
-                return;
+            using (TreeParamSelector gridParam = new TreeParamSelector(GenericUtilities.AppLanguage, ((BTResourceManager)GenericUtilities.ResourceManager).TextID))
+            {
+                gridParam.Theme = GenericUtilities.ThemeParser;
+                gridParam.UICulture = System.Threading.Thread.CurrentThread.CurrentUICulture;
+                gridParam.SetData(_modBusNodes);
+                gridParam.ShowDialog();
+                if (gridParam.DialogResult == System.Windows.Forms.DialogResult.Cancel)
+                    return;
 
-            // Listeners receive the edited list, which also becomes the starting data the next
-            // time this dialog opens.
-            _modBusNodes = gridParam.GetData();
+                // Listeners receive the edited list, which also becomes the starting data the next
+                // time this dialog opens.
+                _modBusNodes = gridParam.GetData();
+            }
             if (this.ModBusNodesVisibilityChanged != null)
                 this.ModBusNodesVisibilityChanged(this, _modBusNodes);
         }
@@ -245,12 +247,15 @@ namespace calravia.GUIMaster.Managers
             if (MHZFilter.Contains("NOSTRING"))
                 MHZFilter = "*.MHZ|*.MHZ";
 
-            OpenFileDialog openFileDialog = new OpenFileDialog();
-            openFileDialog.Filter = MHZFilter;
-            if (openFileDialog.ShowDialog() != DialogResult.OK)
-                return;
+            string fileName;
+            using (OpenFileDialog openFileDialog = new OpenFileDialog())
+            {
+                openFileDialog.Filter = MHZFilter;
+                if (openFileDialog.ShowDialog() != DialogResult.OK)
+                    return;
 
-            string fileName = openFileDialog.FileName;
+                fileName = openFileDialog.FileName;
+            }
             string caption = GenericUtilities.ResourceManager.GetString("confirmDataImportCaption", new string[0]);
             string text = GenericUtilities.ResourceManager.GetString("confirmDataImportText", new string[0]);
             // Import replaces project data, so the user must confirm; Cancel or closing the box

@@ -296,7 +296,7 @@ MakeMSG_ERR:
             Bout(i) = lccUSb 'US
             y = UBound(Bout) + UBound(Arg6) + 1
             ReDim Preserve Bout(y)
-            For z = LBound(Arg5) To UBound(Arg6)
+            For z = LBound(Arg6) To UBound(Arg6)
                 i += 1
                 If ArgNocEncode = 6 Then
                     Bout(i) = Arg6(z)

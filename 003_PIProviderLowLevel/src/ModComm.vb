@@ -295,13 +295,12 @@ errorHandler:
             Err.Raise(10001, , Replace("Device connected on port %1 unknown", "%1", PicBootS.COMMPORT))
         Else
             Ins2Log("read VersionPIC devH=" & lDevH & " devL=" & lDevL, True)
-            ' The high and low version bytes are checked separately, each against its own minimum.
-            ' A device whose high byte is above glcDevH still fails when its low byte is below
-            ' glcDevL.
+            ' The version must be glcDevH.glcDevL or later: the low byte counts only when the high
+            ' byte equals glcDevH, so a device whose high byte is above glcDevH passes.
             If lDevH < glcDevH Then
                 Err.Raise(10001, , Replace("Device connected on port %1 version unknown", "%1", PicBootS.COMMPORT))
             Else
-                If lDevL < glcDevL Then
+                If lDevH = glcDevH And lDevL < glcDevL Then
                     Err.Raise(10001, , Replace("Device connected on port %1 version unknown", "%1", PicBootS.COMMPORT))
                 End If
             End If

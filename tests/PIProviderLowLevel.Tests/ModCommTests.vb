@@ -54,7 +54,7 @@ Public Class ModCommTests
         Next
         lCall.AddRange(New Object() {Count, Nothing, "", Raw})
         Dim lArgs() As Object = lCall.ToArray()
-        Assert.True(GetType(ModProtPI).GetMethod(Method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, lArgs), lArgs(Count + 3))
+        Assert.True(CBool(GetType(ModProtPI).GetMethod(Method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, lArgs)), CStr(lArgs(Count + 3)))
         Dim lFrame() As Byte = lArgs(Count + 2)
         Return lFrame.Take(lFrame.Length - 5).ToArray()
     End Function

@@ -643,11 +643,11 @@ namespace CalraVia.GalviVex
 
 				bool invokeSucceded = false;
 
-				// Keeps retrying until Invoke succeeds; exceptions (for example a handle torn down
-				// mid-call) are swallowed and the loop spins again, and while the handle is not
-				// yet created it spins without invoking, so the caller's thread blocks until the
-				// UI thread can take the call.
-				while (!invokeSucceded) {
+				// Retries while the container has its handle; exceptions (for example a handle torn
+				// down mid-call) are swallowed and the loop checks again. A container with no handle
+				// (closed or disposed) takes no call, so the loop ends and the next Draw shows the
+				// model that UpdateModel has set.
+				while (!invokeSucceded && _paramMgrInstance != null && _paramMgrInstance.IsHandleCreated) {
 
 					try {
 						if (_paramMgrInstance.IsHandleCreated) {

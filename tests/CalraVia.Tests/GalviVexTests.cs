@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core.SDCCore;
@@ -357,6 +358,19 @@ namespace CalraVia.Tests
                 Component plain = Create(Parameters.Replace("<parameter id='scen' idCat='adv' type='editorscenari' projectName='Villa' tag='Scenarios'/>", ""));
                 plain.Manager.ExportCSV(plain.Folder);
                 Assert.Empty(plain.Errors);
+            });
+        }
+
+        [Fact]
+        public void Validation_OnAWorkerThreadEndsWhenTheGridIsClosed()
+        {
+            HarnessTests.OnFormThread(() =>
+            {
+                Component c = Create();
+                c.Form.Dispose();
+                Thread worker = new Thread(() => c.Manager.ValidationPerformed(new ProjectValidityGroup(), true)) { IsBackground = true };
+                worker.Start();
+                Assert.True(worker.Join(5000), "the validation waits for a grid that is gone");
             });
         }
 

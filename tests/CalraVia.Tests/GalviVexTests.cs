@@ -362,6 +362,32 @@ namespace CalraVia.Tests
         }
 
         [Fact]
+        public void ScenarioEditor_OpensAgainAfterAShowThatFailed()
+        {
+            HarnessTests.OnFormThread(() =>
+            {
+                Component c = Create();
+                string script = Path.Combine(c.Folder, "tiwebscript.osj");
+                File.WriteAllText(script, "Morning;shutters up");
+                // another program holds the scenario file: the editor cannot read it
+                using (new FileStream(script, FileMode.Open, FileAccess.ReadWrite, FileShare.None))
+                {
+                    RowButton(c.Form, "Scenarios").PerformClick();
+                }
+                Assert.Single(c.Errors);
+
+                bool shown = false;
+                Answer<ScenarioForm>(dialog =>
+                {
+                    shown = true;
+                    ((Button)dialog.CancelButton).PerformClick();
+                });
+                RowButton(c.Form, "Scenarios").PerformClick();
+                Assert.True(shown);
+            });
+        }
+
+        [Fact]
         public void Validation_OnAWorkerThreadEndsWhenTheGridIsClosed()
         {
             HarnessTests.OnFormThread(() =>

@@ -179,6 +179,8 @@ namespace CalraVia.GalviVex.Managers
             catch(Exception ex)
             {
                 _isEditorScenarioRunning = false;
+                // An editor left by a reset or show that failed is released here.
+                Dispose();
                 // BTExceptions pass through unchanged; any other failure, including COM errors,
                 // becomes a localized BTException without the inner exception.
                 if (ex is BTException) { throw ex; }
@@ -203,6 +205,9 @@ namespace CalraVia.GalviVex.Managers
 
             if (BrandHelper.IsBrandCalraVia(_brand))
             {
+                // An editor still held (the closed event may open the editor again before the
+                // first is released) is released first.
+                DisposeBTScenEd();
                 bt_scenEd = new OEditor40.Edit();
                 bt_scenEd.FileToOpen = fileToLoad;
                 bt_scenEd.ParentEXEname = parentExeTIWeb;
@@ -233,6 +238,7 @@ namespace CalraVia.GalviVex.Managers
             {
                 // Gets the same settings as the CalraVia branch; keep both branches in step when
                 // one changes.
+                DisposeLGScenEd();
                 lg_scenEd = new ODesigner40.Edit();
                 lg_scenEd.FileToOpen = fileToLoad;
                 lg_scenEd.ParentEXEname = parentExeTIWeb;
@@ -347,9 +353,9 @@ namespace CalraVia.GalviVex.Managers
             }
             catch(Exception ex)
             {
-                // If the editor call throws, the editor object is not released here; it is freed
-                // on the next Dispose or parameter change.
+                // An editor left by an export that failed is released here.
                 LogException("[EditorScenarioManager][MakeCSV]", ex);
+                Dispose();
                 if (ex is BTException) { throw ex; }
                 throw new BTException(Localize.GetString("err.UnableInitEditorScenario"));
             }

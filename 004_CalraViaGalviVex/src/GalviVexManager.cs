@@ -811,6 +811,7 @@ namespace CalraVia.GalviVex
 			// Resources are swapped before the model, grid and plugins are told, since each of
 			// them reads its texts from Localize.
 			Localize.GalviVexResourceManager = GalviVexUtility.GetResourceManager(langCode);
+			((BTResourceManager)Localize.GalviVexResourceManager).TextID = GalviVexUtility.TextId;
 
 			Localize.Master = newMasterRes;
 

@@ -575,6 +575,7 @@ namespace CalraVia.BTTree.Manager
       // change resource manager
       Localize.Master = newMasterRes;
       Localize.BttreeResourceManager = BTTreeUtility.GetResourceManager(langCode);
+      ((BTResourceManager)Localize.BttreeResourceManager).TextID = _textId;
 
       // update GUI
       _bttreeInst.BeginUpdate();

@@ -110,9 +110,8 @@ namespace CalraVia.GalviVex.Model
 
         public override int GetHashCode()
         {
-            // The base hash ignores these fields, so two equal instances may hash differently in a
-            // dictionary or set.
-            return base.GetHashCode();
+            // The fields Equals compares, so equal instances hash alike in a dictionary or set.
+            return Id ^ (NodeId ?? string.Empty).GetHashCode() ^ (EntityTypeId ?? string.Empty).GetHashCode();
         }
 
         public override string ToString()

@@ -212,8 +212,8 @@ namespace CalraVia.Tests
             {
                 "project/network/ip 198.51.100.5 and project/network/router 198.51.101.1 are not in the same subnet of project/network/mask 255.0.255.0.",
                 "The value 255.0.255.0 of project/network/mask is not a valid netmask.",
-                "The address 7 is used more than once.",
-                "The address 9 is used more than once."
+                "The address 6 is used more than once.",
+                "The address 7 is used more than once."
             }, Messages(items));
             Assert.Equal(new[] { "2", "2" }, items.Take(2).Select(i => i.ItemId));
             Assert.All(items.Skip(2), i => Assert.Equal(Severity.Warning, i.Severity));

@@ -71,7 +71,7 @@ namespace calravia.common.SVM.src.utility
                     DynamicValidationInfos isingle = DynamicValidationInfos.GetSingleValidationInfoById(dviLb.Id, dviIsSingleList);
                     isSingleValue = isingle.Value;
 
-                    if(areUbound && !isSingleValue.Equals(this._isSingleNodeValue))
+                    if(areUbound && isSingleValue.Equals(this._isSingleNodeValue))
                     {
                         ubValue = DynamicValidationInfos.GetSingleValidationInfoById(dviLb.Id, dviUbList).Value;
                     }

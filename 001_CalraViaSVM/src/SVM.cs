@@ -95,6 +95,11 @@ namespace CalraVia.SVM
                         }
                         catch (Exception exception)
                         {
+                            // With no ErrorCollected subscriber nobody is told: a rethrow here would
+                            // be unhandled on the worker thread and end the process.
+                            if (ErrorCollectedEvent == null)
+                                return;
+
                             if (exception is BTException)
                                 CollectException(exception);
                             else
@@ -176,8 +181,8 @@ namespace CalraVia.SVM
 
         private void CollectException(Exception exception)
         {
-            // With no subscriber the exception is rethrown, which from the worker thread is
-            // unhandled.
+            // With no subscriber the exception is rethrown to the caller; the worker thread does
+            // not call this without a subscriber.
             if (ErrorCollectedEvent != null)
                 ErrorCollectedEvent(this, exception);
             else

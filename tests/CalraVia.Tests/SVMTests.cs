@@ -221,6 +221,27 @@ namespace CalraVia.Tests
         }
 
         [Fact]
+        public void ErrorDuringValidation_WithoutErrorCollected_LeavesTheProcessRunning()
+        {
+            // An exception escaping the worker thread ends the process, and the test run with it.
+            var escaped = new ManualResetEvent(false);
+            UnhandledExceptionEventHandler watch = (sender, e) => escaped.Set();
+            AppDomain.CurrentDomain.UnhandledException += watch;
+            try
+            {
+                SVM.SVM svm = Create("<rule name='inrange' severity='error'><slaveLeaf leaf='project/general/name'/><masterLeafLowerBound leaf='project/general/minPort'/><masterLeafUpperBound leaf='project/general/maxPort'/></rule>");
+                XmlDocument doc = new XmlDocument();
+                doc.LoadXml(Project);
+                svm.Validate(doc);
+                Assert.False(escaped.WaitOne(1000), "the validation error escaped the worker thread");
+            }
+            finally
+            {
+                AppDomain.CurrentDomain.UnhandledException -= watch;
+            }
+        }
+
+        [Fact]
         public void Constructor_FailsOnABadRulesFile()
         {
             Assert.Equal("The rules file rules.xml was not found.",

@@ -77,8 +77,8 @@ namespace CalraVia.SVM
 
         public void Validate(XmlDocument projectXml)
         {
-            // The lock only serializes starting threads; each validation runs on its own thread,
-            // so two overlapping calls can both write _prjValidity.
+            // Each validation runs on its own thread; the lock serializes starting the threads and
+            // their validations, so an overlapping call waits for the running one.
             lock (lockObject)
             {
                 ThreadStart threadDelegate = new ThreadStart(
@@ -88,7 +88,8 @@ namespace CalraVia.SVM
                         {
                             // Runs on the worker thread, so ValidationPerformed handlers are
                             // invoked off the caller's thread.
-                            _prjValidity.SetProjectValidity(DoProjectXmlValidation(projectXml, HtLeafDescription));
+                            lock (lockObject)
+                                _prjValidity.SetProjectValidity(DoProjectXmlValidation(projectXml, HtLeafDescription));
 
                             if (ValidationPerformed != null)
                                 ValidationPerformed(_prjValidity); 
@@ -121,7 +122,7 @@ namespace CalraVia.SVM
             // Every rule result is merged into one ProjectValidity; with no rules the result is an
             // empty validity.
             foreach (Rule rule in _rules)
-                prjValidity.Merge(rule.Validate(prj, HtLeafDescription));
+                prjValidity.Merge(rule.Validate(prj, htLeafDescription));
 
             return prjValidity;
         }

@@ -212,12 +212,33 @@ namespace CalraVia.Tests
             {
                 "project/network/ip 198.51.100.5 and project/network/router 198.51.101.1 are not in the same subnet of project/network/mask 255.0.255.0.",
                 "The value 255.0.255.0 of project/network/mask is not a valid netmask.",
-                "The address 7 is used more than once.",
-                "The address 9 is used more than once."
+                "The address 6 is used more than once.",
+                "The address 7 is used more than once."
             }, Messages(items));
             Assert.Equal(new[] { "2", "2" }, items.Take(2).Select(i => i.ItemId));
             Assert.All(items.Skip(2), i => Assert.Equal(Severity.Warning, i.Severity));
             Assert.All(items.Skip(2), i => Assert.Equal("project/extra/addr", i.Leaf));
+        }
+
+        [Fact]
+        public void ErrorDuringValidation_WithoutErrorCollected_LeavesTheProcessRunning()
+        {
+            // An exception escaping the worker thread ends the process, and the test run with it.
+            var escaped = new ManualResetEvent(false);
+            UnhandledExceptionEventHandler watch = (sender, e) => escaped.Set();
+            AppDomain.CurrentDomain.UnhandledException += watch;
+            try
+            {
+                SVM.SVM svm = Create("<rule name='inrange' severity='error'><slaveLeaf leaf='project/general/name'/><masterLeafLowerBound leaf='project/general/minPort'/><masterLeafUpperBound leaf='project/general/maxPort'/></rule>");
+                XmlDocument doc = new XmlDocument();
+                doc.LoadXml(Project);
+                svm.Validate(doc);
+                Assert.False(escaped.WaitOne(1000), "the validation error escaped the worker thread");
+            }
+            finally
+            {
+                AppDomain.CurrentDomain.UnhandledException -= watch;
+            }
         }
 
         [Fact]

@@ -373,5 +373,22 @@ namespace CalraVia.Tests
                 Assert.Equal(200, Find<SplitContainer>(_sdc.Sdc).SplitterDistance);
             });
         }
+
+        [Fact]
+        public void TwoItemsWithoutColumn_BothInColumnZero_TheStepShowsTheFirst()
+        {
+            OnForm(() =>
+            {
+                Start(Module(null,
+                    "<sdc><steps mode='single'><step id='1'><layout><column id='0' width='100%'/></layout>" +
+                    "<item id='50' type='mytestcomponent'/><item id='51' type='mytestcomponent'/>" +
+                    "</step></steps><items><mytestcomponents>" +
+                    "<mytestcomponent id='50' path='tree.xml'/><mytestcomponent id='51' path='params.xml'/>" +
+                    "</mytestcomponents></items></sdc>"));
+
+                ListBox list = Columns().Select(c => Find<ListBox>(c)).Single();
+                Assert.Equal(File.ReadLines(Path.Combine(Data, "tree.xml")).First(), list.Items[0]);
+            });
+        }
     }
 }

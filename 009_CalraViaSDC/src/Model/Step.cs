@@ -246,7 +246,7 @@ namespace CalraVia.SDC.Model
                         if (ctrlId.Equals(itemid))
                         {
                             SDCControlModel model = new SDCControlModel(ctrl, ctrlId, this.Id, controltype, column);
-                            _htControls.Add(model.Column, model);
+                            _htControls[model.Column] = model;
                             _controlList.Add(model);
                         }
                     }

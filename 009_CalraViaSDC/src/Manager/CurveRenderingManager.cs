@@ -164,15 +164,17 @@ namespace CalraVia.SDC.Manager
         /// </summary>
         private void SafeUpdateGraphic(DataTable DT, double INominale)
         {
-            // After Dispose the control is null, so a late timer tick exits here.
-            if (_curveRendering == null)
+            // Dispose may run on the UI thread meanwhile: the control is read once, and a late
+            // timer tick that finds it gone or disposed exits here.
+            BTCurveRendering curveRendering = _curveRendering;
+            if (curveRendering == null || curveRendering.IsDisposed)
             return;
 
             //Realtime update graphic control through thread switching
-            if (_curveRendering.InvokeRequired)
+            if (curveRendering.InvokeRequired)
             {
                 SafeUpdateGraphicCallback d = new SafeUpdateGraphicCallback(SafeUpdateGraphic);
-                _curveRendering.Invoke(d, new object[] { DT, INominale });
+                curveRendering.Invoke(d, new object[] { DT, INominale });
             }
             else
             {
@@ -227,12 +229,13 @@ namespace CalraVia.SDC.Manager
         }
 
         /// <summary>
-        /// Disposes only the control; a running timer is left to Stop, and later ticks are ignored
-        /// through the null check.
+        /// Stops a running timer, then disposes the control; a tick already under way finds the
+        /// control gone and draws nothing.
         /// </summary>
         public override void Dispose()
         {
-            //parent closed - dispose child
+            //parent closed - stop polling and dispose child
+            Stop();
             if (_curveRendering != null)
             {
                 _curveRendering.Dispose();

@@ -213,7 +213,7 @@ namespace CalraVia.SDC.Manager
 
         /// <summary>
         /// Disposing the SDCControl also disposes the controls it contains, including the shared
-        /// split container if it is attached.
+        /// split container if it is attached; a detached one is disposed on its own.
         /// </summary>
         internal void Dispose()
         {
@@ -221,6 +221,11 @@ namespace CalraVia.SDC.Manager
             {
                 _sdc.Dispose();
                 _sdc = null;
+            }
+            if (_theSplitContainer != null)
+            {
+                _theSplitContainer.Dispose();
+                _theSplitContainer = null;
             }
         }
 

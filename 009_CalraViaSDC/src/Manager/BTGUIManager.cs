@@ -406,6 +406,9 @@ namespace CalraVia.SDC.Manager
 
         public void ChangeLanguage(String langCode, TxtResourceManager newMasterRes)
         {
+            // Kept for a later Init, which makes the editor again in this language.
+            _langCode = langCode;
+            _rm = newMasterRes;
             _btgui.ChangeUILanguage(langCode, newMasterRes);
         }
 

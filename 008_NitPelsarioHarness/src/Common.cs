@@ -291,12 +291,13 @@ namespace Nit.Pelsario.Harness
                     // The root element must be "pelsario" with no namespace; any read or format
                     // error reaches the caller.
                     System.Xml.Serialization.XmlSerializer serializer = new System.Xml.Serialization.XmlSerializer(typeof(pelsario));
-                    StreamReader reader = new StreamReader(filePath);
+                    using (StreamReader reader = new StreamReader(filePath))
+                    {
+                        pelsario returnXml = new pelsario();
+                        returnXml = (pelsario)serializer.Deserialize(reader);
 
-                    pelsario returnXml = new pelsario();
-                    returnXml = (pelsario)serializer.Deserialize(reader);
-
-                    return returnXml;
+                        return returnXml;
+                    }
                 }
                 catch (Exception ex)
                 {
@@ -312,14 +313,15 @@ namespace Nit.Pelsario.Harness
                 {
                     // Same as parseXML, but for the FWValidation layout.
                     System.Xml.Serialization.XmlSerializer serializer = new System.Xml.Serialization.XmlSerializer(typeof(FWValidation));
-                    StreamReader reader = new StreamReader(filePath);
+                    using (StreamReader reader = new StreamReader(filePath))
+                    {
+                        FWValidation returnXml = new FWValidation();
 
-                    FWValidation returnXml = new FWValidation();
+                        // Effettuiamo la deserializzazione
+                        returnXml = (FWValidation)serializer.Deserialize(reader);
 
-                    // Effettuiamo la deserializzazione
-                    returnXml = (FWValidation)serializer.Deserialize(reader);
-
-                    return returnXml;
+                        return returnXml;
+                    }
                 }
                 catch (Exception ex)
                 {

@@ -100,6 +100,23 @@ namespace CalraVia.Tests
             Assert.False(expected.validation.nocheck);
         }
 
+        [Fact]
+        public void ConfigurationFiles_CanBeRewrittenAfterReading()
+        {
+            string upgrade = Path.GetTempFileName();
+            File.WriteAllText(upgrade, "<pelsario><device><buffdim>64</buffdim></device></pelsario>");
+            Assert.Equal(64, Common.parseXML(upgrade).device.buffdim);
+            File.WriteAllText(upgrade, "<pelsario><device><buffdim>128</buffdim></device></pelsario>");
+            Assert.Equal(128, Common.parseXML(upgrade).device.buffdim);
+
+            // a file with a format error can be mended and read again
+            string validation = Path.GetTempFileName();
+            File.WriteAllText(validation, "<FWValidation><firmware><state>five</state></firmware></FWValidation>");
+            Assert.Throws<InvalidOperationException>(() => Common.parseXMLValidation(validation));
+            File.WriteAllText(validation, "<FWValidation><firmware><state>5</state></firmware></FWValidation>");
+            Assert.Equal(5, Common.parseXMLValidation(validation).firmware.state);
+        }
+
         /// <summary>Runs on a thread of its own, so a message box left open fails the test instead of hanging it.</summary>
         internal static void OnFormThread(Action body)
         {

@@ -991,7 +991,7 @@ namespace Nit.Pelsario.Harness
 				GraphicObject icon = imageConv.ConvertGrey256ImageToByteArray(image);
 				byte[] fileByteArray = icon.ByteArray;
 				//Set PD
-				short dataLenght = Convert.ToInt16(fileByteArray.Length + 4);
+				ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 4);
 				
 				pd[2] = (byte)dataLenght;
 				pd[1] = (byte)(dataLenght >> 8);

@@ -81,6 +81,10 @@ namespace CalraVia.Tests
             CommonForCommands.SetExecuteIconAudioCommand(grey, Bitmap(200, 200));
             Assert.Equal(40004, grey.FieldINFO.Length);
             Assert.Equal(40004, PdLength(grey, 2));
+
+            byte[] pd = new byte[3];
+            Assert.Equal(40004, CommonForCommands.GetInfoGrayIconFromFile(Bitmap(200, 200), pd).Length);
+            Assert.Equal(new byte[] { 0, 40004 >> 8, 40004 & 0xFF }, pd);
         }
 
         [Fact]

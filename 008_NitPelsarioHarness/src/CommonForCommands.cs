@@ -454,7 +454,7 @@ namespace Nit.Pelsario.Harness
 				if (imageFile != null) 
 					{ imageFile.Close(); imageFile = null; }
 				
-				image = null;
+				if (image != null) { image.Dispose(); image = null; }
 			}
 			return retValue;
 		}
@@ -781,9 +781,10 @@ namespace Nit.Pelsario.Harness
 		{
 			byte[] info = null;
 			GraphicFont font = null;
+			Bitmap image = null;
 			try
 			{
-				Bitmap image = new Bitmap(pathFile);
+				image = new Bitmap(pathFile);
 				// Width and height go into single INFO bytes, so each must be below 255.
 				if (!checkPDDimension(image.Width, image.Height, 255)) throw new Exception("The file width and height must be minor than " + ((byte)255).ToString() + ".");
 				// A black and white glyph costs one bit per pixel. The payload plus header must
@@ -818,6 +819,10 @@ namespace Nit.Pelsario.Harness
 			{
 				throw;
 			}
+			finally
+			{
+				if (image != null) image.Dispose();
+			}
 			return info;
 		}
 		/// <summary>
@@ -830,9 +835,10 @@ namespace Nit.Pelsario.Harness
 		{
 			byte[] info = null;
 			GraphicObject icon = null;
+			Bitmap image = null;
 			try
 			{
-				Bitmap image = new Bitmap(pathFile);
+				image = new Bitmap(pathFile);
 				// Small icons store width and height in one byte each, so both must be below 255.
 				if (!checkPDDimension( image.Width, image.Height , 255)) throw new Exception("The Icon width and height must be minor than " + ((byte)255).ToString() + ".");
 				if (!checkInfoDimension(objectType, image.Width, image.Height, PD_INFOBYTEICON)) throw new Exception("The Icon size width and height are too big for INFO field to be sent to device.");
@@ -873,6 +879,10 @@ namespace Nit.Pelsario.Harness
 			{
 				throw;
 			}
+			finally
+			{
+				if (image != null) image.Dispose();
+			}
 			return info;
 		}
 		/// <summary>
@@ -885,9 +895,10 @@ namespace Nit.Pelsario.Harness
 		{
 			byte[] info = null;
 			GraphicObject icon = null;
+			Bitmap image = null;
 			try
 			{
-				Bitmap image = new Bitmap(pathFile);
+				image = new Bitmap(pathFile);
 				// Big icons store width and height as two bytes each, so each must be below 65535.
 				if (!checkPDDimension( image.Width, image.Height , 65535)) throw new Exception("The Icon width and height must be minor than " + ((ushort)65535).ToString() + ".");
 				if (!checkInfoDimension(objectType, image.Width, image.Height, PD_INFOBYTEBIGICON)) throw new Exception("The Icon size width and height are too big for INFO field to be sent to device.");
@@ -927,6 +938,10 @@ namespace Nit.Pelsario.Harness
 			catch (Exception)
 			{
 				throw;
+			}
+			finally
+			{
+				if (image != null) image.Dispose();
 			}
 			return info;
 		}
@@ -981,9 +996,10 @@ namespace Nit.Pelsario.Harness
 		public static byte[] GetInfoGrayIconFromFile(string pathFile, byte[] pd)
 		{
 			byte[] info = null;
+			Bitmap image = null;
 			try
 			{
-				Bitmap image = new Bitmap(pathFile);
+				image = new Bitmap(pathFile);
 				// The check is inclusive here, so a 255 pixel side passes even though
 				// checkPDDimension would reject it.
 				if (image.Size.Width > 255 || image.Size.Height > 255) throw new Exception("The Icon size must be less than 255");
@@ -1007,6 +1023,10 @@ namespace Nit.Pelsario.Harness
 			{
 				throw;
 			}
+			finally
+			{
+				if (image != null) image.Dispose();
+			}
 			return info;
 		}
 		/// <summary>
@@ -1017,9 +1037,10 @@ namespace Nit.Pelsario.Harness
 		public static byte[] GetInfoBWIconFromFile(string pathFile, byte[] pd)
 		{
 			byte[] info = null;
+			Bitmap image = null;
 			try
 			{
-				Bitmap image = new Bitmap(pathFile);
+				image = new Bitmap(pathFile);
 				// The check is inclusive here, so a 255 pixel side passes even though
 				// checkPDDimension would reject it.
 				if (image.Size.Width > 255 || image.Size.Height > 255) throw new Exception("The Icon size must be less than 255");
@@ -1042,6 +1063,10 @@ namespace Nit.Pelsario.Harness
 			catch (Exception)
 			{
 				throw;
+			}
+			finally
+			{
+				if (image != null) image.Dispose();
 			}
 			return info;
 		}

@@ -267,6 +267,24 @@ namespace CalraVia.Tests
         }
 
         [Fact]
+        public void Start_WithAnIniLanguageTheSettingsDoNotList_TakesTheirFirstLanguage()
+        {
+            IniFileManager.SetLanguage("fr");
+            try
+            {
+                CalraVia.GUIDirector.Utilities.GenericUtilities.InitApplication();
+                Assert.Equal("en", Thread.CurrentThread.CurrentUICulture.Name);
+                Assert.Equal("en", AppAttributes.Language);
+                Assert.Equal("en", IniFileManager.GetLanguage());
+            }
+            finally
+            {
+                IniFileManager.SetLanguage("en");
+                AppAttributes.Language = "en";
+            }
+        }
+
+        [Fact]
         public void LanguageChange_RelabelsAndIsWrittenToTheIniFile()
         {
             Action<string> choose = code => _program.OnWindow(() => ((ToolStripMenuItem)_program.Window.MainMenuStrip.Items["language"]).DropDownItems[code].PerformClick());

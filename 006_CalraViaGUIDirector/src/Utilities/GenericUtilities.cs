@@ -258,6 +258,12 @@ namespace CalraVia.GUIDirector.Utilities
                 // always find an entry.
                 IniFileManager.SetValue("Localization", "Language", "en");
             }
+            // A language that the settings do not list (the default among them) gives way to the
+            // first language they list, so the culture and the texts below exist.
+            if (GetCulture(IniFileManager.GetLanguage().Replace('_', '-')) == null)
+            {
+                IniFileManager.SetLanguage(CultureList[0].Name.Replace('-', '_'));
+            }
             // verifica presenza livello di log
             if (!IniFileManager.HasEntry("Log", "level"))
             {

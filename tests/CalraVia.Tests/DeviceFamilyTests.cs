@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
@@ -33,6 +34,7 @@ namespace CalraVia.Tests
         private readonly string _previousPortal = Environment.GetEnvironmentVariable(LocalizationGUILauncher.PortalVariable);
         private readonly List<string> _results = new List<string>();
         private Timer _answers;
+        private readonly HashSet<Form> _localizerShown = new HashSet<Form>();
 
         public DeviceFamilyTests()
         {
@@ -113,6 +115,38 @@ namespace CalraVia.Tests
             });
         }
 
+        [Fact]
+        public void Download_WithABrokenLanguagePackage_FailsWithTheLocalizerShownOnce()
+        {
+            // a package of the portal whose file for the Pelsario device is no zip
+            string portal = Path.Combine(Path.GetTempPath(), "portal-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(portal);
+            using (ZipArchive lpz = ZipFile.Open(Path.Combine(portal, "broken.lpz"), ZipArchiveMode.Create))
+            {
+                using (StreamWriter manifest = new StreamWriter(lpz.CreateEntry("package.xml").Open()))
+                    manifest.Write("<package name=\"Broken\"><language id=\"it\"/><device code=\"PLS01\"><file>broken.zip</file></device></package>");
+                using (StreamWriter file = new StreamWriter(lpz.CreateEntry("broken.zip").Open()))
+                    file.Write("not a zip");
+            }
+            Environment.SetEnvironmentVariable(LocalizationGUILauncher.PortalVariable, portal);
+            try
+            {
+                HarnessTests.OnFormThread(() =>
+                {
+                    Start("appParams.xml", "it");
+                    bool cancel;
+                    AppAttributes.DeviceLang = "it";
+                    Assert.ThrowsAny<Exception>(() => LocalizerManager.GetInstance().LaunchLocalizer(out cancel, null));
+                    Assert.Single(_localizerShown);
+                    _answers.Dispose();
+                });
+            }
+            finally
+            {
+                Directory.Delete(portal, true);
+            }
+        }
+
         /// <summary>
         /// The director's start on a settings file of AppParams: settings, folders and shipped data,
         /// texts, the protocol and the project; the device's dialogs get answered from now on (the
@@ -143,8 +177,8 @@ namespace CalraVia.Tests
         }
 
         /// <summary>
-        /// Picks the language in the localizer's dialog; closes the device's dialog with OK once its
-        /// operations are over, keeping what it showed.
+        /// Picks the language in the localizer's dialog (a second showing of it is cancelled); closes
+        /// the device's dialog with OK once its operations are over, keeping what it showed.
         /// </summary>
         private void Answer(string language)
         {
@@ -155,6 +189,10 @@ namespace CalraVia.Tests
                 {
                     _results.Add(dialog.Controls.OfType<TextBox>().Single().Text);
                     ok.PerformClick();
+                }
+                else if (dialog.Text == Localize.GetString("app.LocalizerForm.title") && _localizerShown.Add(dialog) && _localizerShown.Count > 1)
+                {
+                    ((Button)dialog.CancelButton).PerformClick();
                 }
                 else if (dialog.Text == Localize.GetString("app.LocalizerForm.title"))
                 {

@@ -132,8 +132,8 @@ namespace CalraVia.GUIDirector.Managers
         private void ManageLocalization(BackgroundWorker worker, DoWorkEventArgs e)
         {
             // When called from the background worker, the call is passed to the progress form's
-            // thread and retried until Invoke works, so it loops for as long as Invoke keeps
-            // throwing.
+            // thread and retried while the form has no handle yet; an error of the call itself, or
+            // a form that is gone, ends the work with that error.
             if (bck.InvokeRequired)
             {
                 bool ok = false;
@@ -148,6 +148,7 @@ namespace CalraVia.GUIDirector.Managers
                     catch (Exception)
                     {
                         //Ok non lo beccava per un backgroundWorker non stoppato al 100% (era rimasto un po di forms attivaqui e là)
+                        if (bck.IsHandleCreated || bck.IsDisposed) { throw; }
                         ok = false;
                     }
                 }

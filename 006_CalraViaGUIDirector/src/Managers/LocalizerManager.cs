@@ -258,6 +258,8 @@ namespace CalraVia.GUIDirector.Managers
                 List<string> regexps = new List<string>();
                 foreach (SupportedLanguage supLang in _selectedLPZ.SupportedLanguages)
                 {
+                    // A language without a range list (left as it is above) adds none.
+                    if (supLang.UnicodeRange == null) { continue; }
                     foreach (string expr in supLang.UnicodeRange)
                     {
                         // Duplicate expressions shared by several languages are kept only once.

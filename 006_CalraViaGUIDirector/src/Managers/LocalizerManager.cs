@@ -50,7 +50,7 @@ namespace CalraVia.GUIDirector.Managers
         #endregion
 
         /// <summary>
-        /// Cancel is true only when the background work sets its result to CANCELED.
+        /// Cancel is true when the background work sets its result to CANCELED or leaves none.
         /// </summary>
         internal void LaunchLocalizer(out Boolean Cancel, Form parent)
         {
@@ -66,7 +66,7 @@ namespace CalraVia.GUIDirector.Managers
                                     parent,
                                     null);
             LogManager.Log("[LocalizerManager][LaunchLocalizer] StartWaitForm executed correctly");
-            if (result == null) { LogManager.Log("[LocalizerManager][LaunchLocalizer] The result is null"); }
+            if (result == null) { LogManager.Log("[LocalizerManager][LaunchLocalizer] The result is null"); Cancel = true; }
             else if (result.OperationResult == Result.CANCELED)
             {
                 Cancel = true;

@@ -95,6 +95,11 @@ namespace CalraVia.GUIDirector.Managers
             {
                 throw;
             }
+            finally
+            {
+                // A form shown modally is not disposed when it closes.
+                if (bck != null) { bck.Dispose(); }
+            }
 
         }
 

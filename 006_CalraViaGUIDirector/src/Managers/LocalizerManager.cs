@@ -50,7 +50,7 @@ namespace CalraVia.GUIDirector.Managers
         #endregion
 
         /// <summary>
-        /// Cancel is true only when the background work sets its result to CANCELED.
+        /// Cancel is true when the background work sets its result to CANCELED or leaves none.
         /// </summary>
         internal void LaunchLocalizer(out Boolean Cancel, Form parent)
         {
@@ -66,7 +66,7 @@ namespace CalraVia.GUIDirector.Managers
                                     parent,
                                     null);
             LogManager.Log("[LocalizerManager][LaunchLocalizer] StartWaitForm executed correctly");
-            if (result == null) { LogManager.Log("[LocalizerManager][LaunchLocalizer] The result is null"); }
+            if (result == null) { LogManager.Log("[LocalizerManager][LaunchLocalizer] The result is null"); Cancel = true; }
             else if (result.OperationResult == Result.CANCELED)
             {
                 Cancel = true;
@@ -94,6 +94,11 @@ namespace CalraVia.GUIDirector.Managers
             catch (Exception)
             {
                 throw;
+            }
+            finally
+            {
+                // A form shown modally is not disposed when it closes.
+                if (bck != null) { bck.Dispose(); }
             }
 
         }
@@ -132,8 +137,8 @@ namespace CalraVia.GUIDirector.Managers
         private void ManageLocalization(BackgroundWorker worker, DoWorkEventArgs e)
         {
             // When called from the background worker, the call is passed to the progress form's
-            // thread and retried until Invoke works, so it loops for as long as Invoke keeps
-            // throwing.
+            // thread and retried while the form has no handle yet; an error of the call itself, or
+            // a form that is gone, ends the work with that error.
             if (bck.InvokeRequired)
             {
                 bool ok = false;
@@ -148,6 +153,7 @@ namespace CalraVia.GUIDirector.Managers
                     catch (Exception)
                     {
                         //Ok non lo beccava per un backgroundWorker non stoppato al 100% (era rimasto un po di forms attivaqui e là)
+                        if (bck.IsHandleCreated || bck.IsDisposed) { throw; }
                         ok = false;
                     }
                 }
@@ -257,6 +263,8 @@ namespace CalraVia.GUIDirector.Managers
                 List<string> regexps = new List<string>();
                 foreach (SupportedLanguage supLang in _selectedLPZ.SupportedLanguages)
                 {
+                    // A language without a range list (left as it is above) adds none.
+                    if (supLang.UnicodeRange == null) { continue; }
                     foreach (string expr in supLang.UnicodeRange)
                     {
                         // Duplicate expressions shared by several languages are kept only once.

@@ -651,8 +651,8 @@ namespace CalraVia.GUIDirector.Utilities
                 string[] dirsRx = PropertyParser.GetNodeChildrenAttributeValueList("appParams/extra/rules/rx", "dir");
                 string[] actionsRx = PropertyParser.GetNodeChildrenAttributeValueList("appParams/extra/rules/rx", "action");
 
-                // Unlike the tx arrays, these are not checked for null; a missing rx node also
-                // ends in the catch, which then drops the tx rules already parsed.
+                // Unlike the tx arrays, these are not checked for null; a missing rx node gives
+                // empty arrays, so no rx rule is added.
                 for (int i = 0; i < dirsRx.Length; i++)
                 {
                     AppAttributes.ExtraRulesBTEsuWizardRx.Add(

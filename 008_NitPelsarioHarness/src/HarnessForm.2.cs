@@ -57,6 +57,9 @@ namespace Nit.Pelsario.Harness
 			{
 				this.showExceptionMessageBoxDialog(ex.Message, this.action);
 				this.EnableSendMessage(true);
+				// A configuration or port that fails leaves no core behind, so the next open is not
+				// refused as already open.
+				this.closeSerial();
 			}
 
 			this.action = StartingAction.None;
@@ -101,6 +104,9 @@ namespace Nit.Pelsario.Harness
 			catch (Exception ex)
 			{
 				this.showExceptionMessageBoxDialog(ex.Message, this.action);
+				// A configuration or port that fails leaves no core behind, so the next open is not
+				// refused as already open.
+				this.closeSerial();
 			}
 
 			this.action = StartingAction.None;
@@ -212,6 +218,9 @@ namespace Nit.Pelsario.Harness
 			{
 				this.showExceptionMessageBoxDialog(ex.Message, this.action);
 				this.EnableSendMessage(true);
+				// A configuration or port that fails leaves no core behind, so the next open is not
+				// refused as already open.
+				this.closeSerial();
 			}
 
 			this.action = StartingAction.None;

@@ -127,6 +127,25 @@ namespace CalraVia.Tests
             return typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
         }
 
+        /// <summary>
+        /// Answers each message box the thread shows with OK, as a user would, and keeps its text.
+        /// </summary>
+        private static List<string> AnswerMessageBoxes()
+        {
+            List<string> shown = new List<string>();
+            System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
+            timer.Tick += (sender, e) =>
+            {
+                foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.Modal && f.GetType().Name == "MessageBoxForm").ToList())
+                {
+                    shown.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
+                    box.Close();
+                }
+            };
+            timer.Start();
+            return shown;
+        }
+
         [Fact]
         public void BlockTransfer_SendsOneNewBlockForEachAck()
         {
@@ -217,6 +236,35 @@ namespace CalraVia.Tests
                     {
                         core.Close();
                     }
+                }
+            });
+        }
+
+        [Fact]
+        public void OpenCommunication_AfterAFaultyConfigurationOpens()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                List<string> shown = AnswerMessageBoxes();
+                ((ComboBox)Field("cmbPortHC").GetValue(form)).DataSource = new List<string> { _pair.Port1 };
+                try
+                {
+                    // a script whose baud rate is not a number fails the open
+                    Field("xmlScript").SetValue(form, "<PELSARIO><Communication><BaudRate>fast</BaudRate></Communication></PELSARIO>");
+                    Call(form, "btnOpenCommHC_Click", form, EventArgs.Empty);
+
+                    // the mended script opens the port
+                    Field("xmlScript").SetValue(form, "<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                    Call(form, "btnOpenCommHC_Click", form, EventArgs.Empty);
+                    Assert.DoesNotContain("Communication has already open.", shown);
+                    Assert.True(CoreFactory.GetCore().IsConnected);
+                }
+                finally
+                {
+                    Call(form, "closeSerial");
                 }
             });
         }

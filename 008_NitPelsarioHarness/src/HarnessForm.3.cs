@@ -215,28 +215,30 @@ namespace Nit.Pelsario.Harness
         }
 
         /// <summary>
-        /// Splits each NFZ char message into blocks of maxbyte bytes and sends them one char after
-        /// another. A count of zero sends nothing.
+        /// Splits the next NFZ char message into blocks of maxbyte bytes and sends its first block;
+        /// the ACK of its last block sends the next char. A count of zero sends nothing.
         /// </summary>
         private void sendNFZMessage(int maxbyte)
         {
             if (NFZmessagesCount == 0) { return; }
             IMessage[] cmds;
 
-            // countMessageToEnd yields 0..NFZmessagesCount-1 and then -1. The -1 is skipped.
+            // NFZmessagesCount counts the chars not sent yet, so the next one is at
+            // msgNFZ.Count - NFZmessagesCount; one char is sent a call.
             foreach (int msgIndex in countMessageToEnd())
             {
                 if (msgIndex != -1)
                 {
                     cmds = CommonForCommands.getBlockMessages(
-                        this.msgNFZ[msgIndex], 
+                        this.msgNFZ[this.msgNFZ.Count - this.NFZmessagesCount], 
                         maxbyte);
 
-                    // blockedMessage and ackNackBlockedFrames are overwritten for each char, so
-                    // only the blocks of the current char are tracked at any time.
+                    // Only the blocks of the current char are tracked; the next char waits for
+                    // their ACKs.
                     this.blockedMessage = cmds;
                     this.ackNackBlockedFrames = this.blockedMessage.Length;
                     sendBlockedFrames();
+                    break;
                 }
             }
         }

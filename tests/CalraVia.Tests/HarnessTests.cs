@@ -1,6 +1,9 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
+using System.IO.Compression;
 using System.IO.Ports;
 using System.Linq;
 using System.Reflection;
@@ -265,6 +268,89 @@ namespace CalraVia.Tests
                 finally
                 {
                     Call(form, "closeSerial");
+                }
+            });
+        }
+
+        [Fact]
+        public void NfzFontChars_SendEachCharInBlocks()
+        {
+            // an NFZ font: one image a glyph, named after its Unicode code
+            string nfz = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".NFZ");
+            using (ZipArchive archive = new ZipArchive(File.Create(nfz), ZipArchiveMode.Create))
+            {
+                for (int glyph = 0; glyph < 3; glyph++)
+                {
+                    using (Bitmap image = new Bitmap(16, 16))
+                    using (Graphics g = Graphics.FromImage(image))
+                    using (MemoryStream bmp = new MemoryStream())
+                    using (Stream entry = archive.CreateEntry(string.Format("{0:X4}.bmp", 0x41 + glyph)).Open())
+                    {
+                        g.Clear(Color.White);
+                        g.FillRectangle(Brushes.Black, 2, 2, 4 + 4 * glyph, 12);
+                        image.Save(bmp, ImageFormat.Bmp);
+                        bmp.WriteTo(entry);
+                    }
+                }
+            }
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                Core device = new Core();
+                device.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                // the device keeps each frame and acknowledges it
+                List<IParse> frames = new List<IParse>();
+                device.OnDataReceived += msg =>
+                {
+                    if (Core.IsAcknowledgement((Message)msg))
+                        return;
+                    lock (frames)
+                        frames.Add((IParse)msg);
+                    device.SendMessage(new ExecuteAck());
+                };
+                Assert.True(device.Open(_pair.Port2, false));
+                ComboBox port = new ComboBox();
+                port.Items.Add(_pair.Port1);
+                port.SelectedIndex = 0;
+                try
+                {
+                    Assert.True((bool)Call(form, "openSerial", "<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>", port));
+                    ((ListBox)Field("lstboxCommandsHC").GetValue(form)).SelectedItem = "ExecuteFontChar";
+                    ((TextBox)Field("txtBrowseHC").GetValue(form)).Text = nfz;
+                    Call(form, "completeIconAudioFontMessage");
+                    List<IMessage> chars = (List<IMessage>)Field("msgNFZ").GetValue(form);
+                    Assert.Equal(3, chars.Count);
+
+                    // 37 bytes a char (code, sizes, 32 of bits) in frames of 20 bytes: 4 blocks a char
+                    ((TextBox)Field("txtSendMaxByteHC").GetValue(form)).Text = "20";
+                    Call(form, "btnSendMessage_Click", Field("btnSendMessageHC").GetValue(form), EventArgs.Empty);
+                    DateTime end = DateTime.Now.AddSeconds(10);
+                    while (DateTime.Now < end && frames.Count < 12)
+                    {
+                        Application.DoEvents();
+                        Thread.Sleep(10);
+                    }
+                    Thread.Sleep(300);
+                    Application.DoEvents();
+
+                    // the blocks of each char, counting down, carry that char
+                    lock (frames)
+                    {
+                        Assert.Equal(12, frames.Count);
+                        for (int c = 0; c < 3; c++)
+                        {
+                            IEnumerable<IParse> blocks = frames.Skip(4 * c).Take(4);
+                            Assert.Equal(new byte[] { 4, 3, 2, 1 }, blocks.Select(b => b.FieldPD[2]));
+                            Assert.Equal(chars[c].FieldINFO, blocks.SelectMany(b => ((IMessage)b).FieldINFO));
+                        }
+                    }
+                }
+                finally
+                {
+                    Call(form, "closeSerial");
+                    device.Close();
                 }
             });
         }

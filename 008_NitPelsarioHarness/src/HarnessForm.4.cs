@@ -606,10 +606,10 @@ namespace Nit.Pelsario.Harness
             {
                 coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 upd.OnBINUpgradeResult -= new Updater.OnBINUpgradeResultEventHandler(upd_OnBINUpgradeResult);
+                // The form drops its reference once the updater has given its last result, so the
+                // next upgrade click builds a fresh Updater instead of closing this one.
+                upd = null;
             }
-            // The form drops its reference in every case, so the next upgrade click builds a fresh
-            // Updater instead of closing this one.
-            upd = null;
         }
 
         void coreObj_OnProgressStepsSending(int actualStep, int totalSteps)

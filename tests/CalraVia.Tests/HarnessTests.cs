@@ -13,6 +13,7 @@ using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.CommandManager;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Harness;
+using Nit.Pelsario.UpdateLib;
 using Xunit;
 
 namespace CalraVia.Tests
@@ -352,6 +353,26 @@ namespace CalraVia.Tests
                     Call(form, "closeSerial");
                     device.Close();
                 }
+            });
+        }
+
+        [Fact]
+        public void FirmwareUpgrade_ADowngradeThenItsResult()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                List<string> shown = AnswerMessageBoxes();
+                Field("coreObj").SetValue(form, CoreFactory.GetCore());
+                Field("upd").SetValue(form, new Updater(2, "fw.bin", 1, 0, 0, 64, false, 10, 4096));
+
+                // the updater warns of the downgrade, goes on, and then gives its result
+                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.Downgrade, "1.0.0");
+                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.None, string.Empty);
+                Assert.Equal(new[] { "Warning: downgrade.", "Updating successful." }, shown);
+                Assert.Null(Field("upd").GetValue(form));
             });
         }
 

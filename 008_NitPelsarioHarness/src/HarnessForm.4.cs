@@ -604,7 +604,9 @@ namespace Nit.Pelsario.Harness
             // still report a later result; every other outcome detaches both handlers.
             if (error != Updater.UpdateError.Downgrade)
             {
-                coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
+                // coreObj is null when the communication was closed during the upgrade
+                if (coreObj != null)
+                    coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 upd.OnBINUpgradeResult -= new Updater.OnBINUpgradeResultEventHandler(upd_OnBINUpgradeResult);
                 // The form drops its reference once the updater has given its last result, so the
                 // next upgrade click builds a fresh Updater instead of closing this one.
@@ -615,8 +617,9 @@ namespace Nit.Pelsario.Harness
         void coreObj_OnProgressStepsSending(int actualStep, int totalSteps)
         {
             // Progress is reported from the sending side, so the bar update is marshalled to the
-            // UI thread before touching controls.
-            this.Invoke((MethodInvoker)delegate { updateProgressBar(actualStep, totalSteps); });
+            // UI thread before touching controls; posted, so a close of the communication, which
+            // waits for the sending side, does not wait on the UI thread in turn.
+            this.BeginInvoke((MethodInvoker)delegate { updateProgressBar(actualStep, totalSteps); });
         }
 
         private void updateProgressBar(int actualStep, int totalSteps)

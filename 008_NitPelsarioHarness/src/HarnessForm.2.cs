@@ -126,8 +126,8 @@ namespace Nit.Pelsario.Harness
         }
 
 		/// <summary>
-		/// Runs on the core's sending thread, so every form access inside goes through Invoke. In a
-		/// running session an automatic ack is sent only when the current command has no retries or
+		/// Runs on the core's sending thread, so every form access inside goes through Invoke or
+		/// BeginInvoke. In a running session an automatic ack is sent only when the current command has no retries or
 		/// no result received yet.
 		/// </summary>
 		private void coreObj_OnDataSended(object messageSended)
@@ -145,42 +145,46 @@ namespace Nit.Pelsario.Harness
 			}
 			else
 			{
-				//If message send is a message original and retry > 0, disabled button
-				if (this.Text == HarnessForm.CAPTION_HARNESS)
+				// BeginInvoke: the sender goes on, so a close that waits for it does not hang.
+				this.BeginInvoke((MethodInvoker)delegate
 				{
-					// Convert.ToInt16 throws on non-numeric text or values outside the Int16
-					// range. The retry box must hold a valid number whenever the retry check box
-					// is checked.
-					if (chkRetryCmdHC.Checked && !string.IsNullOrEmpty(txtRetryHC.Text) && Convert.ToInt16(txtRetryHC.Text) > 0)
+					//If message send is a message original and retry > 0, disabled button
+					if (this.Text == HarnessForm.CAPTION_HARNESS)
 					{
-						// The first send after validateRetry sets isFirstRetry is the original
-						// message and only clears the flag. Every later send counts as a retry and
-						// resends the NFZ message with size 0 instead.
-						if (isFirstRetry)
-							this.isFirstRetry = false;
-						else
+						// Convert.ToInt16 throws on non-numeric text or values outside the Int16
+						// range. The retry box must hold a valid number whenever the retry check box
+						// is checked.
+						if (chkRetryCmdHC.Checked && !string.IsNullOrEmpty(txtRetryHC.Text) && Convert.ToInt16(txtRetryHC.Text) > 0)
 						{
-							this.Invoke((MethodInvoker)delegate { this.sendNFZMessage(0); });
-							return;
-						}
-					}
-				}
-
-				if (this.Text == HarnessForm.CAPTION_SIMULATOR)
-				{
-					if (!string.IsNullOrEmpty(txtRetryHS.Text) && Convert.ToInt16(txtRetryHS.Text) > 0)
-					{
-						if (chkRetryCmdHS.Checked)
-						{
+							// The first send after validateRetry sets isFirstRetry is the original
+							// message and only clears the flag. Every later send counts as a retry and
+							// resends the NFZ message with size 0 instead.
 							if (isFirstRetry)
 								this.isFirstRetry = false;
 							else
 							{
-								this.Invoke((MethodInvoker)delegate { this.sendNFZMessage(0); });
+								this.sendNFZMessage(0);
+								return;
 							}
 						}
 					}
-				} 
+
+					if (this.Text == HarnessForm.CAPTION_SIMULATOR)
+					{
+						if (!string.IsNullOrEmpty(txtRetryHS.Text) && Convert.ToInt16(txtRetryHS.Text) > 0)
+						{
+							if (chkRetryCmdHS.Checked)
+							{
+								if (isFirstRetry)
+									this.isFirstRetry = false;
+								else
+								{
+									this.sendNFZMessage(0);
+								}
+							}
+						}
+					} 
+				});
 			}
 		}
 
@@ -717,7 +721,10 @@ namespace Nit.Pelsario.Harness
 			// Switching mode is refused while communication is open, because the caption that
 			// drives all the mode checks must not change under an open core.
 			if (coreObj != null)
+			{
+				e.Cancel = true;
 				return;
+			}
 
 			if (e.TabPage.Name == "tabpgHarnessClient")
 			{
@@ -1126,7 +1133,8 @@ namespace Nit.Pelsario.Harness
 		private void loadImageFromStream(string fileName)
 		{
 			// StreamFromFile may return null, and then the icon and label are left unchanged. Any
-			// error while decoding the image is ignored, and the finally block closes the stream.
+			// error while decoding the image is ignored, and the finally block closes the stream;
+			// a decoded image keeps its stream open, as GDI+ reads it while the icon is shown.
 			MemoryStream stream = Common.StreamFromFile(fileName);
 			
 			if (stream == null)
@@ -1137,7 +1145,6 @@ namespace Nit.Pelsario.Harness
 			try
 			{
 				Image newIcon = Image.FromStream(stream);
-				stream.Close();
 				stream = null;
 				pboxIcon.Image = newIcon;
 				lblSelectedObject.Text = string.Format("{0}:{1} x {2}", "Dimension icon", 

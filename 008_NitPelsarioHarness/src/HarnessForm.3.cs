@@ -796,6 +796,7 @@ namespace Nit.Pelsario.Harness
 
                 if (CommonForCommands.GetFileType(this.txtBrowseHC.Text) != FileType.AudioType)
                 {
+                    EnableSendMessage(true);
                     MessageBox.Show(
                         "The selected file is not a valid file audio",
                         this.Text,
@@ -827,6 +828,7 @@ namespace Nit.Pelsario.Harness
                 if (CommonForCommands.GetFileType (
                     this.txtBrowseHC.Text, FileType.FontType) != FileType.FontType)
                 {
+                    EnableSendMessage(true);
                     MessageBox.Show(
                         "The selected file is not a valid font char",
                         this.Text,

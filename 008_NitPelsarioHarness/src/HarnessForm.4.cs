@@ -106,6 +106,8 @@ namespace Nit.Pelsario.Harness
                         if (!int.TryParse(txtSendMaxByteHS.Text, out maxByte))
                         {
                             MessageBox.Show("The value must be a number", this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                            // a failed start: the handlers just added come off again
+                            endWorkingSession();
                             return;
                         }
                     }
@@ -544,8 +546,9 @@ namespace Nit.Pelsario.Harness
                 pelsario myPelsario;
                 myPelsario = Common.parseXML(firmwarePath);
                 progrBarFW.Maximum = 100;
-                // The progress handler is attached on every click without detaching a previous
-                // one, so each extra click adds one more progress callback per step.
+                // The progress handler of an earlier click (left by a run that failed or is still
+                // going) is detached first, so each step reaches the bar once.
+                coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 coreObj.OnProgressStepsSending += new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 // An updater from an earlier run is detached and closed first so its result cannot
                 // reach this form twice.

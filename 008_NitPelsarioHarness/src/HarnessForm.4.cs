@@ -106,6 +106,8 @@ namespace Nit.Pelsario.Harness
                         if (!int.TryParse(txtSendMaxByteHS.Text, out maxByte))
                         {
                             MessageBox.Show("The value must be a number", this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                            // a failed start: the handlers just added come off again
+                            endWorkingSession();
                             return;
                         }
                     }
@@ -544,8 +546,9 @@ namespace Nit.Pelsario.Harness
                 pelsario myPelsario;
                 myPelsario = Common.parseXML(firmwarePath);
                 progrBarFW.Maximum = 100;
-                // The progress handler is attached on every click without detaching a previous
-                // one, so each extra click adds one more progress callback per step.
+                // The progress handler of an earlier click (left by a run that failed or is still
+                // going) is detached first, so each step reaches the bar once.
+                coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 coreObj.OnProgressStepsSending += new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 // An updater from an earlier run is detached and closed first so its result cannot
                 // reach this form twice.
@@ -604,19 +607,22 @@ namespace Nit.Pelsario.Harness
             // still report a later result; every other outcome detaches both handlers.
             if (error != Updater.UpdateError.Downgrade)
             {
-                coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
+                // coreObj is null when the communication was closed during the upgrade
+                if (coreObj != null)
+                    coreObj.OnProgressStepsSending -= new Core.OnProgressStepsSendingEventHandler(coreObj_OnProgressStepsSending);
                 upd.OnBINUpgradeResult -= new Updater.OnBINUpgradeResultEventHandler(upd_OnBINUpgradeResult);
+                // The form drops its reference once the updater has given its last result, so the
+                // next upgrade click builds a fresh Updater instead of closing this one.
+                upd = null;
             }
-            // The form drops its reference in every case, so the next upgrade click builds a fresh
-            // Updater instead of closing this one.
-            upd = null;
         }
 
         void coreObj_OnProgressStepsSending(int actualStep, int totalSteps)
         {
             // Progress is reported from the sending side, so the bar update is marshalled to the
-            // UI thread before touching controls.
-            this.Invoke((MethodInvoker)delegate { updateProgressBar(actualStep, totalSteps); });
+            // UI thread before touching controls; posted, so a close of the communication, which
+            // waits for the sending side, does not wait on the UI thread in turn.
+            this.BeginInvoke((MethodInvoker)delegate { updateProgressBar(actualStep, totalSteps); });
         }
 
         private void updateProgressBar(int actualStep, int totalSteps)

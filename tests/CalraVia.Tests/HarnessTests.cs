@@ -1,6 +1,9 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
+using System.IO.Compression;
 using System.IO.Ports;
 using System.Linq;
 using System.Reflection;
@@ -10,6 +13,7 @@ using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.CommandManager;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Harness;
+using Nit.Pelsario.UpdateLib;
 using Xunit;
 
 namespace CalraVia.Tests
@@ -144,6 +148,25 @@ namespace CalraVia.Tests
             return typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
         }
 
+        /// <summary>
+        /// Answers each message box the thread shows with OK, as a user would, and keeps its text.
+        /// </summary>
+        private static List<string> AnswerMessageBoxes()
+        {
+            List<string> shown = new List<string>();
+            System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
+            timer.Tick += (sender, e) =>
+            {
+                foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.Modal && f.GetType().Name == "MessageBoxForm").ToList())
+                {
+                    shown.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
+                    box.Close();
+                }
+            };
+            timer.Start();
+            return shown;
+        }
+
         [Fact]
         public void BlockTransfer_SendsOneNewBlockForEachAck()
         {
@@ -235,6 +258,138 @@ namespace CalraVia.Tests
                         core.Close();
                     }
                 }
+            });
+        }
+
+        [Fact]
+        public void OpenCommunication_AfterAFaultyConfigurationOpens()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                List<string> shown = AnswerMessageBoxes();
+                ((ComboBox)Field("cmbPortHC").GetValue(form)).DataSource = new List<string> { _pair.Port1 };
+                try
+                {
+                    // a script whose baud rate is not a number fails the open
+                    Field("xmlScript").SetValue(form, "<PELSARIO><Communication><BaudRate>fast</BaudRate></Communication></PELSARIO>");
+                    Call(form, "btnOpenCommHC_Click", form, EventArgs.Empty);
+
+                    // the mended script opens the port
+                    Field("xmlScript").SetValue(form, "<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                    Call(form, "btnOpenCommHC_Click", form, EventArgs.Empty);
+                    Assert.DoesNotContain("Communication has already open.", shown);
+                    Assert.True(CoreFactory.GetCore().IsConnected);
+                }
+                finally
+                {
+                    Call(form, "closeSerial");
+                }
+            });
+        }
+
+        [Fact]
+        public void NfzFontChars_SendEachCharInBlocks()
+        {
+            // an NFZ font: one image a glyph, named after its Unicode code
+            string nfz = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".NFZ");
+            using (ZipArchive archive = new ZipArchive(File.Create(nfz), ZipArchiveMode.Create))
+            {
+                for (int glyph = 0; glyph < 3; glyph++)
+                {
+                    using (Bitmap image = new Bitmap(16, 16))
+                    using (Graphics g = Graphics.FromImage(image))
+                    using (MemoryStream bmp = new MemoryStream())
+                    using (Stream entry = archive.CreateEntry(string.Format("{0:X4}.bmp", 0x41 + glyph)).Open())
+                    {
+                        g.Clear(Color.White);
+                        g.FillRectangle(Brushes.Black, 2, 2, 4 + 4 * glyph, 12);
+                        image.Save(bmp, ImageFormat.Bmp);
+                        bmp.WriteTo(entry);
+                    }
+                }
+            }
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                Core device = new Core();
+                device.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
+                // the device keeps each frame and acknowledges it
+                List<IParse> frames = new List<IParse>();
+                device.OnDataReceived += msg =>
+                {
+                    if (Core.IsAcknowledgement((Message)msg))
+                        return;
+                    lock (frames)
+                        frames.Add((IParse)msg);
+                    device.SendMessage(new ExecuteAck());
+                };
+                Assert.True(device.Open(_pair.Port2, false));
+                ComboBox port = new ComboBox();
+                port.Items.Add(_pair.Port1);
+                port.SelectedIndex = 0;
+                try
+                {
+                    Assert.True((bool)Call(form, "openSerial", "<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>", port));
+                    ((ListBox)Field("lstboxCommandsHC").GetValue(form)).SelectedItem = "ExecuteFontChar";
+                    ((TextBox)Field("txtBrowseHC").GetValue(form)).Text = nfz;
+                    Call(form, "completeIconAudioFontMessage");
+                    List<IMessage> chars = (List<IMessage>)Field("msgNFZ").GetValue(form);
+                    Assert.Equal(3, chars.Count);
+
+                    // 37 bytes a char (code, sizes, 32 of bits) in frames of 20 bytes: 4 blocks a char
+                    ((TextBox)Field("txtSendMaxByteHC").GetValue(form)).Text = "20";
+                    Call(form, "btnSendMessage_Click", Field("btnSendMessageHC").GetValue(form), EventArgs.Empty);
+                    DateTime end = DateTime.Now.AddSeconds(10);
+                    while (DateTime.Now < end && frames.Count < 12)
+                    {
+                        Application.DoEvents();
+                        Thread.Sleep(10);
+                    }
+                    Thread.Sleep(300);
+                    Application.DoEvents();
+
+                    // the blocks of each char, counting down, carry that char
+                    lock (frames)
+                    {
+                        Assert.Equal(12, frames.Count);
+                        for (int c = 0; c < 3; c++)
+                        {
+                            IEnumerable<IParse> blocks = frames.Skip(4 * c).Take(4);
+                            Assert.Equal(new byte[] { 4, 3, 2, 1 }, blocks.Select(b => b.FieldPD[2]));
+                            Assert.Equal(chars[c].FieldINFO, blocks.SelectMany(b => ((IMessage)b).FieldINFO));
+                        }
+                    }
+                }
+                finally
+                {
+                    Call(form, "closeSerial");
+                    device.Close();
+                }
+            });
+        }
+
+        [Fact]
+        public void FirmwareUpgrade_ADowngradeThenItsResult()
+        {
+            OnFormThread(() =>
+            {
+                HarnessForm form = new HarnessForm();
+                Assert.NotEqual(IntPtr.Zero, form.Handle);
+                Call(form, "Form1_Load", form, EventArgs.Empty);
+                List<string> shown = AnswerMessageBoxes();
+                Field("coreObj").SetValue(form, CoreFactory.GetCore());
+                Field("upd").SetValue(form, new Updater(2, "fw.bin", 1, 0, 0, 64, false, 10, 4096));
+
+                // the updater warns of the downgrade, goes on, and then gives its result
+                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.Downgrade, "1.0.0");
+                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.None, string.Empty);
+                Assert.Equal(new[] { "Warning: downgrade.", "Updating successful." }, shown);
+                Assert.Null(Field("upd").GetValue(form));
             });
         }
 

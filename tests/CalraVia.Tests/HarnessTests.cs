@@ -143,6 +143,15 @@ namespace CalraVia.Tests
             return typeof(HarnessForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(form, args);
         }
 
+        /// <summary>A form with its window, loaded as at the program's start.</summary>
+        private static HarnessForm LoadedForm()
+        {
+            HarnessForm form = new HarnessForm();
+            Assert.NotEqual(IntPtr.Zero, form.Handle);
+            Call(form, "Form1_Load", form, EventArgs.Empty);
+            return form;
+        }
+
         private static FieldInfo Field(string name)
         {
             return typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
@@ -266,9 +275,7 @@ namespace CalraVia.Tests
         {
             OnFormThread(() =>
             {
-                HarnessForm form = new HarnessForm();
-                Assert.NotEqual(IntPtr.Zero, form.Handle);
-                Call(form, "Form1_Load", form, EventArgs.Empty);
+                HarnessForm form = LoadedForm();
                 List<string> shown = AnswerMessageBoxes();
                 ((ComboBox)Field("cmbPortHC").GetValue(form)).DataSource = new List<string> { _pair.Port1 };
                 try
@@ -313,9 +320,7 @@ namespace CalraVia.Tests
             }
             OnFormThread(() =>
             {
-                HarnessForm form = new HarnessForm();
-                Assert.NotEqual(IntPtr.Zero, form.Handle);
-                Call(form, "Form1_Load", form, EventArgs.Empty);
+                HarnessForm form = LoadedForm();
                 Core device = new Core();
                 device.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
                 // the device keeps each frame and acknowledges it
@@ -378,9 +383,7 @@ namespace CalraVia.Tests
         {
             OnFormThread(() =>
             {
-                HarnessForm form = new HarnessForm();
-                Assert.NotEqual(IntPtr.Zero, form.Handle);
-                Call(form, "Form1_Load", form, EventArgs.Empty);
+                HarnessForm form = LoadedForm();
                 List<string> shown = AnswerMessageBoxes();
                 Field("coreObj").SetValue(form, CoreFactory.GetCore());
                 Field("upd").SetValue(form, new Updater(2, "fw.bin", 1, 0, 0, 64, false, 10, 4096));
@@ -401,9 +404,7 @@ namespace CalraVia.Tests
                 "<item direction='Sending' command='AskHwVersion'/></session></PELSARIO>");
             OnFormThread(() =>
             {
-                HarnessForm form = new HarnessForm();
-                Assert.NotEqual(IntPtr.Zero, form.Handle);
-                Call(form, "Form1_Load", form, EventArgs.Empty);
+                HarnessForm form = LoadedForm();
                 Core device = new Core();
                 device.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
                 // the device acknowledges each frame that is not an acknowledgement

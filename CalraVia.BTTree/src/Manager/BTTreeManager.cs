@@ -65,7 +65,7 @@ namespace CalraVia.BTTree.Manager
 
     private delegate void SafeApplyThemeCallback();
 
-    private delegate void SafeUpdateBTTreeGraphicCallBack(ProjectValidityGroup prjValidityList, bool updateGraphic);
+    private delegate void SafeUpdateBTTreeGraphicCallBack(ProjectValidityGroup prjValidityGroup, bool updateGraphic);
 
     public override UserControl TheControl
     {
@@ -109,7 +109,7 @@ namespace CalraVia.BTTree.Manager
       // In the application there is a file, called xmlBTTreePath, used to configure BTTree contents.
       if (!File.Exists(_xmlBTTreePath))
       {
-        throw new BTException(string.Format(CalraVia.BTTree.Localization.Localize.GetString("err.xmlNotValidOrNotPresent"), _xmlBTTreePath));
+        throw new BTException(string.Format(Localize.GetString("err.xmlNotValidOrNotPresent"), _xmlBTTreePath));
       }
 
       var doc = new XmlDocument();
@@ -125,7 +125,7 @@ namespace CalraVia.BTTree.Manager
       {
         // Any load failure, such as malformed XML, is reported with the same message as a missing
         // file.
-        throw new BTException(string.Format(CalraVia.BTTree.Localization.Localize.GetString("err.xmlNotValidOrNotPresent"), _xmlBTTreePath));
+        throw new BTException(string.Format(Localize.GetString("err.xmlNotValidOrNotPresent"), _xmlBTTreePath));
       }
 
       // Parsing of the file, containing the description of the items, which will be shown into BTTree.
@@ -258,20 +258,20 @@ namespace CalraVia.BTTree.Manager
 
     private FontStyle CreateFontStyle(bool bold, bool italic, bool underline)
     {
-      FontStyle Font = FontStyle.Regular;
+      FontStyle fontStyle = FontStyle.Regular;
       if (bold)
       {
-        Font |= FontStyle.Bold;
+        fontStyle |= FontStyle.Bold;
       }
       if (italic)
       {
-        Font |= FontStyle.Italic;
+        fontStyle |= FontStyle.Italic;
       }
       if (underline)
       {
-        Font |= FontStyle.Underline;
+        fontStyle |= FontStyle.Underline;
       }
-      return Font;
+      return fontStyle;
     }
 
     /// <summary>
@@ -287,13 +287,13 @@ namespace CalraVia.BTTree.Manager
       }
 
       //warning style
-      foreach (var warnningItem in prjVal.GetWarnings())
+      foreach (var warningItem in prjVal.GetWarnings())
       {
         // Leaves that have no entry in the mapping are skipped. Each mapped value is expected to
         // be a list of node ids.
-        if (htLeafNodeIDs.ContainsKey(warnningItem.Leaf))
+        if (htLeafNodeIDs.ContainsKey(warningItem.Leaf))
         {
-          foreach (var item in htLeafNodeIDs[warnningItem.Leaf] as List<string>)
+          foreach (var item in htLeafNodeIDs[warningItem.Leaf] as List<string>)
           {
             var node = _nodeCollection.GetNode(item);
             node.NodeClass = "NodeWarning";
@@ -370,10 +370,10 @@ namespace CalraVia.BTTree.Manager
       }
     }
 
-    public bool SetFontColor(string nodeId, Color c, bool extendToChild)
+    public bool SetFontColor(string nodeId, Color color, bool extendToChild)
     {
       List<BTTreeTreeNode> listOfNodes = _nodeCollection.GetAffectedNodes(nodeId, extendToChild);
-      return _bttreeInst.SetFontColor(listOfNodes, c);
+      return _bttreeInst.SetFontColor(listOfNodes, color);
     }
 
     public void ResetNodeStyleToDefault()
@@ -484,8 +484,8 @@ namespace CalraVia.BTTree.Manager
     private void UpdateModel(ProjectValidityGroup prjValidityGroup)
     {
       _nodeCollection.SetClassToAllNodes("NodeValid");
-      // Validity is gathered for this component's id together with the group id -100.
-      var selectedIds = new int[2] { Id, -100 };
+      // Validity is gathered for this component's id together with the rules validator's own result.
+      var selectedIds = new int[2] { Id, ProjectValidityUtility.SVM_OWNER_ID };
       List<ProjectValidity> prjvalList = ProjectValidityUtility.GetProjectsValidityFromIds(prjValidityGroup, selectedIds);
 
       List<ValidityItem> warnings = ProjectValidityUtility.GetValidityItemBySeverity(prjvalList, Severity.WARN);

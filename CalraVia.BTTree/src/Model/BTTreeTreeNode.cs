@@ -154,16 +154,16 @@ namespace CalraVia.BTTree.Model
       LocalizeTag = localize;
 
       /// Reading node id
-      string avName = "id";
-      if (node.Attributes[avName] != null)
+      string attributeName = "id";
+      if (node.Attributes[attributeName] != null)
       {
-        _id = node.Attributes[avName].Value;
+        _id = node.Attributes[attributeName].Value;
       }
       else
       {
         // Every node must have an id, and a duplicate id makes htNodes.Add throw. The root node
         // itself is not added to the table here.
-        throw new BTException(string.Format(Localize.GetString("err.attributeMandatory"), avName, node.Name));
+        throw new BTException(string.Format(Localize.GetString("err.attributeMandatory"), attributeName, node.Name));
       }
 
       /// Checking if node is linked to other bttree
@@ -174,10 +174,10 @@ namespace CalraVia.BTTree.Model
       }
 
       /// Reading node text.
-      avName = "text";
-      if (node.Attributes[avName] != null)
+      attributeName = "text";
+      if (node.Attributes[attributeName] != null)
       {
-        TextId = node.Attributes[avName].Value;
+        TextId = node.Attributes[attributeName].Value;
 
         /// Setting the node text.
         this.Text = GetNodeDescription();
@@ -192,7 +192,7 @@ namespace CalraVia.BTTree.Model
         }
         else
         {
-          throw new BTException(string.Format(Localize.GetString("err.attributeMandatory"), avName, node.Name));
+          throw new BTException(string.Format(Localize.GetString("err.attributeMandatory"), attributeName, node.Name));
         }
       }
 
@@ -243,22 +243,22 @@ namespace CalraVia.BTTree.Model
         this._childNodes = new List<BTTreeTreeNode>();
       }
 
-      foreach (XmlNode node2 in node.SelectNodes("node"))
+      foreach (XmlNode childNode in node.SelectNodes("node"))
       {
         // Children receive the caller's imagePath and nodeClass, not this node's own overrides,
         // while the dynamic flag and localize setting are inherited from the parent.
-        var tmpnodo = new BTTreeTreeNode(node2, false, imagePath, nodeClass, _id, _isDynamic, htNodes, localize);
-        this._childNodes.Add(tmpnodo);
-        htNodes.Add(tmpnodo.Id, tmpnodo);
+        var child = new BTTreeTreeNode(childNode, false, imagePath, nodeClass, _id, _isDynamic, htNodes, localize);
+        this._childNodes.Add(child);
+        htNodes.Add(child.Id, child);
       }
 
       // if node is dynamic node and have not fatherId configured, use the node parent information
       if (this._isDynamic)
       {
-        avName = "fatherId";
-        if (node.Attributes[avName] != null)
+        attributeName = "fatherId";
+        if (node.Attributes[attributeName] != null)
         {
-          this._fatherId = node.Attributes[avName].Value;
+          this._fatherId = node.Attributes[attributeName].Value;
         }
       }
     }

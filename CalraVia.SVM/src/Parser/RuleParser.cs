@@ -28,7 +28,7 @@ namespace CalraVia.SVM.Parser
             {
                 try
                 {
-                    string nameAttr = "name";
+                    string nameAttr = SVMConstants.SVM_XML_ATTR_NAME;
                     if (node.Attributes[nameAttr] == null)
                     {
                         throw new BTException(

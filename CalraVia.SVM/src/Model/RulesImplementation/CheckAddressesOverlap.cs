@@ -23,7 +23,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
             {
                 // Text and comment children, and the wrongLeaf read by Rule, are skipped; each other
                 // element describes one source of addresses.
-                if (n.NodeType == XmlNodeType.Element && n.Name != "wrongLeaf")
+                if (n.NodeType == XmlNodeType.Element && n.Name != SVMConstants.SVM_XML_ATTR_WRONGLEAF)
                 {
                     NodesIdentifier lowerBound = RuleParser.ParseNodeIdentifier(n, "lowerBound");
                     NodesIdentifier upperBound = RuleParser.ParseNodeIdentifier(n, "upperBound");
@@ -34,7 +34,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
                     if (lowerBound == null) 
                         // per includere le <leaf>
                     {
-                        lowerBound = RuleParser.ParseNodeIdentifier(n, "leaf");
+                        lowerBound = RuleParser.ParseNodeIdentifier(n, SVMConstants.SVM_XML_LEAF);
                         upperBound = null;
                         isSingle = null;    
                     }

@@ -54,7 +54,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
         {
             // Severity is mandatory and may only be warning, blocking or error, in any case;
             // anything else stops the rule from loading.
-            string attrib = "severity";
+            string attrib = SVMConstants.SVM_XML_ATTR_SEVERITY;
             
             if (  node.Attributes[attrib] == null )
             {
@@ -70,7 +70,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
                 default: throw new BTException(string.Format(Localize.GetString("err.SeverityNotValid"), severityValue));
             }
 
-            attrib = "messageKey";
+            attrib = SVMConstants.SVM_XML_ATTR_MESSAGEKEY;
             if (node.Attributes[attrib] != null)
                 _messageKey = node.Attributes[attrib].Value;
             else
@@ -78,7 +78,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
 
            // The optional wrongLeaf child overrides where errors are reported, see the WrongLeaf
            // region below.
-           XmlNode wrongLeafNode = node.SelectSingleNode("wrongLeaf");
+           XmlNode wrongLeafNode = node.SelectSingleNode(SVMConstants.SVM_XML_ATTR_WRONGLEAF);
            if (wrongLeafNode != null)
            {
                WrongLeaf = RuleParser.ParseNodeIdentifier(wrongLeafNode);
@@ -126,35 +126,35 @@ namespace CalraVia.SVM.Model.RulesImplementation
         {
             switch (type)
             {
-                case RuleType.ComplexInRange: return "SVM.Messages.ComplexInRange";
-                case RuleType.ComplexOutOfRange: return "SVM.Messages.ComplexOutOfRange";
-                case RuleType.Conflict: return "SVM.Messages.Conflict";
-                case RuleType.Dependency: return "SVM.Messages.Dependency";
-                case RuleType.Equality: return "SVM.Messages.Equality";
-                case RuleType.Exclusion: return "SVM.Messages.Exclusion";
-                case RuleType.ExistOnValue: return "SVM.Messages.ExistOnValue";
-                case RuleType.Inclusion: return "SVM.Messages.Inclusion";
-                case RuleType.Inequality: return "SVM.Messages.Inequality";
-                case RuleType.InRange: return "SVM.Messages.InRange";
-                case RuleType.InverseConflict: return "SVM.Messages.InverseConflict";
-                case RuleType.InverseDependency: return "SVM.Messages.InverseDependency";
-                case RuleType.MaximumWithValue: return "SVM.Messages.MaximumWithValue";
-                case RuleType.Minimum: return "SVM.Messages.Minimum";
-                case RuleType.MinimumWithValue: return "SVM.Messages.MinimumWithValue";
-                case RuleType.NetMask: return "SVM.Messages.Netmask";
-                case RuleType.NotExistOnValue: return "SVM.Messages.NotExistOnValue";
-                case RuleType.OutOfRange: return "SVM.Messages.OutOfRange";
-                case RuleType.ValueConflict: return "SVM.Messages.ValueConflict";
-                case RuleType.ValueDependency: return "SVM.Messages.ValueDependency";
-                case RuleType.DynamicValueConflict: return "SVM.Messages.DynamicValueConflict";
-                case RuleType.DynamicValueDependency: return "SVM.Messages.DynamicValueDependency";
-                case RuleType.DynamicMaximumWithValue: return "SVM.Messages.DynamicMaximumWithValue";
-                case RuleType.DynamicMinimumWithValue: return "SVM.Messages.DynamicMinimumWithValue";
+                case RuleType.ComplexInRange: return SVMConstants.SVM_XML_DEFAULTMESSAGES_COMPLEXINRANGE;
+                case RuleType.ComplexOutOfRange: return SVMConstants.SVM_XML_DEFAULTMESSAGES_COMPLEXOUTOFRANGE;
+                case RuleType.Conflict: return SVMConstants.SVM_XML_DEFAULTMESSAGES_CONFLICT;
+                case RuleType.Dependency: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DEPENDENCY;
+                case RuleType.Equality: return SVMConstants.SVM_XML_DEFAULTMESSAGES_EQUALITY;
+                case RuleType.Exclusion: return SVMConstants.SVM_XML_DEFAULTMESSAGES_EXCLUSION;
+                case RuleType.ExistOnValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_EXISTONVALUE;
+                case RuleType.Inclusion: return SVMConstants.SVM_XML_DEFAULTMESSAGES_INCLUSION;
+                case RuleType.Inequality: return SVMConstants.SVM_XML_DEFAULTMESSAGES_INEQUALITY;
+                case RuleType.InRange: return SVMConstants.SVM_XML_DEFAULTMESSAGES_INRANGE;
+                case RuleType.InverseConflict: return SVMConstants.SVM_XML_DEFAULTMESSAGES_INVERSECONFLICT;
+                case RuleType.InverseDependency: return SVMConstants.SVM_XML_DEFAULTMESSAGES_INVERSEDEPENDENCY;
+                case RuleType.MaximumWithValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_MAXIMUMWITHVALUE;
+                case RuleType.Minimum: return SVMConstants.SVM_XML_DEFAULTMESSAGES_MINIMUM;
+                case RuleType.MinimumWithValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_MINIMUMWITHVALUE;
+                case RuleType.NetMask: return SVMConstants.SVM_XML_DEFAULTMESSAGES_NETMASK;
+                case RuleType.NotExistOnValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_NOTEXISTONVALUE;
+                case RuleType.OutOfRange: return SVMConstants.SVM_XML_DEFAULTMESSAGES_OUTOFRANGE;
+                case RuleType.ValueConflict: return SVMConstants.SVM_XML_DEFAULTMESSAGES_VALUECONFLICT;
+                case RuleType.ValueDependency: return SVMConstants.SVM_XML_DEFAULTMESSAGES_VALUEDEPENDENCY;
+                case RuleType.DynamicValueConflict: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DYNAMICVALUECONFLICT;
+                case RuleType.DynamicValueDependency: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DYNAMICVALUEDEPENDENCY;
+                case RuleType.DynamicMaximumWithValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DYNAMICMAXIMUMWITHVALUE;
+                case RuleType.DynamicMinimumWithValue: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DYNAMICMINIMUMWITHVALUE;
                 // The address variant shares its default message with the plain dynamic
                 // dependency.
-                case RuleType.DynamicValueDependencyForAddresses: return "SVM.Messages.DynamicValueDependency";
-                case RuleType.SubnetMaskCheck: return "SVM.Messages.SubnetNetmask";
-                case RuleType.AddressesOverlap: return "SVM.Messages.AddressesOverlap";
+                case RuleType.DynamicValueDependencyForAddresses: return SVMConstants.SVM_XML_DEFAULTMESSAGES_DYNAMICVALUEDEPENDENCY;
+                case RuleType.SubnetMaskCheck: return SVMConstants.SVM_XML_DEFAULTMESSAGES_SubnetNETMASK;
+                case RuleType.AddressesOverlap: return SVMConstants.SVM_XML_DEFAULTMESSAGES_AddressOverlap;
                 default: throw new Exception();
             }
         }

@@ -19,8 +19,8 @@ namespace CalraVia.SVM.Model.RulesImplementation.DependencyRules
         internal DependencyBaseRule(XmlNode node, RuleType ruleType)
             : base(node, ruleType)
         {
-            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("masterLeaf"));
-            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("slaveLeaf"));
+            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAF));
+            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAF));
         }
 
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)

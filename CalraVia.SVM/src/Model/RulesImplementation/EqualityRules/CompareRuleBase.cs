@@ -21,9 +21,9 @@ namespace CalraVia.SVM.Model.RulesImplementation.EqualityRules
         internal CompareRuleBase(XmlNode node, RuleType rtype)
             : base(node, rtype)
         {
-            _leafValues = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("slaveLeaf"));
+            _leafValues = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAF));
 
-            _value = node.SelectSingleNode("value").InnerText;
+            _value = node.SelectSingleNode(SVMConstants.SVM_XML_VALUE).InnerText;
         }
 
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)

@@ -21,9 +21,9 @@ namespace CalraVia.SVM.Model.RulesImplementation.ExistOnValueRules
         internal ExistOnValueBaseRule(XmlNode n, RuleType rtype)
             : base(n, rtype)
         {
-            _master = RuleParser.ParseNodeIdentifier(n.SelectSingleNode("masterLeaf"));
-            _slave = RuleParser.ParseNodeIdentifier(n.SelectSingleNode("slaveLeaf"));
-            _value = n.SelectSingleNode("masterLeafValue").InnerText;
+            _master = RuleParser.ParseNodeIdentifier(n.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAF));
+            _slave = RuleParser.ParseNodeIdentifier(n.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAF));
+            _value = n.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAFVALUE).InnerText;
         }
 
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)

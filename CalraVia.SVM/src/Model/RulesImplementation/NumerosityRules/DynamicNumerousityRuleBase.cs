@@ -22,13 +22,13 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         internal NumerousityRuleBase(XmlNode node, RuleType rtype)
             : base(node, rtype)
         {
-            _leaf = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("leaf"));
+            _leaf = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_LEAF));
             
-            string strValue = node.SelectSingleNode("count").InnerText;
+            string strValue = node.SelectSingleNode(SVMConstants.SVM_XML_COUNT).InnerText;
             // A non-integer count is rejected at construction with a localized message.
             if (!int.TryParse(strValue, out _count))
             {
-                throw new BTException(string.Format(Localize.GetString("SVM.Messages.Numeric"), "count", strValue));
+                throw new BTException(string.Format(Localize.GetString("SVM.Messages.Numeric"), SVMConstants.SVM_XML_COUNT, strValue));
             }
         }
 

@@ -1,4 +1,5 @@
 using System.Xml;
+using CalraVia.SVM.Utility;
 
 namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
 {
@@ -13,7 +14,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         internal StaticNumerousityWithValueRuleBase(XmlNode node, RuleType rtype)
             : base(node, rtype)
         {
-            _compareValue = node.SelectSingleNode("value").InnerText;
+            _compareValue = node.SelectSingleNode(SVMConstants.SVM_XML_VALUE).InnerText;
         }
 
         protected override bool Check(int count, XmlNodeList nl)

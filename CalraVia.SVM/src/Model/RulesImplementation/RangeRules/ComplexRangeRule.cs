@@ -29,8 +29,8 @@ namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
         {
             // A missing addendum child node makes SelectSingleNode return null, and the
             // constructor then fails to parse the rule.
-            _lowerBoudLeafAddendum = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("masterLeafLowerBoundAddendum"));
-            _upperBoudLeafAddendum = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("masterLeafUpperBoundAddendum"));
+            _lowerBoudLeafAddendum = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_LOWERBOUNDLEAFADDENDUM));
+            _upperBoudLeafAddendum = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_UPPERBOUNDLEAFADDENDUM));
         }
 
         /// <summary>

@@ -26,11 +26,11 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules
             // Both identifiers and both values are read once here, so a rule node without
             // slaveLeaf, masterLeaf, slaveLeafValue or masterLeafValue fails at construction, not
             // at validation.
-            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("slaveLeaf"));
-            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("masterLeaf"));
+            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAF));
+            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAF));
 
-            _slaveLeafValue = node.SelectSingleNode("slaveLeafValue").InnerText;
-            _masterLeafValue = node.SelectSingleNode("masterLeafValue").InnerText;
+            _slaveLeafValue = node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAFVALUE).InnerText;
+            _masterLeafValue = node.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAFVALUE).InnerText;
         }
 
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)

@@ -117,7 +117,7 @@ namespace CalraVia.SVM
         {
             ProjectValidity prjValidity = new ProjectValidity();
             // The whole-project result is tagged with owner id -100.
-            prjValidity.OwnerId = -100;
+            prjValidity.OwnerId = ProjectValidityUtility.SVM_OWNER_ID;
 
             // Every rule result is merged into one ProjectValidity; with no rules the result is an
             // empty validity.

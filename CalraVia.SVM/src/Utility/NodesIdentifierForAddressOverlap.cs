@@ -68,8 +68,7 @@ namespace calravia.common.SVM.src.utility
                 {
                     // Each lower bound must have an isSingle value with the same id, otherwise
                     // reading its Value fails.
-                    DynamicValidationInfos isingle = DynamicValidationInfos.GetSingleValidationInfoById(dviLb.Id, dviIsSingleList);
-                    isSingleValue = isingle.Value;
+                    isSingleValue = DynamicValidationInfos.GetSingleValidationInfoById(dviLb.Id, dviIsSingleList).Value;
 
                     if(areUbound && isSingleValue.Equals(this._isSingleNodeValue))
                     {

@@ -38,8 +38,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
                         upperBound = null;
                         isSingle = null;    
                     }
-                    NodesIdentifierForAddressOverlap id = new NodesIdentifierForAddressOverlap(lowerBound, upperBound, isSingle);
-                    nodeIdentifierList.Add(id);
+                    nodeIdentifierList.Add(new NodesIdentifierForAddressOverlap(lowerBound, upperBound, isSingle));
                 }
             }
 
@@ -63,8 +62,7 @@ namespace CalraVia.SVM.Model.RulesImplementation
                     item.ItemId = overlap.Id;
                     item.Severity = GetSeverity();
 
-                    string[] sa = { overlap.Value };
-                    item.ItemValidityDescription = GetErrorMessage(sa);
+                    item.ItemValidityDescription = GetErrorMessage(overlap.Value);
                     item.Leaf = GetWrongLeaf(overlap.NodeIdentifier);
                     item.DataSource = GetWrongLeafDataSource(overlap.NodeIdentifier);
                     item.RelativeLeaf = GetWrongLeafLeaf(overlap.NodeIdentifier);

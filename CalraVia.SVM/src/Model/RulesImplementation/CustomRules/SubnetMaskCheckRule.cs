@@ -130,14 +130,13 @@ namespace CalraVia.SVM.Model.RulesImplementation.CustomRules
         {
             // The message receives a description and value for the address, router and mask, in
             // that order.
-            string[] argomenti = new string[]{GetLeafDescription(htLeafDescription, _ipAddress.GetWrongLeaf()),
+            return new string[]{GetLeafDescription(htLeafDescription, _ipAddress.GetWrongLeaf()),
                             address,
                             GetLeafDescription(htLeafDescription, _routerAddress.GetWrongLeaf()),
                             router,
                             GetLeafDescription(htLeafDescription, _subnetMask.GetWrongLeaf()),
                             mask
             };
-            return argomenti;
         }
         #endregion Private Memebers
     }

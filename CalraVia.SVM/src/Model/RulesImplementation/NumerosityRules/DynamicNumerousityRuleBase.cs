@@ -116,7 +116,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         /// </summary>
         protected Hashtable GetValuesWithFault(Hashtable ht, int count)
         {
-            Hashtable ht2 = new Hashtable();
+            Hashtable faultyValues = new Hashtable();
             foreach (DictionaryEntry dict in ht)
             {
                 int currentCount;
@@ -124,19 +124,18 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
                 {
                     if (!CheckCount(count, currentCount))
                     {
-                        ht2.Add(dict.Key, dict.Value);
+                        faultyValues.Add(dict.Key, dict.Value);
                     }
                 }
                 
             }
 
-            return ht2;
+            return faultyValues;
         }
 
         private Hashtable Check(List<DynamicValidationInfos> values, int count)
         {
-            Hashtable ht = GetValuesWithFault(GetValuesOccurrencies(values), count);
-            return ht;
+            return GetValuesWithFault(GetValuesOccurrencies(values), count);
         }
 
         private List<DynamicValidationInfos> GetValidationInfosWithValue(List<DynamicValidationInfos> values, string value)

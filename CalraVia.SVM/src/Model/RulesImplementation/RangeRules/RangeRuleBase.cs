@@ -21,10 +21,8 @@ namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
         internal RangeRuleBase(XmlNode n, RuleType rtype)
             : base(n, rtype)
         {
-            RuleType rt = rtype;
-
             // Any other rule type leaves the enum field at its default value.
-            switch (rt)
+            switch (rtype)
             {
                 case RuleType.InRange:
                 case RuleType.Inclusion:
@@ -51,17 +49,17 @@ namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
             {
                 // The range is built per item, so bounds can depend on the item being checked.
                 Range r = CreateRange(leafValue);
-                ulong tempUL;
+                ulong value;
                 // A value that is not an unsigned integer, such as "-1" or "abc", is always
                 // reported, whatever the range.
-                bool toset = ulong.TryParse(leafValue.Value, out tempUL);
+                bool isValid = ulong.TryParse(leafValue.Value, out value);
 
-                if (toset)
+                if (isValid)
                 {
-                    toset = r.Evaluate(tempUL);
+                    isValid = r.Evaluate(value);
                 }
 
-                if (!toset)
+                if (!isValid)
                 {
                     ValidityItem vi = new ValidityItem();
                     vi.Severity = GetSeverity();

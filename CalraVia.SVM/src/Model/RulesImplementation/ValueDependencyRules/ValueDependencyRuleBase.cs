@@ -36,14 +36,14 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)
         {
             ProjectValidity projVal = new ProjectValidity();
-            List<DynamicValidationInfos> dvi = SVMUtility.RetrieveValues(doc, _slave);              //leaf slave
+            List<DynamicValidationInfos> slaveValues = SVMUtility.RetrieveValues(doc, _slave);              //leaf slave
 
-            List<DynamicValidationInfos> dvi2 = SVMUtility.RetrieveValues(doc, _master);             //leaf master
+            List<DynamicValidationInfos> masterValues = SVMUtility.RetrieveValues(doc, _master);             //leaf master
 
             
             // Each master occurrence equal to the master value is checked on its own, so two
             // matching master items can yield two validity items, each tagged with its own Id.
-            foreach (var item in dvi2)
+            foreach (var item in masterValues)
             {
                 var value = item.Value;
                 // Comparison is ordinal and case-sensitive; "On" does not match "on".
@@ -51,7 +51,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules
                 {
                     // When the master item has no Id, any slave item with the value counts,
                     // whatever its Id.
-                    bool exist = ExistInfoWithIDAndValue(dvi, item.Id, _slaveLeafValue);
+                    bool exist = ExistInfoWithIDAndValue(slaveValues, item.Id, _slaveLeafValue);
 
                     if (!Check(exist))
                     {

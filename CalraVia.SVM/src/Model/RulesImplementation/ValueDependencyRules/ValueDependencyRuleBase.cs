@@ -26,24 +26,24 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules
             // Both identifiers and both values are read once here, so a rule node without
             // slaveLeaf, masterLeaf, slaveLeafValue or masterLeafValue fails at construction, not
             // at validation.
-            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("slaveLeaf"));
-            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("masterLeaf"));
+            _slave = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAF));
+            _master = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAF));
 
-            _slaveLeafValue = node.SelectSingleNode("slaveLeafValue").InnerText;
-            _masterLeafValue = node.SelectSingleNode("masterLeafValue").InnerText;
+            _slaveLeafValue = node.SelectSingleNode(SVMConstants.SVM_XML_SLAVELEAFVALUE).InnerText;
+            _masterLeafValue = node.SelectSingleNode(SVMConstants.SVM_XML_MASTERLEAFVALUE).InnerText;
         }
 
         internal override CalraVia.Core.Validation.ProjectsValidity.ProjectValidity Validate(XmlDocument doc, Hashtable htLeafDescription)
         {
             ProjectValidity projVal = new ProjectValidity();
-            List<DynamicValidationInfos> dvi = SVMUtility.RetrieveValues(doc, _slave);              //leaf slave
+            List<DynamicValidationInfos> slaveValues = SVMUtility.RetrieveValues(doc, _slave);              //leaf slave
 
-            List<DynamicValidationInfos> dvi2 = SVMUtility.RetrieveValues(doc, _master);             //leaf master
+            List<DynamicValidationInfos> masterValues = SVMUtility.RetrieveValues(doc, _master);             //leaf master
 
             
             // Each master occurrence equal to the master value is checked on its own, so two
             // matching master items can yield two validity items, each tagged with its own Id.
-            foreach (var item in dvi2)
+            foreach (var item in masterValues)
             {
                 var value = item.Value;
                 // Comparison is ordinal and case-sensitive; "On" does not match "on".
@@ -51,7 +51,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules
                 {
                     // When the master item has no Id, any slave item with the value counts,
                     // whatever its Id.
-                    bool exist = ExistInfoWithIDAndValue(dvi, item.Id, _slaveLeafValue);
+                    bool exist = ExistInfoWithIDAndValue(slaveValues, item.Id, _slaveLeafValue);
 
                     if (!Check(exist))
                     {

@@ -22,13 +22,13 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         internal NumerousityRuleBase(XmlNode node, RuleType rtype)
             : base(node, rtype)
         {
-            _leaf = RuleParser.ParseNodeIdentifier(node.SelectSingleNode("leaf"));
+            _leaf = RuleParser.ParseNodeIdentifier(node.SelectSingleNode(SVMConstants.SVM_XML_LEAF));
             
-            string strValue = node.SelectSingleNode("count").InnerText;
+            string strValue = node.SelectSingleNode(SVMConstants.SVM_XML_COUNT).InnerText;
             // A non-integer count is rejected at construction with a localized message.
             if (!int.TryParse(strValue, out _count))
             {
-                throw new BTException(string.Format(Localize.GetString("SVM.Messages.Numeric"), "count", strValue));
+                throw new BTException(string.Format(Localize.GetString("SVM.Messages.Numeric"), SVMConstants.SVM_XML_COUNT, strValue));
             }
         }
 
@@ -116,7 +116,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         /// </summary>
         protected Hashtable GetValuesWithFault(Hashtable ht, int count)
         {
-            Hashtable ht2 = new Hashtable();
+            Hashtable faultyValues = new Hashtable();
             foreach (DictionaryEntry dict in ht)
             {
                 int currentCount;
@@ -124,19 +124,18 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
                 {
                     if (!CheckCount(count, currentCount))
                     {
-                        ht2.Add(dict.Key, dict.Value);
+                        faultyValues.Add(dict.Key, dict.Value);
                     }
                 }
                 
             }
 
-            return ht2;
+            return faultyValues;
         }
 
         private Hashtable Check(List<DynamicValidationInfos> values, int count)
         {
-            Hashtable ht = GetValuesWithFault(GetValuesOccurrencies(values), count);
-            return ht;
+            return GetValuesWithFault(GetValuesOccurrencies(values), count);
         }
 
         private List<DynamicValidationInfos> GetValidationInfosWithValue(List<DynamicValidationInfos> values, string value)

@@ -754,7 +754,7 @@ namespace Nit.Pelsario.Harness
 				this.createAskModObj();
 		}
 
-		private void Form1_Load(object sender, EventArgs e)
+		private void HarnessForm_Load(object sender, EventArgs e)
 		{
 			this.Text = HarnessForm.CAPTION_HARNESS;
 
@@ -808,7 +808,7 @@ namespace Nit.Pelsario.Harness
 
 		}
 
-		private void Form1_FormClosing(object sender, FormClosingEventArgs e)
+		private void HarnessForm_FormClosing(object sender, FormClosingEventArgs e)
 		{
 			this.closeSerial();
 			this.clearLists();

@@ -19,7 +19,7 @@ namespace Nit.Pelsario.Harness
             this.rdoSimulator = new RadioButton();
             this.rdoHarness = new RadioButton();
             this.grbPort = new GroupBox();
-            this.rdo = new RadioButton();
+            this.rdoETH = new RadioButton();
             this.rdoUSB = new RadioButton();
             this.rdoCOM = new RadioButton();
             this.pnlImage = new Panel();
@@ -65,7 +65,7 @@ namespace Nit.Pelsario.Harness
             this.btnSendMessageHC = new Button();
             this.propGridCommandHC = new PropertyGrid();
             this.lstboxCommandsHC = new ListBox();
-            this.btnBrowse = new Label();
+            this.lblBrowse = new Label();
             this.btnBrowseFor = new Button();
             this.txtBrowseHC = new TextBox();
             this.lblCommands = new Label();
@@ -207,7 +207,7 @@ namespace Nit.Pelsario.Harness
             // grbPort
             // 
             this.grbPort.BackColor = Color.Transparent;
-            this.grbPort.Controls.Add(this.rdo);
+            this.grbPort.Controls.Add(this.rdoETH);
             this.grbPort.Controls.Add(this.rdoUSB);
             this.grbPort.Controls.Add(this.rdoCOM);
             this.grbPort.Enabled = false;
@@ -220,15 +220,15 @@ namespace Nit.Pelsario.Harness
             this.grbPort.Text = "Comunication";
             this.grbPort.Visible = false;
             // 
-            // rdo
+            // rdoETH
             // 
-            this.rdo.AutoSize = true;
-            this.rdo.Location = new Point(118, 16);
-            this.rdo.Name = "rdo";
-            this.rdo.Size = new Size(47, 17);
-            this.rdo.TabIndex = 2;
-            this.rdo.Text = "ETH";
-            this.rdo.UseVisualStyleBackColor = true;
+            this.rdoETH.AutoSize = true;
+            this.rdoETH.Location = new Point(118, 16);
+            this.rdoETH.Name = "rdoETH";
+            this.rdoETH.Size = new Size(47, 17);
+            this.rdoETH.TabIndex = 2;
+            this.rdoETH.Text = "ETH";
+            this.rdoETH.UseVisualStyleBackColor = true;
             // 
             // rdoUSB
             // 
@@ -410,7 +410,7 @@ namespace Nit.Pelsario.Harness
             this.pnlCH.Controls.Add(this.btnSendMessageHC);
             this.pnlCH.Controls.Add(this.propGridCommandHC);
             this.pnlCH.Controls.Add(this.lstboxCommandsHC);
-            this.pnlCH.Controls.Add(this.btnBrowse);
+            this.pnlCH.Controls.Add(this.lblBrowse);
             this.pnlCH.Controls.Add(this.btnBrowseFor);
             this.pnlCH.Controls.Add(this.txtBrowseHC);
             this.pnlCH.Controls.Add(this.lblCommands);
@@ -743,14 +743,14 @@ namespace Nit.Pelsario.Harness
             this.lstboxCommandsHC.TabIndex = 6;
             this.lstboxCommandsHC.SelectedValueChanged += new EventHandler(this.lstboxCommands_SelectedValueChanged);
             // 
-            // btnBrowse
+            // lblBrowse
             // 
-            this.btnBrowse.AutoSize = true;
-            this.btnBrowse.Location = new Point(545, 171);
-            this.btnBrowse.Name = "btnBrowse";
-            this.btnBrowse.Size = new Size(90, 13);
-            this.btnBrowse.TabIndex = 31;
-            this.btnBrowse.Text = "Browse for files ...";
+            this.lblBrowse.AutoSize = true;
+            this.lblBrowse.Location = new Point(545, 171);
+            this.lblBrowse.Name = "lblBrowse";
+            this.lblBrowse.Size = new Size(90, 13);
+            this.lblBrowse.TabIndex = 31;
+            this.lblBrowse.Text = "Browse for files ...";
             // 
             // btnBrowseFor
             // 
@@ -1314,8 +1314,8 @@ namespace Nit.Pelsario.Harness
             this.Controls.Add(this.pnlLogo);
             this.Name = "HarnessForm";
             this.Text = "Harness/Simulator";
-            this.Load += new EventHandler(this.Form1_Load);
-            this.FormClosing += new FormClosingEventHandler(this.Form1_FormClosing);
+            this.Load += new EventHandler(this.HarnessForm_Load);
+            this.FormClosing += new FormClosingEventHandler(this.HarnessForm_FormClosing);
             this.pnlLogo.ResumeLayout(false);
             this.pnlLogo.PerformLayout();
             this.grbWorkAs.ResumeLayout(false);

@@ -39,7 +39,7 @@ namespace Nit.Pelsario.Harness
         private RadioButton rdoSimulator;
         private RadioButton rdoHarness;
         private GroupBox grbPort;
-        private RadioButton rdo;
+        private RadioButton rdoETH;
         private RadioButton rdoUSB;
         private RadioButton rdoCOM;
         private OpenFileDialog openFileDialog;
@@ -58,7 +58,7 @@ namespace Nit.Pelsario.Harness
         private Label lblCationNosbaFileHC;
         private Label lblCommands;
         private ListBox lstboxCommandsHC;
-        private Label btnBrowse;
+        private Label lblBrowse;
         private Button btnBrowseFor;
         private TextBox txtBrowseHC;
         private PropertyGrid propGridCommandHC;

@@ -148,7 +148,7 @@ namespace CalraVia.Tests
         {
             HarnessForm form = new HarnessForm();
             Assert.NotEqual(IntPtr.Zero, form.Handle);
-            Call(form, "Form1_Load", form, EventArgs.Empty);
+            Call(form, "HarnessForm_Load", form, EventArgs.Empty);
             return form;
         }
 
@@ -184,7 +184,7 @@ namespace CalraVia.Tests
                 HarnessForm form = new HarnessForm();
                 Func<string, object[], object> call = (name, args) => Call(form, name, args);
                 Action<string, object> set = (name, value) => Field(name).SetValue(form, value);
-                call("Form1_Load", new object[] { form, EventArgs.Empty });
+                call("HarnessForm_Load", new object[] { form, EventArgs.Empty });
 
                 Core core = CoreFactory.GetCore();
                 core.SetupConfiguration("<PELSARIO><Communication><BaudRate>115200</BaudRate></Communication></PELSARIO>");
@@ -235,7 +235,7 @@ namespace CalraVia.Tests
             OnFormThread(() =>
             {
                 HarnessForm form = new HarnessForm();
-                Call(form, "Form1_Load", form, EventArgs.Empty);
+                Call(form, "HarnessForm_Load", form, EventArgs.Empty);
                 CheckBox retry = (CheckBox)Field("chkRetryCmdHC").GetValue(form);
                 TextBox retries = (TextBox)Field("txtRetryHC").GetValue(form);
 

@@ -532,7 +532,7 @@ namespace Nit.Pelsario.Harness
 			
 			// The payload is 4 header bytes plus the encoded text. Convert.ToUInt16 throws if the
 			// total goes past 65535.
-			ushort infoLenght = Convert.ToUInt16(m.Length+ 4);
+			ushort infoLenght = Convert.ToUInt16(m.Length+ PD_INFOBYTETEXTUALMESSAGE);
 			
 			((IParse)command).FieldPD[2] = (byte) infoLenght;
 			((IParse)command).FieldPD[1] = (byte)(infoLenght >> 8);
@@ -546,7 +546,7 @@ namespace Nit.Pelsario.Harness
 			sendMessage[3] = (byte)text.Length;				
 			// The text bytes start right after the 4 header bytes, so the array length matches the
 			// length put into PD.
-			m.CopyTo(sendMessage, 4);
+			m.CopyTo(sendMessage, PD_INFOBYTETEXTUALMESSAGE);
 			
 			command.FieldINFO  = sendMessage;
 			
@@ -653,7 +653,7 @@ namespace Nit.Pelsario.Harness
 								// Each glyph payload is the 2 byte code, height, width and height
 								// again, then the glyph bits, making 5 header bytes plus the
 								// bitmap.
-								ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 5);
+								ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTEFONTCHAR);
 								cmd.FieldFT = (byte)Command.ProtocolType.MOBILE_ACK;
 								cmd.FieldFC = new byte[1];
 								cmd.FieldFC[0] = 0x69;
@@ -669,7 +669,7 @@ namespace Nit.Pelsario.Harness
 								completeMessage[2] = (byte)graphFonts[i].OriginalImage.Size.Height;
 								completeMessage[3] = (byte)graphFonts[i].OriginalImage.Size.Width;
 								completeMessage[4] = (byte)graphFonts[i].OriginalImage.Size.Height;
-								fileByteArray.CopyTo(completeMessage, 5);
+								fileByteArray.CopyTo(completeMessage, PD_INFOBYTEFONTCHAR);
 								cmd.FieldINFO = completeMessage;
 								// The FCS is set last, after INFO, so it covers the complete glyph
 								// message.
@@ -716,7 +716,7 @@ namespace Nit.Pelsario.Harness
 					{
 						// Plain and language tracks use a 16 bit length. Convert.ToUInt16 throws
 						// once the audio plus its header passes 65535 bytes.
-						ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 4);
+						ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTEAUDIOTRACK);
 						pd[2] = (byte)dataLenght;
 						pd[1] = (byte)(dataLenght >> 8);
 						info = new byte[dataLenght];
@@ -724,14 +724,14 @@ namespace Nit.Pelsario.Harness
 						info[1] = 1;
 						info[2] = 0;
 						info[3] = 0;
-						fileByteArray.CopyTo(info, 4);
+						fileByteArray.CopyTo(info, PD_INFOBYTEAUDIOTRACK);
 						return info;
 					}
 					else if (objectType.ToUpper() == "EXECUTEAUDIOTRACKEX")
 					{
 						// The extended track stores a 32 bit big endian length in PD bytes 1 to 4,
 						// so its FieldPD must be at least 5 bytes long.
-						uint dataLenght = Convert.ToUInt32(fileByteArray.Length + 4);
+						uint dataLenght = Convert.ToUInt32(fileByteArray.Length + PD_INFOBYTEAUDIOTRACK);
 						pd[4] = (byte)dataLenght;
 						pd[3] = (byte)(dataLenght >> 8);
 						pd[2] = (byte)(dataLenght >> 16);
@@ -741,14 +741,14 @@ namespace Nit.Pelsario.Harness
 						info[1] = 1;
 						info[2] = 0;
 						info[3] = 0;
-						fileByteArray.CopyTo(info, 4);
+						fileByteArray.CopyTo(info, PD_INFOBYTEAUDIOTRACK);
 						return info;
 					} 
                     else if (objectType.ToUpper() == "EXECUTELANGAUDIOTRACK")
 					{
 						// The language track has one more header byte than the plain track, so the
 						// audio starts at offset 5.
-						ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 5);
+						ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTELANGAUDIOTRACK);
 						pd[2] = (byte)dataLenght;
 						pd[1] = (byte)(dataLenght >> 8);
 						info = new byte[dataLenght];
@@ -757,7 +757,7 @@ namespace Nit.Pelsario.Harness
 						info[2] = 0;
 						info[3] = 0;
 						info[4] = 0;
-						fileByteArray.CopyTo(info, 5);
+						fileByteArray.CopyTo(info, PD_INFOBYTELANGAUDIOTRACK);
 						return info;
 					}	
 				}
@@ -1007,7 +1007,7 @@ namespace Nit.Pelsario.Harness
 				GraphicObject icon = imageConv.ConvertGrey256ImageToByteArray(image);
 				byte[] fileByteArray = icon.ByteArray;
 				//Set PD
-				ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + 4);
+				ushort dataLenght = Convert.ToUInt16(fileByteArray.Length + PD_INFOBYTEICON);
 				
 				pd[2] = (byte)dataLenght;
 				pd[1] = (byte)(dataLenght >> 8);
@@ -1017,7 +1017,7 @@ namespace Nit.Pelsario.Harness
 				info[1] = 1;
 				info[2] = (byte)image.Size.Width;
 				info[3] = (byte)image.Size.Height;
-				fileByteArray.CopyTo(info,4);
+				fileByteArray.CopyTo(info,PD_INFOBYTEICON);
 			}
 			catch (Exception)
 			{
@@ -1048,7 +1048,7 @@ namespace Nit.Pelsario.Harness
 				GraphicObject icon = imageConv.ConvertBlackAndWhiteImageToByteArray(image);
 				byte[] fileByteArray = icon.ByteArray;
 				//Set PD
-				short dataLenght = Convert.ToInt16(fileByteArray.Length + 4);
+				short dataLenght = Convert.ToInt16(fileByteArray.Length + PD_INFOBYTEICON);
 				
 				pd[2] = (byte)dataLenght;
 				pd[1] = (byte)(dataLenght >> 8);
@@ -1058,7 +1058,7 @@ namespace Nit.Pelsario.Harness
 				info[1] = 1;
 				info[2] = (byte)image.Size.Width;
 				info[3] = (byte)image.Size.Height;
-				fileByteArray.CopyTo(info,4);
+				fileByteArray.CopyTo(info,PD_INFOBYTEICON);
 			}
 			catch (Exception)
 			{

@@ -277,13 +277,13 @@ namespace Nit.Pelsario.Harness
             this.action = StartingAction.CreateGeneralMessage;
             try
             {
-                // FieldFT selects the logged action: 126 maps to AskCreate, 125 to Execute and 127
+                // FieldFT selects the logged action: Ask maps to AskCreate, Execute to Execute and Resp
                 // to ResponseCreate. Any other value is logged as an unknown command.
                 byte msgFT = ((IMessage)message).FieldFT;
 
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                     this.action = StartingAction.AskCreate;
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                 {
                     // An execute message whose required file or text is missing is dropped before
                     // anything is logged or sent.
@@ -292,7 +292,7 @@ namespace Nit.Pelsario.Harness
 
                     this.action = StartingAction.Execute;
                 }
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                     this.action = StartingAction.ResponseCreate;
                 else
                     this.action = StartingAction.UnknownCommand;
@@ -342,14 +342,14 @@ namespace Nit.Pelsario.Harness
 
             try
             {
-                // Mapping as in the other overload, but 126 and 127 log as Ask and Response.
+                // Mapping as in the other overload, but Ask and Resp log as Ask and Response.
                 byte msgFT = ((IMessage)message).FieldFT;
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                 {
                     this.action = StartingAction.Ask;
                     txtActive = false;
                 }
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                 {
                     if (!checkExecuteTypeMessage(message))
                         return;
@@ -361,7 +361,7 @@ namespace Nit.Pelsario.Harness
                         txtActive = false;
                     }
                 }
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                 {
                     this.action = StartingAction.Response;
                     txtActive = false;
@@ -445,11 +445,11 @@ namespace Nit.Pelsario.Harness
             {
                 byte msgFT = ((IMessage)message).FieldFT;
 
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                     this.action = StartingAction.Ask;
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                     this.action = StartingAction.Execute;
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                     this.action = StartingAction.Response;
                 else
                     this.action = StartingAction.UnknownCommand;
@@ -507,7 +507,7 @@ namespace Nit.Pelsario.Harness
 
                 // Only Execute messages are checked and can keep the send controls enabled. Other
                 // types leave txtActive true and action as CreateGeneralMessage.
-                if (msgFT == 125)
+                if (msgFT == (byte)Message.Type.Execute)
                 {
                     if (!checkExecuteTypeMessage(message))
                         return;

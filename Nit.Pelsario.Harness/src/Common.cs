@@ -293,10 +293,7 @@ namespace Nit.Pelsario.Harness
                     System.Xml.Serialization.XmlSerializer serializer = new System.Xml.Serialization.XmlSerializer(typeof(pelsario));
                     using (StreamReader reader = new StreamReader(filePath))
                     {
-                        pelsario returnXml = new pelsario();
-                        returnXml = (pelsario)serializer.Deserialize(reader);
-
-                        return returnXml;
+                        return (pelsario)serializer.Deserialize(reader);
                     }
                 }
                 catch (Exception ex)
@@ -315,12 +312,8 @@ namespace Nit.Pelsario.Harness
                     System.Xml.Serialization.XmlSerializer serializer = new System.Xml.Serialization.XmlSerializer(typeof(FWValidation));
                     using (StreamReader reader = new StreamReader(filePath))
                     {
-                        FWValidation returnXml = new FWValidation();
-
                         // Effettuiamo la deserializzazione
-                        returnXml = (FWValidation)serializer.Deserialize(reader);
-
-                        return returnXml;
+                        return (FWValidation)serializer.Deserialize(reader);
                     }
                 }
                 catch (Exception ex)

@@ -339,18 +339,18 @@ namespace Nit.Pelsario.Harness
 			List<string> list = new List<string>();
 			listManager = new Dictionary<string, IMessage>();
 			
-			bool flag = false;
+			bool isSimulatorCommand = false;
 			//Generic list object command try to cast in IParse type	
 			foreach (string s in CommandController.CommandsList.Keys)
 			{
-				flag = false;
+				isSimulatorCommand = false;
 				//find server command
 				if (((IParse)(CommandController.CommandsList[s])).FieldFT == (byte)Command.ProtocolType.SERVER )
-					flag = true;
+					isSimulatorCommand = true;
 				else if (((IParse)(CommandController.CommandsList[s])).FieldFT == (byte)Command.ProtocolType.MOBILE_ACK )
-					flag = isACKOrNACKExecuteCommand(s);
+					isSimulatorCommand = isACKOrNACKExecuteCommand(s);
 				
-				if (flag)
+				if (isSimulatorCommand)
 				{
 					//store command
 					listManager.Add(s, CommandController.CommandsList[s]);
@@ -1195,8 +1195,7 @@ namespace Nit.Pelsario.Harness
 				// sum.
 				m.FieldPD = new byte[5];
 				//Set the persistent MSB bit flag and last flag bit
-				byte flag = (byte) (0x10 + radix);
-				m.FieldPD[0] = flag;
+				m.FieldPD[0] = (byte) (0x10 + radix);
 				// The block counter goes down from msg_quot to 1, so the block carrying 1 is the
 				// final one and the receiver can tell how many blocks are still to come.
 				int length = msg_quot - i;
@@ -1212,8 +1211,7 @@ namespace Nit.Pelsario.Harness
 				{
 					// fst runs across all blocks, so each block continues from where the previous
 					// one stopped in the source INFO.
-					int k = fst;
-					m.FieldINFO[j] = completeMessage.FieldINFO[k];
+					m.FieldINFO[j] = completeMessage.FieldINFO[fst];
 					fst++;
 				}
 				// The FCS is computed only after FT, FC, PD and INFO are all set, because it

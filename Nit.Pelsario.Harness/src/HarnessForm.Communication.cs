@@ -577,9 +577,9 @@ namespace Nit.Pelsario.Harness
         private StartingAction isReturnAckOrNack(Message msg)
         {
             StartingAction toReturn = StartingAction.None;
-            Message.Type fc = (Message.Type)msg.FieldFT;
+            Message.Type frameType = (Message.Type)msg.FieldFT;
 			
-            if (fc == Message.Type.EXECUTE)
+            if (frameType == Message.Type.EXECUTE)
             {
                 if (msg.FieldFC[0] == 0)
                     toReturn = StartingAction.ExecuteNack;
@@ -607,12 +607,12 @@ namespace Nit.Pelsario.Harness
 
 			if (isChecked)
 			{
-				Message.Type fc = (Message.Type)msg.FieldFT;
-				if (fc == Message.Type.ASK || fc == Message.Type.RESPONSE)
+				Message.Type frameType = (Message.Type)msg.FieldFT;
+				if (frameType == Message.Type.ASK || frameType == Message.Type.RESPONSE)
 				{
 					this.sendAutomaticAck();
 				}
-				else if (fc == Message.Type.EXECUTE)
+				else if (frameType == Message.Type.EXECUTE)
 				{
 					if (msg.FieldFC[0] != 0 && msg.FieldFC[0] != 1)
 						this.sendAutomaticAck();
@@ -1101,9 +1101,9 @@ namespace Nit.Pelsario.Harness
 			resetProgressBar();
 		}
 
-		private void managelblSelectedIcon(string test)
+		private void managelblSelectedIcon(string fileName)
 		{
-			if (string.IsNullOrEmpty(test))
+			if (string.IsNullOrEmpty(fileName))
 			{
 				lblSelectedObject.Visible = false;
 				lblSelectedObject.Text = string.Empty;
@@ -1117,8 +1117,8 @@ namespace Nit.Pelsario.Harness
 
                     // Files ending in "raw" are not loaded as images, so only the label is shown
                     // for them.
-                    if(!test.EndsWith("raw", StringComparison.CurrentCultureIgnoreCase))
-    					loadImageFromStream(test);
+                    if(!fileName.EndsWith("raw", StringComparison.CurrentCultureIgnoreCase))
+    					loadImageFromStream(fileName);
 				}
 				catch (OutOfMemoryException) //if the file has size = 0 I think it is a OutOfMemoryException
 				{

@@ -86,14 +86,13 @@ namespace Nit.Pelsario.Harness
                                     return;
                                 }
 
-                                IMessage[] cmds =
+                                this.blockedMessage =
                                     CommonForCommands.getBlockMessages(
                                         (IMessage)this.propGridCommandHC.SelectedObject,
                                         maxByte);
 
                                 // ackNackBlockedFrames is the number of blocks still to send. It
                                 // is set from the array length before sending starts.
-                                this.blockedMessage = cmds;
                                 this.ackNackBlockedFrames = this.blockedMessage.Length;
                                 sendBlockedFrames();
 
@@ -124,12 +123,11 @@ namespace Nit.Pelsario.Harness
                                     return;
                                 }
 
-                                IMessage[] cmds =
+                                this.blockedMessage =
                                     CommonForCommands.getBlockMessages(
                                         (IMessage)this.propGridCommandHS.SelectedObject,
                                         maxByte);
 
-                                this.blockedMessage = cmds;
                                 this.ackNackBlockedFrames = this.blockedMessage.Length;
                                 sendBlockedFrames();
                             }
@@ -221,7 +219,6 @@ namespace Nit.Pelsario.Harness
         private void sendNFZMessage(int maxbyte)
         {
             if (NFZmessagesCount == 0) { return; }
-            IMessage[] cmds;
 
             // NFZmessagesCount counts the chars not sent yet, so the next one is at
             // msgNFZ.Count - NFZmessagesCount; one char is sent a call.
@@ -229,13 +226,12 @@ namespace Nit.Pelsario.Harness
             {
                 if (msgIndex != -1)
                 {
-                    cmds = CommonForCommands.getBlockMessages(
+                    this.blockedMessage = CommonForCommands.getBlockMessages(
                         this.msgNFZ[this.msgNFZ.Count - this.NFZmessagesCount], 
                         maxbyte);
 
                     // Only the blocks of the current char are tracked; the next char waits for
                     // their ACKs.
-                    this.blockedMessage = cmds;
                     this.ackNackBlockedFrames = this.blockedMessage.Length;
                     sendBlockedFrames();
                     break;
@@ -714,7 +710,6 @@ namespace Nit.Pelsario.Harness
         {
             // Leaves the splitting to coreObj, which logs nothing here.
             this.action = StartingAction.CreateGeneralMessage;
-            bool txtActive = true;
 
             try
             {
@@ -866,11 +861,9 @@ namespace Nit.Pelsario.Harness
         private void sendAutomaticAck()
         {
             // sendAutomaticAck is only effective when an ExecuteAck command is defined.
-            MethodInvoker method = null;
-
             if (commandsHMessage.ContainsKey("ExecuteAck"))
             {
-                if (method == null) method = delegate
+                MethodInvoker method = delegate
                 {
                     createSendMessage(commandsHMessage["ExecuteAck"], true);
                 };

@@ -23,12 +23,11 @@ namespace Nit.Pelsario.Harness
         private void btnStartSessionHS_Click(object sender, EventArgs e)
         {
             action = StartingAction.StartSection;
-            bool configurationReading = true;
             if (!String.IsNullOrEmpty(fileScriptPath))
             {
                 try
                 {
-                    string InternalMessage;
+                    string internalMessage;
                     // read xml session
                     xmlSessions = Common.XmlStringFromFile(fileScriptPath);
                     if (String.IsNullOrEmpty(xmlSessions))
@@ -42,8 +41,8 @@ namespace Nit.Pelsario.Harness
                             MessageBoxIcon.Warning);
                         return;
                     }
-                    InternalMessage = string.Empty;
-                    if (String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "session", out InternalMessage)))
+                    internalMessage = string.Empty;
+                    if (String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "session", out internalMessage)))
                     {
                         MessageBox.Show(String.Format("{0}: {1} {2}.",
                             "The selected file",
@@ -57,8 +56,6 @@ namespace Nit.Pelsario.Harness
                     // open communication - serial port
                     if (coreObj == null)
                     {
-                        // configurationReading is assigned but never read in this handler.
-                        configurationReading = true;
                         if (!openSerial(xmlSessions, cmbPortHS))
                         {
                             MessageBox.Show(String.Format("{0}", "Communication failed."), this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -71,10 +68,9 @@ namespace Nit.Pelsario.Harness
                         // its own "Communication" node; otherwise the current settings are kept.
                         if (coreObj.IsConnected)
                         {
-                            configurationReading = false;
-                            string s = string.Empty;
+                            string communicationText = string.Empty;
                             // verify if the xml try to reconfigurate rs232
-                            if (!String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "Communication", out s)))
+                            if (!String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "Communication", out communicationText)))
                             {
                                 // Closing before reopening releases the port so openSerial can
                                 // take it again with the script's settings.
@@ -233,7 +229,6 @@ namespace Nit.Pelsario.Harness
         private void btnStartSessionHC_Click(object sender, EventArgs e)
         {
             action = StartingAction.StartSection;
-            bool configurationReading = true;
             if (!String.IsNullOrEmpty(fileScriptPath))
             {
                 try
@@ -268,7 +263,6 @@ namespace Nit.Pelsario.Harness
                     // open communication - serial port
                     if (coreObj == null)
                     {
-                        configurationReading = true;
                         if (!openSerial(xmlSessions, cmbPortHC))
                         {
                             MessageBox.Show(String.Format("{0}", "Communication failed."), this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -279,10 +273,9 @@ namespace Nit.Pelsario.Harness
                     {
                         if (coreObj.IsConnected)
                         {
-                            configurationReading = false;
-                            string s = string.Empty;
+                            string communicationText = string.Empty;
                             // verify if the xml try to reconfigurate rs232
-                            if (!String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "Communication", out s)))
+                            if (!String.IsNullOrEmpty(Common.XmlNodeFromFile(fileScriptPath, "Communication", out communicationText)))
                             {
                                 closeSerial();
                                 if (!openSerial(xmlSessions, cmbPortHC))
@@ -314,10 +307,10 @@ namespace Nit.Pelsario.Harness
                 }
                 catch (Exception ex)
                 {
-                    string s = String.Format("{0}: {1}.\n{2}: {3}",
+                    string messageShown = String.Format("{0}: {1}.\n{2}: {3}",
                         "An exception occures during action ", Enum.Format(typeof(StartingAction), action, "G"),
                         "Exception message", ex.Message);
-                    MessageBox.Show(s, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Stop);
+                    MessageBox.Show(messageShown, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Stop);
                     action = StartingAction.None;
                     EnableSendMessage(true);
                     endWorkingSession();
@@ -383,8 +376,8 @@ namespace Nit.Pelsario.Harness
                 MessageBox.Show("The selected command doesn't need to write a textual message", this.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return;
             }
-            frmTextualMessage _frmTxtMsg = new frmTextualMessage();
-            _frmTxtMsg.ShowDialog(this);
+            frmTextualMessage textualMessageForm = new frmTextualMessage();
+            textualMessageForm.ShowDialog(this);
         }
 
         private void chkRetryCmdHS_CheckedChanged(object sender, EventArgs e)

@@ -260,9 +260,9 @@ namespace Nit.Pelsario.Harness
         // Sends of a register segment the device refused.
         private const int MaxRetries = 3;
         // Hardware version and the two process-data bytes of a received AskObjectModel.
-        private TextBox txtHardCv = new TextBox();
-        private TextBox txtbApO = new TextBox();
-        private TextBox txtbApX = new TextBox();
+        private TextBox txtHardwareVersion = new TextBox();
+        private TextBox txtObjectModelN = new TextBox();
+        private TextBox txtObjectModelX = new TextBox();
         #endregion
         private void showExceptionMessageBoxDialog(string exceptionMessage, StartingAction action)
         {
@@ -507,12 +507,12 @@ namespace Nit.Pelsario.Harness
                 MessageFromBox.FieldINFO = infoArg;
                 // The FT byte decides how the frame is labelled in the log. Any value that is not
                 // Ask, Execute or Resp is logged as UnknownCommand but is still sent.
-                Message.Type mezssageType = (Message.Type)MessageFromBox.FieldFT;
-                if (mezssageType == Message.Type.Ask)
+                Message.Type messageType = (Message.Type)MessageFromBox.FieldFT;
+                if (messageType == Message.Type.Ask)
                     action = StartingAction.Ask;
-                else if (mezssageType == Message.Type.Execute)
+                else if (messageType == Message.Type.Execute)
                     action = StartingAction.Execute;
-                else if (mezssageType == Message.Type.Resp)
+                else if (messageType == Message.Type.Resp)
                     action = StartingAction.Response;
                 else
                     action = StartingAction.UnknownCommand;
@@ -664,7 +664,6 @@ namespace Nit.Pelsario.Harness
                 this.Invoke((MethodInvoker)delegate
                 {
                     IMessage r = (IMessage)response;
-                    string rstr = r.ToString();
                     string rstrForListview = r.ToString(22, 22);
                     // Block-send fragment responses get a composite log line and their own action
                     // label. All other messages are logged as Ask.
@@ -686,7 +685,6 @@ namespace Nit.Pelsario.Harness
                         }
                         else
                         {
-                            ResponseBlockSendFragment rResp = (ResponseBlockSendFragment)r;
                             message += string.Concat(",", ((MasDatos)r.FactoryInfo).ToString(22, 22));
 
 
@@ -923,7 +921,7 @@ namespace Nit.Pelsario.Harness
                         if (upd != null)
                             upd.HwV = hwV;
                         buildListViewItem(listViewComunicationFlow, message, StartingAction.Response, listViewComunicationFlow.Font, View.Details, true);
-                        txtHardCv.Text = hwV.ToString();
+                        txtHardwareVersion.Text = hwV.ToString();
                     }
                     else if (r.GetType() == typeof(NAckRegisterSegment))
                     {
@@ -961,16 +959,16 @@ namespace Nit.Pelsario.Harness
                     if (r.GetType() == typeof(AskObjectModel))
                     {
                         // The first two process-data bytes are passed on before the message is
-                        // built. The text read from txtbApO and txtbApX afterwards is what appears
-                        // in the N= and X= parts.
+                        // built. The text read from txtObjectModelN and txtObjectModelX afterwards is
+                        // what appears in the N= and X= parts.
                         SetValueProcessDataAskObjectModel(r.FieldPD[0], r.FieldPD[1]);
                         string message = r.ToString(16, 16);
                         message = String.Concat(message, ", ");
                         message = String.Concat(message, "[N=");
-                        message = String.Concat(message, txtbApO.Text);
+                        message = String.Concat(message, txtObjectModelN.Text);
                         message = String.Concat(message, "," );
                         message = String.Concat(message, "X=");
-                        message = String.Concat(message, txtbApX.Text);
+                        message = String.Concat(message, txtObjectModelX.Text);
                         message = String.Concat(message, "]");
                         buildListViewItem(listViewComunicationFlow, message, StartingAction.AskCreate, listViewComunicationFlow.Font, View.Details, true);
                     }
@@ -1030,7 +1028,7 @@ namespace Nit.Pelsario.Harness
             // process-data byte and the first info byte are both 0x01. Any other pair, such as PD
             // 0x01 with INFO 0x00, is reported as a plain Execute. Both arrays must hold at least
             // one byte, or the indexing throws.
-            if (((IParse)((IMessage)ack)).FieldPD[0] == 0x01 && ((IMessage)ack).FieldINFO[0] == 0x01)
+            if (((IMessage)ack).FieldPD[0] == 0x01 && ((IMessage)ack).FieldINFO[0] == 0x01)
                 return StartingAction.ExecuteAckContinue;
             else
                 return  StartingAction.Execute;
@@ -1115,8 +1113,8 @@ namespace Nit.Pelsario.Harness
         /// </summary>
         private void SetValueProcessDataAskObjectModel(byte pd0, byte pd1)
         {
-            txtbApO.Text = pd0.ToString();
-            txtbApX.Text = pd1.ToString();
+            txtObjectModelN.Text = pd0.ToString();
+            txtObjectModelX.Text = pd1.ToString();
         }
 
         /// <summary>

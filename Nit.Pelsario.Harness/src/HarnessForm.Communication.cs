@@ -114,11 +114,11 @@ namespace Nit.Pelsario.Harness
 			return result;
 		}
 
-        private void coreObj_OnBlockedMessagesEndSending(bool sending)
+        private void coreObj_OnBlockedMessagesEndSending(bool ok)
         {
             if (MessageChk.Checked)
                 MessageBox.Show(string.Format("{0} '{1}' {2}", "Blocked messages sending has terminated with",
-																	sending.ToString(),
+																	ok.ToString(),
 																	"response"), 
                                 this.Text, 
 								MessageBoxButtons.OK, 

@@ -579,7 +579,7 @@ namespace Nit.Pelsario.Harness
         /// Creates the Graphics helper once and subscribes its end event once, so repeated calls do
         /// not add duplicate handlers.
         /// </summary>
-        private void testMultimediaHelper(object message, int buffer)
+        private void sendNFZWithMultimediaHelper(object message, int buffer)
         {
             if (this.mh == null)
             {
@@ -605,12 +605,12 @@ namespace Nit.Pelsario.Harness
             }
         }
 
-        private void mh_OnNFZBlockedMessagesEndSending(bool sending)
+        private void mh_OnNFZBlockedMessagesEndSending(bool ok)
         {
             MessageBox.Show(
                         string.Format("{0} '{1}' {2}",
                         "End sending NFZ messages with",
-                        sending.ToString(),
+                        ok.ToString(),
                         "response"),
 
                         this.Text,

@@ -1135,7 +1135,7 @@ namespace Nit.Pelsario.Harness
             listCommands.Add(obj);
         }
 
-        private void buildListViewItem(ListView lv, object valueItem, StartingAction action, Font f, View listView, bool selectedItem)
+        private void buildListViewItem(ListView lv, object valueItem, StartingAction action, Font f, View view, bool selectedItem)
         {
             // When CommandChk is unchecked, nothing is added to the list view. Callers still store
             // the object in listCommands before calling this.
@@ -1146,7 +1146,7 @@ namespace Nit.Pelsario.Harness
                     strResult = ((IMessage)valueItem).ToString();
                 else strResult = valueItem.ToString();
 
-                lv.View = listView;
+                lv.View = view;
                 ListViewItem lvItem = new ListViewItem(new string[] { strResult, 
                                                                   Enum.Format(typeof(StartingAction), action, "G"), 
                                                                   DateTime.Now.ToString() },
@@ -1173,7 +1173,7 @@ namespace Nit.Pelsario.Harness
             }
         }
 
-        private void buildListViewItem(ListView lv, object valueItem, StartingAction action, Font f, View listView, bool selectedItem, Color foreColorMessage)
+        private void buildListViewItem(ListView lv, object valueItem, StartingAction action, Font f, View view, bool selectedItem, Color foreColorMessage)
         {
 
             if (CommandChk.Checked)
@@ -1189,7 +1189,7 @@ namespace Nit.Pelsario.Harness
                 }
                 else strResult = valueItem.ToString();
 
-                lv.View = listView;
+                lv.View = view;
                 ListViewItem lvItem = new ListViewItem(new string[] { strResult, 
                                                                   Enum.Format(typeof(StartingAction), action, "G"), 
                                                                   DateTime.Now.ToString(),

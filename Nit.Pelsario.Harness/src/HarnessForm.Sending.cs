@@ -86,14 +86,13 @@ namespace Nit.Pelsario.Harness
                                     return;
                                 }
 
-                                IMessage[] cmds =
+                                this.blockedMessage =
                                     CommonForCommands.getBlockMessages(
                                         (IMessage)this.propGridCommandHC.SelectedObject,
                                         maxByte);
 
                                 // ackNackBlockedFrames is the number of blocks still to send. It
                                 // is set from the array length before sending starts.
-                                this.blockedMessage = cmds;
                                 this.ackNackBlockedFrames = this.blockedMessage.Length;
                                 sendBlockedFrames();
 
@@ -124,12 +123,11 @@ namespace Nit.Pelsario.Harness
                                     return;
                                 }
 
-                                IMessage[] cmds =
+                                this.blockedMessage =
                                     CommonForCommands.getBlockMessages(
                                         (IMessage)this.propGridCommandHS.SelectedObject,
                                         maxByte);
 
-                                this.blockedMessage = cmds;
                                 this.ackNackBlockedFrames = this.blockedMessage.Length;
                                 sendBlockedFrames();
                             }
@@ -221,7 +219,6 @@ namespace Nit.Pelsario.Harness
         private void sendNFZMessage(int maxbyte)
         {
             if (NFZmessagesCount == 0) { return; }
-            IMessage[] cmds;
 
             // NFZmessagesCount counts the chars not sent yet, so the next one is at
             // msgNFZ.Count - NFZmessagesCount; one char is sent a call.
@@ -229,13 +226,12 @@ namespace Nit.Pelsario.Harness
             {
                 if (msgIndex != -1)
                 {
-                    cmds = CommonForCommands.getBlockMessages(
+                    this.blockedMessage = CommonForCommands.getBlockMessages(
                         this.msgNFZ[this.msgNFZ.Count - this.NFZmessagesCount], 
                         maxbyte);
 
                     // Only the blocks of the current char are tracked; the next char waits for
                     // their ACKs.
-                    this.blockedMessage = cmds;
                     this.ackNackBlockedFrames = this.blockedMessage.Length;
                     sendBlockedFrames();
                     break;
@@ -277,13 +273,13 @@ namespace Nit.Pelsario.Harness
             this.action = StartingAction.CreateGeneralMessage;
             try
             {
-                // FieldFT selects the logged action: 126 maps to AskCreate, 125 to Execute and 127
+                // FieldFT selects the logged action: Ask maps to AskCreate, Execute to Execute and Resp
                 // to ResponseCreate. Any other value is logged as an unknown command.
                 byte msgFT = ((IMessage)message).FieldFT;
 
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                     this.action = StartingAction.AskCreate;
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                 {
                     // An execute message whose required file or text is missing is dropped before
                     // anything is logged or sent.
@@ -292,7 +288,7 @@ namespace Nit.Pelsario.Harness
 
                     this.action = StartingAction.Execute;
                 }
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                     this.action = StartingAction.ResponseCreate;
                 else
                     this.action = StartingAction.UnknownCommand;
@@ -342,14 +338,14 @@ namespace Nit.Pelsario.Harness
 
             try
             {
-                // Mapping as in the other overload, but 126 and 127 log as Ask and Response.
+                // Mapping as in the other overload, but Ask and Resp log as Ask and Response.
                 byte msgFT = ((IMessage)message).FieldFT;
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                 {
                     this.action = StartingAction.Ask;
                     txtActive = false;
                 }
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                 {
                     if (!checkExecuteTypeMessage(message))
                         return;
@@ -361,7 +357,7 @@ namespace Nit.Pelsario.Harness
                         txtActive = false;
                     }
                 }
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                 {
                     this.action = StartingAction.Response;
                     txtActive = false;
@@ -445,11 +441,11 @@ namespace Nit.Pelsario.Harness
             {
                 byte msgFT = ((IMessage)message).FieldFT;
 
-                if (msgFT == 126)
+                if (msgFT == (byte)Message.Type.Ask)
                     this.action = StartingAction.Ask;
-                else if (msgFT == 125)
+                else if (msgFT == (byte)Message.Type.Execute)
                     this.action = StartingAction.Execute;
-                else if (msgFT == 127)
+                else if (msgFT == (byte)Message.Type.Resp)
                     this.action = StartingAction.Response;
                 else
                     this.action = StartingAction.UnknownCommand;
@@ -507,7 +503,7 @@ namespace Nit.Pelsario.Harness
 
                 // Only Execute messages are checked and can keep the send controls enabled. Other
                 // types leave txtActive true and action as CreateGeneralMessage.
-                if (msgFT == 125)
+                if (msgFT == (byte)Message.Type.Execute)
                 {
                     if (!checkExecuteTypeMessage(message))
                         return;
@@ -583,7 +579,7 @@ namespace Nit.Pelsario.Harness
         /// Creates the Graphics helper once and subscribes its end event once, so repeated calls do
         /// not add duplicate handlers.
         /// </summary>
-        private void testMultimediaHelper(object message, int buffer)
+        private void sendNFZWithMultimediaHelper(object message, int buffer)
         {
             if (this.mh == null)
             {
@@ -609,12 +605,12 @@ namespace Nit.Pelsario.Harness
             }
         }
 
-        private void mh_OnNFZBlockedMessagesEndSending(bool sending)
+        private void mh_OnNFZBlockedMessagesEndSending(bool ok)
         {
             MessageBox.Show(
                         string.Format("{0} '{1}' {2}",
                         "End sending NFZ messages with",
-                        sending.ToString(),
+                        ok.ToString(),
                         "response"),
 
                         this.Text,
@@ -714,7 +710,6 @@ namespace Nit.Pelsario.Harness
         {
             // Leaves the splitting to coreObj, which logs nothing here.
             this.action = StartingAction.CreateGeneralMessage;
-            bool txtActive = true;
 
             try
             {
@@ -866,11 +861,9 @@ namespace Nit.Pelsario.Harness
         private void sendAutomaticAck()
         {
             // sendAutomaticAck is only effective when an ExecuteAck command is defined.
-            MethodInvoker method = null;
-
             if (commandsHMessage.ContainsKey("ExecuteAck"))
             {
-                if (method == null) method = delegate
+                MethodInvoker method = delegate
                 {
                     createSendMessage(commandsHMessage["ExecuteAck"], true);
                 };

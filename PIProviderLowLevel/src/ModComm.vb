@@ -146,20 +146,20 @@ errorHandler:
         End If
         PicBootS.ConfigFile = glPathCOMMON_APPDATA_config
 
-        PicBootS.ErrorLogFile = GetSetting_Renamed("PIC18FBOOT", "errorlog")
+        PicBootS.ErrorLogFile = GetIniSetting("PIC18FBOOT", "errorlog")
         ' Val gives 0 for a missing or non-numeric setting.
-        PicBootS.CommTimeOut = Val(GetSetting_Renamed("PIC18FBOOT", "CommTimeOut"))
-        PicBootS.DebugLevel = Val(GetSetting_Renamed("PIC18FBOOT", "debuglevel"))
-        PicBootS.DeviceMode = Val(GetSetting_Renamed("PIC18FBOOT", "devicemode"))
+        PicBootS.CommTimeOut = Val(GetIniSetting("PIC18FBOOT", "CommTimeOut"))
+        PicBootS.DebugLevel = Val(GetIniSetting("PIC18FBOOT", "debuglevel"))
+        PicBootS.DeviceMode = Val(GetIniSetting("PIC18FBOOT", "devicemode"))
 
         If PicBootS.DeviceMode = 1 Then
             Ins2Log("presetPIC DeviceMode (from PIC18FBOOT/devicemode)=" & PicBootS.DeviceMode, True)
         Else
             Ins2Log("presetPIC DeviceMode Unexpected value(from PIC18FBOOT/devicemode)=" & PicBootS.DeviceMode, True)
         End If
-        PicBootS.MaxRetry = Val(GetSetting_Renamed("PIC18FBOOT", "maxretry"))
+        PicBootS.MaxRetry = Val(GetIniSetting("PIC18FBOOT", "maxretry"))
 
-        PicBootS.EditorFile = GetSetting_Renamed("PIC18FBOOT", "editor")
+        PicBootS.EditorFile = GetIniSetting("PIC18FBOOT", "editor")
 
         Ins2Log("presetPIC deviceName=" & glcDeviceName, True)
         PicBootS.DeviceName = glcDeviceName
@@ -180,7 +180,7 @@ errorHandler:
 
         ' A port of 0 means the number is taken from GENERALE/COMPORT.
         If COMMPORT = 0 Then
-            lCP = Val(GetSetting_Renamed("GENERALE", "COMPORT"))
+            lCP = Val(GetIniSetting("GENERALE", "COMPORT"))
             PicBootS.COMMPORT = "COM" & lCP
         Else
             PicBootS.COMMPORT = "COM" & COMMPORT
@@ -191,7 +191,7 @@ errorHandler:
 
         Dim lBAUD As Integer
 
-        lBAUD = Val(GetSetting_Renamed("GENERALE", "BAUD"))
+        lBAUD = Val(GetIniSetting("GENERALE", "BAUD"))
         PicBootS.BitRate = lBAUD
 
         Ins2Log("presetPIC BitRate (from GENERALE/BAUD)=" & PicBootS.BitRate, True)
@@ -312,7 +312,7 @@ errorHandler:
             Ins2Log("reading DeviceIDPIC", True)
             PicBootS.DeviceCode = ReadDeviceIDPIC()
             Ins2Log("read DeviceIDPIC code=" & PicBootS.DeviceCode, True)
-            PicBootS.DeviceName = GetSetting_Renamed("DEVICELIST", PicBootS.DeviceCode)
+            PicBootS.DeviceName = GetIniSetting("DEVICELIST", PicBootS.DeviceCode)
             Ins2Log("read from DEVICELIST DeviceName=" & PicBootS.DeviceName, True)
 
             If UCase(PicBootS.DeviceName) <> UCase(glcDeviceName) Then
@@ -325,26 +325,26 @@ errorHandler:
 
         ' The settings hold hex digits without a prefix; "200" becomes &H200 = 512. These values
         ' replace the ranges set in PresetPic.
-        PicBootS.ProgMemAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "pmrangelow")
-        PicBootS.ProgMemAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "pmrangehigh")
+        PicBootS.ProgMemAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "pmrangelow")
+        PicBootS.ProgMemAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "pmrangehigh")
 
-        PicBootS.EEDataAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "eerangelow")
-        PicBootS.EEDataAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "eerangehigh")
+        PicBootS.EEDataAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "eerangelow")
+        PicBootS.EEDataAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "eerangehigh")
 
-        PicBootS.UserIDAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "usrrangelow")
-        PicBootS.UserIDAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "usrrangehigh")
+        PicBootS.UserIDAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "usrrangelow")
+        PicBootS.UserIDAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "usrrangehigh")
 
-        PicBootS.ConfigAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "cfgrangelow")
-        PicBootS.ConfigAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "cfgrangehigh")
+        PicBootS.ConfigAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "cfgrangelow")
+        PicBootS.ConfigAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "cfgrangehigh")
 
         ' CInt raises on a missing or non-numeric setting, which ends in the error handler.
-        PicBootS.DevBytesPerAddr = CInt(GetSetting_Renamed(PicBootS.DeviceName, "bytesperaddr"))
-        PicBootS.MaxPacketSize = CInt(GetSetting_Renamed(PicBootS.DeviceName, "maxpacketsize"))
-        PicBootS.DeviceErsBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "eraseblock"))
-        PicBootS.DeviceRdBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "readblock"))
-        PicBootS.DeviceWrtBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "writeblock"))
+        PicBootS.DevBytesPerAddr = CInt(GetIniSetting(PicBootS.DeviceName, "bytesperaddr"))
+        PicBootS.MaxPacketSize = CInt(GetIniSetting(PicBootS.DeviceName, "maxpacketsize"))
+        PicBootS.DeviceErsBlock = CInt(GetIniSetting(PicBootS.DeviceName, "eraseblock"))
+        PicBootS.DeviceRdBlock = CInt(GetIniSetting(PicBootS.DeviceName, "readblock"))
+        PicBootS.DeviceWrtBlock = CInt(GetIniSetting(PicBootS.DeviceName, "writeblock"))
 
-        PicBootS.DeviceType = CInt(GetSetting_Renamed(PicBootS.DeviceName, "devicetype"))
+        PicBootS.DeviceType = CInt(GetIniSetting(PicBootS.DeviceName, "devicetype"))
 
 
 

@@ -14,7 +14,7 @@ Module ModGlobals
     Public glPathCOMMON_APPDATA_config As String = IO.Path.Combine(glPathCOMMON_APPDATA, "config.frw")
 
     ' Baud rate of the PI protocol port (comNumBaudRate)
-    Public glComSettings As Integer = Val(GetSetting_Renamed("GENERALE", "BAUD"))
+    Public glComSettings As Integer = Val(GetIniSetting("GENERALE", "BAUD"))
 
     ' Set by the caller to cancel an erase or a write
     Public glAbort As Boolean
@@ -24,12 +24,12 @@ Module ModGlobals
     Public pbr1_Maximum As Integer
 
     '-----------------------------------------------
-    Public Function GetSetting_Renamed(ByVal Section As String, ByVal Key As String) As String
+    Public Function GetIniSetting(ByVal Section As String, ByVal Key As String) As String
         ' Returns "" when the section or the key is missing.
         Dim lData As IniParser.Model.IniData
         lData = New IniParser.FileIniDataParser().ReadFile(glSettingsFile)
-        GetSetting_Renamed = lData(Section)(Key)
-        If GetSetting_Renamed Is Nothing Then GetSetting_Renamed = ""
+        GetIniSetting = lData(Section)(Key)
+        If GetIniSetting Is Nothing Then GetIniSetting = ""
     End Function
     '-----------------------------------------------
     Public Sub Ins2Log(ByVal Text As String, ByVal Important As Boolean)

@@ -189,10 +189,7 @@ errorHandler:
         Ins2Log("presetPIC COMMPORT=" & PicBootS.COMMPORT, True)
 
 
-        Dim lBAUD As Integer
-
-        lBAUD = Val(GetIniSetting("GENERALE", "BAUD"))
-        PicBootS.BitRate = lBAUD
+        PicBootS.BitRate = Val(GetIniSetting("GENERALE", "BAUD"))
 
         Ins2Log("presetPIC BitRate (from GENERALE/BAUD)=" & PicBootS.BitRate, True)
 

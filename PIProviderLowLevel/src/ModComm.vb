@@ -64,9 +64,9 @@ errorHandler:
 
         ChDir(My.Application.Info.DirectoryPath)
 
-        pbr1_Value = 0
-        pbr1_Maximum = AddrH + 1 - AddrL
-        RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICStart, pbr1_Value, pbr1_Maximum)
+        glProgressValue = 0
+        glProgressMaximum = AddrH + 1 - AddrL
+        RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICStart, glProgressValue, glProgressMaximum)
 
         ' The range is walked one erase block at a time. DeviceErsBlock comes from ConnectPIC and
         ' must be positive, or the loop never ends.
@@ -101,12 +101,12 @@ errorHandler:
             ' The last block can step past the end of the range, so progress is clamped. With a
             ' range of &H200 and blocks of &H180, progress reports &H180 and then &H200 instead of
             ' &H300.
-            If v > pbr1_Maximum Then
-                pbr1_Value = pbr1_Maximum
+            If v > glProgressMaximum Then
+                glProgressValue = glProgressMaximum
             Else
-                pbr1_Value = v
+                glProgressValue = v
             End If
-            RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICRun, pbr1_Value, pbr1_Maximum)
+            RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICRun, glProgressValue, glProgressMaximum)
         Loop
 
         EraseRangeDevMemPIC = 1

@@ -20,8 +20,8 @@ Module ModGlobals
     Public glAbort As Boolean
 
     ' Progress of the running operation, sent with NotifyModComm
-    Public pbr1_Value As Integer
-    Public pbr1_Maximum As Integer
+    Public glProgressValue As Integer
+    Public glProgressMaximum As Integer
 
     '-----------------------------------------------
     Public Function GetIniSetting(ByVal Section As String, ByVal Key As String) As String

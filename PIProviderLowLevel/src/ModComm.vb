@@ -96,15 +96,15 @@ errorHandler:
 
             lAddr = lAddr + PicBootS.DeviceErsBlock
 
-            Dim v As Object
-            v = lAddr - AddrL
+            Dim lDone As Integer
+            lDone = lAddr - AddrL
             ' The last block can step past the end of the range, so progress is clamped. With a
             ' range of &H200 and blocks of &H180, progress reports &H180 and then &H200 instead of
             ' &H300.
-            If v > glProgressMaximum Then
+            If lDone > glProgressMaximum Then
                 glProgressValue = glProgressMaximum
             Else
-                glProgressValue = v
+                glProgressValue = lDone
             End If
             RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICRun, glProgressValue, glProgressMaximum)
         Loop

@@ -366,7 +366,7 @@ errorHandler:
         Dim FileNumberCFGFRW As Integer
         Dim FileNumberUSRIDFRW As Integer
         Dim j As Integer
-        Dim i As Object
+        Dim lHexLine As String
         Dim RECBytes(0 To 256) As Byte
         Dim fUpToc_FLASH As Boolean
         Dim fUpToc_EEDATA As Boolean
@@ -396,12 +396,12 @@ errorHandler:
             IO.File.Delete(PicBootS.ConfigFile)
         End If
 
-        Dim addrHex As Integer
-        Dim Volto As Integer
+        Dim lRECRowOffset As Integer
+        Dim lUpperAddr As Integer
         Dim lRECLenW As Byte
         Dim lRECType As Byte
         Dim lstring As String
-        Dim lRECleftLimit As Integer
+        Dim lRECAddrLow As Integer
         Dim lRECAddress As Integer
         Dim lRECByteIndex As Byte
         Dim lLine As String
@@ -422,45 +422,45 @@ errorHandler:
         FileOpen(FileNumberCFGFRW, PicBootS.ConfigFile, OpenMode.Output)
 
         Do While Not EOF(FileNumberHEX)
-            i = LineInput(FileNumberHEX)
+            lHexLine = LineInput(FileNumberHEX)
             ' The row is reset before every line, so padding never carries bytes over from the
             ' previous record.
             For j = 0 To 255
                 RECBytes(j) = &HFF
             Next j
             lRECType = 0
-            If Mid(i, 1, 1) = ":" Then
-                lRECLenW = Val("&H" & Mid(i, 2, 2))
+            If Mid(lHexLine, 1, 1) = ":" Then
+                lRECLenW = Val("&H" & Mid(lHexLine, 2, 2))
                 ' Prefixing a 1 and masking with 65535 keeps the four address digits as an
                 ' unsigned value: a record at FFF0 gives "&H1FFF0" And 65535 = &HFFF0 (65520).
-                lRECleftLimit = Val("&H1" & Mid(i, 4, 4)) And 65535
-                lRECType = Val("&H" & Mid(i, 8, 2))
-                lstring = Mid(i, 10, lRECLenW * 2)
+                lRECAddrLow = Val("&H1" & Mid(lHexLine, 4, 4)) And 65535
+                lRECType = Val("&H" & Mid(lHexLine, 8, 2))
+                lstring = Mid(lHexLine, 10, lRECLenW * 2)
                 Select Case lRECType
                     Case 0
                         ' This is the record's offset inside its 16-byte row. The data is copied
                         ' at that offset and the rest of the row stays FF, so a 4-byte record at
                         ' &H1234 fills bytes 4-7 of the row at &H1230.
-                        addrHex = lRECleftLimit Mod &H10
+                        lRECRowOffset = lRECAddrLow Mod &H10
                         For j = 0 To lRECLenW - 1
-                            RECBytes(j + addrHex) = Val("&H" & Mid(lstring, j * 2 + 1, 2))
+                            RECBytes(j + lRECRowOffset) = Val("&H" & Mid(lstring, j * 2 + 1, 2))
                         Next j
-                        ' Volto holds the upper 16 address bits from the last type 4 record and
-                        ' starts at 0, so data before any such record counts as flash. Segments
-                        ' 0-&H1F go to flash, &H20 to user ID, &H30 to configuration and &HF0 to
-                        ' EEPROM. Data in any other segment is dropped.
-                        Select Case Volto
+                        ' lUpperAddr holds the upper 16 address bits from the last type 4 record
+                        ' and starts at 0, so data before any such record counts as flash.
+                        ' Segments 0-&H1F go to flash, &H20 to user ID, &H30 to configuration and
+                        ' &HF0 to EEPROM. Data in any other segment is dropped.
+                        Select Case lUpperAddr
                             Case &H0 To &H1F '0-31 Flash
-                                ' This is the full 24-bit row address: Volto 1 and low address
-                                ' &H2345 give &H12340.
-                                lRECAddress = Volto * &H10000 + (lRECleftLimit And &HFFF0)
+                                ' This is the full 24-bit row address: lUpperAddr 1 and low
+                                ' address &H2345 give &H12340.
+                                lRECAddress = lUpperAddr * &H10000 + (lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
                                 ' Each dump line is one row of 16 bytes, even when the record is
                                 ' shorter. It holds the address as six characters and a space,
                                 ' then each byte as two characters and a space.
                                 ' WriteRangeDevMemPIC reads the address from columns 1-6 and byte
                                 ' j from column j*3+8, so this layout must stay in step with it.
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -471,9 +471,9 @@ errorHandler:
                                     fUpToc_FLASH = True
                                 Loop
                             Case &H20
-                                lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
+                                lRECAddress = lUpperAddr * &H10000 + CShort(lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -484,9 +484,9 @@ errorHandler:
                                     fUpToc_USERID = True
                                 Loop
                             Case &H30
-                                lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
+                                lRECAddress = lUpperAddr * &H10000 + CShort(lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -499,9 +499,9 @@ errorHandler:
                             Case &HF0
                                 ' EEPROM rows keep only the low 16 bits; the &HF0 segment is not
                                 ' added to the address.
-                                lRECAddress = lRECleftLimit And &HFFF0
+                                lRECAddress = lRECAddrLow And &HFFF0
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -521,7 +521,7 @@ errorHandler:
                         'Start Segment Address Record ignorato
                     Case 4
                         'Extended Linear Address Record
-                        Volto = Val("&H1" & Mid(i, 10, 4)) And 65535
+                        lUpperAddr = Val("&H1" & Mid(lHexLine, 10, 4)) And 65535
                 End Select
             End If
         Loop

@@ -587,8 +587,8 @@ errorHandler:
 
     Public Function ValidateHEXFilePIC(ByRef InHEXFile As String, ByRef ERROUT As String) As Boolean
         Dim recType As Short
-        Dim recLenW As Integer
-        Dim recAddr As Short
+        Dim recAddr As Integer
+        Dim recLenW As Short
         Dim rectmp As String
 
         On Error GoTo errorHandler
@@ -620,15 +620,15 @@ errorHandler:
             Select Case recChar
                 Case 58 ':
                     recType = Val("&H" & Mid(rectmp, 8, 2))
-                    ' Despite its name, recAddr holds the byte count (characters 2-3) and recLenW
-                    ' the address; only the byte count is used.
-                    recAddr = Val("&H" & Mid(rectmp, 2, 2))
-                    recLenW = Val("&H1" & Mid(rectmp, 4, 4)) And 65535
+                    ' recLenW holds the byte count (characters 2-3) and recAddr the address; only
+                    ' the byte count is used.
+                    recLenW = Val("&H" & Mid(rectmp, 2, 2))
+                    recAddr = Val("&H1" & Mid(rectmp, 4, 4)) And 65535
                     ck = 0
                     ' The sum covers the count, two address bytes, type, data and checksum, count
                     ' + 5 bytes in all. A valid record sums to 0 modulo 256: ":0100000041BE" gives
                     ' 01+00+00+00+41+BE = &H100.
-                    For j = 0 To recAddr + 4
+                    For j = 0 To recLenW + 4
                         ck = ck + Val("&H" & Mid(rectmp, (j * 2) + 2, 2))
                     Next
                     If (ck And &HFF) <> 0 Then

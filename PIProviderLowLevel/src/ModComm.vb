@@ -772,7 +772,7 @@ errorHandler:
         Dim j As Integer
         Dim ERBlock As PIC
         Dim S As Short
-        Dim s1 As Short
+        Dim lVerifyResult As Short
 
         On Error GoTo errorHandler
 
@@ -822,9 +822,9 @@ errorHandler:
                 Err.Raise(10001, , "Error during programming")
             End If
             ERBlock.BootCmd = BCom - 1
-            s1 = VerifyPIC(PicBootS.PortHandle, ERBlock, recBytes(0))
-            If s1 < 0 Then
-                If s1 = -12 Then
+            lVerifyResult = VerifyPIC(PicBootS.PortHandle, ERBlock, recBytes(0))
+            If lVerifyResult < 0 Then
+                If lVerifyResult = ERROR_VERIFY_FAILED Then
                     Ins2Log("-> RX riga NON validata", True)
                     Err.Raise(10001, , "Error during programming verification")
                     retry = -101

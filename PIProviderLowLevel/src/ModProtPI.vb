@@ -766,7 +766,7 @@ MakeCRC_ERR:
         Return Tvar
     End Function
     '-----------------------------------------------------------------------------------------------------
-    Public Function Byte2HEX(ByRef Bin As Byte(), ByRef StartB As Object, ByRef StopB As Object, ByRef Minus As Byte) As String
+    Public Function Byte2HEX(ByRef Bin As Byte(), ByRef StartB As Integer, ByRef StopB As Integer, ByRef Minus As Byte) As String
         ' Returns bytes StartB..StopB inclusive as two-digit hex followed by a space, each with
         ' Minus subtracted. With Minus 128, &H81 prints as "01 ". If StartB is past StopB, as for
         ' a zero-length argument, the result is an empty string.

@@ -329,7 +329,7 @@ MakeMSG_6ARG_ERR:
         ' raw, and any error returns False with ERROUT set.
         Dim i, y, z As Integer
         Dim Brec As Byte() = Nothing
-        On Error GoTo MakeMSG_11MSG_ERR
+        On Error GoTo MakeMSG_11ARG_ERR
         'creiamo la stringa con al base la struttura
         ReDim Bout(1)
         Bout(0) = lccSOHb 'SOH
@@ -513,7 +513,7 @@ MakeMSG_6ARG_ERR:
         ReDim Preserve Bout(UBound(Bout) + 1)
         Bout(UBound(Bout)) = lccEOTb 'EOT ->solo qualli>80h(128dec)
         Return True
-MakeMSG_11MSG_ERR:
+MakeMSG_11ARG_ERR:
         ERROUT = "MakeMSG_11ARG error: " & Err.Description
         Return False
     End Function
@@ -628,14 +628,14 @@ ProtPI_SendACK_ERR:
         ' be open; otherwise error 10001 is raised and the function returns False with ERROUT set.
         On Error GoTo ProtPI_SendNACK_ERR
         'creiamo il buffer d'uscita
-        Dim ACKSnd(0) As Byte
+        Dim NACKSnd(0) As Byte
         ' verifica della seriale
         If Not COMMObj.IsOpen Then
             Err.Raise(10001, , "Serial Port not opened")
         End If
-        ACKSnd(0) = lccNACKb
+        NACKSnd(0) = lccNACKb
         Ins2Log("TX<-NACK", False)
-        COMMObj.Write(ACKSnd, 0, ACKSnd.Length)
+        COMMObj.Write(NACKSnd, 0, NACKSnd.Length)
         Return True
 ProtPI_SendNACK_ERR:
         ERROUT = "ProtPI_SendNACK error: " & Err.Description

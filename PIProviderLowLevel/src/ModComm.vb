@@ -400,7 +400,7 @@ errorHandler:
         Dim lUpperAddr As Integer
         Dim lRECLenW As Byte
         Dim lRECType As Byte
-        Dim lstring As String
+        Dim lRECData As String
         Dim lRECAddrLow As Integer
         Dim lRECAddress As Integer
         Dim lRECByteIndex As Byte
@@ -435,7 +435,7 @@ errorHandler:
                 ' unsigned value: a record at FFF0 gives "&H1FFF0" And 65535 = &HFFF0 (65520).
                 lRECAddrLow = Val("&H1" & Mid(lHexLine, 4, 4)) And 65535
                 lRECType = Val("&H" & Mid(lHexLine, 8, 2))
-                lstring = Mid(lHexLine, 10, lRECLenW * 2)
+                lRECData = Mid(lHexLine, 10, lRECLenW * 2)
                 Select Case lRECType
                     Case 0
                         ' This is the record's offset inside its 16-byte row. The data is copied
@@ -443,7 +443,7 @@ errorHandler:
                         ' &H1234 fills bytes 4-7 of the row at &H1230.
                         lRECRowOffset = lRECAddrLow Mod &H10
                         For j = 0 To lRECLenW - 1
-                            RECBytes(j + lRECRowOffset) = Val("&H" & Mid(lstring, j * 2 + 1, 2))
+                            RECBytes(j + lRECRowOffset) = Val("&H" & Mid(lRECData, j * 2 + 1, 2))
                         Next j
                         ' lUpperAddr holds the upper 16 address bits from the last type 4 record
                         ' and starts at 0, so data before any such record counts as flash.

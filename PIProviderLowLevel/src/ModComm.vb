@@ -64,9 +64,9 @@ errorHandler:
 
         ChDir(My.Application.Info.DirectoryPath)
 
-        pbr1_Value = 0
-        pbr1_Maximum = AddrH + 1 - AddrL
-        RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICStart, pbr1_Value, pbr1_Maximum)
+        glProgressValue = 0
+        glProgressMaximum = AddrH + 1 - AddrL
+        RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICStart, glProgressValue, glProgressMaximum)
 
         ' The range is walked one erase block at a time. DeviceErsBlock comes from ConnectPIC and
         ' must be positive, or the loop never ends.
@@ -96,17 +96,17 @@ errorHandler:
 
             lAddr = lAddr + PicBootS.DeviceErsBlock
 
-            Dim v As Object
-            v = lAddr - AddrL
+            Dim lDone As Integer
+            lDone = lAddr - AddrL
             ' The last block can step past the end of the range, so progress is clamped. With a
             ' range of &H200 and blocks of &H180, progress reports &H180 and then &H200 instead of
             ' &H300.
-            If v > pbr1_Maximum Then
-                pbr1_Value = pbr1_Maximum
+            If lDone > glProgressMaximum Then
+                glProgressValue = glProgressMaximum
             Else
-                pbr1_Value = v
+                glProgressValue = lDone
             End If
-            RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICRun, pbr1_Value, pbr1_Maximum)
+            RaiseEvent NotifyModComm(enuMsgId.MsgEraseRangeDevMemPICRun, glProgressValue, glProgressMaximum)
         Loop
 
         EraseRangeDevMemPIC = 1
@@ -146,20 +146,20 @@ errorHandler:
         End If
         PicBootS.ConfigFile = glPathCOMMON_APPDATA_config
 
-        PicBootS.ErrorLogFile = GetSetting_Renamed("PIC18FBOOT", "errorlog")
+        PicBootS.ErrorLogFile = GetIniSetting("PIC18FBOOT", "errorlog")
         ' Val gives 0 for a missing or non-numeric setting.
-        PicBootS.CommTimeOut = Val(GetSetting_Renamed("PIC18FBOOT", "CommTimeOut"))
-        PicBootS.DebugLevel = Val(GetSetting_Renamed("PIC18FBOOT", "debuglevel"))
-        PicBootS.DeviceMode = Val(GetSetting_Renamed("PIC18FBOOT", "devicemode"))
+        PicBootS.CommTimeOut = Val(GetIniSetting("PIC18FBOOT", "CommTimeOut"))
+        PicBootS.DebugLevel = Val(GetIniSetting("PIC18FBOOT", "debuglevel"))
+        PicBootS.DeviceMode = Val(GetIniSetting("PIC18FBOOT", "devicemode"))
 
         If PicBootS.DeviceMode = 1 Then
             Ins2Log("presetPIC DeviceMode (from PIC18FBOOT/devicemode)=" & PicBootS.DeviceMode, True)
         Else
             Ins2Log("presetPIC DeviceMode Unexpected value(from PIC18FBOOT/devicemode)=" & PicBootS.DeviceMode, True)
         End If
-        PicBootS.MaxRetry = Val(GetSetting_Renamed("PIC18FBOOT", "maxretry"))
+        PicBootS.MaxRetry = Val(GetIniSetting("PIC18FBOOT", "maxretry"))
 
-        PicBootS.EditorFile = GetSetting_Renamed("PIC18FBOOT", "editor")
+        PicBootS.EditorFile = GetIniSetting("PIC18FBOOT", "editor")
 
         Ins2Log("presetPIC deviceName=" & glcDeviceName, True)
         PicBootS.DeviceName = glcDeviceName
@@ -180,7 +180,7 @@ errorHandler:
 
         ' A port of 0 means the number is taken from GENERALE/COMPORT.
         If COMMPORT = 0 Then
-            lCP = Val(GetSetting_Renamed("GENERALE", "COMPORT"))
+            lCP = Val(GetIniSetting("GENERALE", "COMPORT"))
             PicBootS.COMMPORT = "COM" & lCP
         Else
             PicBootS.COMMPORT = "COM" & COMMPORT
@@ -189,10 +189,7 @@ errorHandler:
         Ins2Log("presetPIC COMMPORT=" & PicBootS.COMMPORT, True)
 
 
-        Dim lBAUD As Integer
-
-        lBAUD = Val(GetSetting_Renamed("GENERALE", "BAUD"))
-        PicBootS.BitRate = lBAUD
+        PicBootS.BitRate = Val(GetIniSetting("GENERALE", "BAUD"))
 
         Ins2Log("presetPIC BitRate (from GENERALE/BAUD)=" & PicBootS.BitRate, True)
 
@@ -312,7 +309,7 @@ errorHandler:
             Ins2Log("reading DeviceIDPIC", True)
             PicBootS.DeviceCode = ReadDeviceIDPIC()
             Ins2Log("read DeviceIDPIC code=" & PicBootS.DeviceCode, True)
-            PicBootS.DeviceName = GetSetting_Renamed("DEVICELIST", PicBootS.DeviceCode)
+            PicBootS.DeviceName = GetIniSetting("DEVICELIST", PicBootS.DeviceCode)
             Ins2Log("read from DEVICELIST DeviceName=" & PicBootS.DeviceName, True)
 
             If UCase(PicBootS.DeviceName) <> UCase(glcDeviceName) Then
@@ -325,26 +322,26 @@ errorHandler:
 
         ' The settings hold hex digits without a prefix; "200" becomes &H200 = 512. These values
         ' replace the ranges set in PresetPic.
-        PicBootS.ProgMemAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "pmrangelow")
-        PicBootS.ProgMemAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "pmrangehigh")
+        PicBootS.ProgMemAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "pmrangelow")
+        PicBootS.ProgMemAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "pmrangehigh")
 
-        PicBootS.EEDataAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "eerangelow")
-        PicBootS.EEDataAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "eerangehigh")
+        PicBootS.EEDataAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "eerangelow")
+        PicBootS.EEDataAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "eerangehigh")
 
-        PicBootS.UserIDAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "usrrangelow")
-        PicBootS.UserIDAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "usrrangehigh")
+        PicBootS.UserIDAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "usrrangelow")
+        PicBootS.UserIDAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "usrrangehigh")
 
-        PicBootS.ConfigAddrL = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "cfgrangelow")
-        PicBootS.ConfigAddrH = "&H" & GetSetting_Renamed(PicBootS.DeviceName, "cfgrangehigh")
+        PicBootS.ConfigAddrL = "&H" & GetIniSetting(PicBootS.DeviceName, "cfgrangelow")
+        PicBootS.ConfigAddrH = "&H" & GetIniSetting(PicBootS.DeviceName, "cfgrangehigh")
 
         ' CInt raises on a missing or non-numeric setting, which ends in the error handler.
-        PicBootS.DevBytesPerAddr = CInt(GetSetting_Renamed(PicBootS.DeviceName, "bytesperaddr"))
-        PicBootS.MaxPacketSize = CInt(GetSetting_Renamed(PicBootS.DeviceName, "maxpacketsize"))
-        PicBootS.DeviceErsBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "eraseblock"))
-        PicBootS.DeviceRdBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "readblock"))
-        PicBootS.DeviceWrtBlock = CInt(GetSetting_Renamed(PicBootS.DeviceName, "writeblock"))
+        PicBootS.DevBytesPerAddr = CInt(GetIniSetting(PicBootS.DeviceName, "bytesperaddr"))
+        PicBootS.MaxPacketSize = CInt(GetIniSetting(PicBootS.DeviceName, "maxpacketsize"))
+        PicBootS.DeviceErsBlock = CInt(GetIniSetting(PicBootS.DeviceName, "eraseblock"))
+        PicBootS.DeviceRdBlock = CInt(GetIniSetting(PicBootS.DeviceName, "readblock"))
+        PicBootS.DeviceWrtBlock = CInt(GetIniSetting(PicBootS.DeviceName, "writeblock"))
 
-        PicBootS.DeviceType = CInt(GetSetting_Renamed(PicBootS.DeviceName, "devicetype"))
+        PicBootS.DeviceType = CInt(GetIniSetting(PicBootS.DeviceName, "devicetype"))
 
 
 
@@ -369,7 +366,7 @@ errorHandler:
         Dim FileNumberCFGFRW As Integer
         Dim FileNumberUSRIDFRW As Integer
         Dim j As Integer
-        Dim i As Object
+        Dim lHexLine As String
         Dim RECBytes(0 To 256) As Byte
         Dim fUpToc_FLASH As Boolean
         Dim fUpToc_EEDATA As Boolean
@@ -399,12 +396,12 @@ errorHandler:
             IO.File.Delete(PicBootS.ConfigFile)
         End If
 
-        Dim addrHex As Integer
-        Dim Volto As Integer
+        Dim lRECRowOffset As Integer
+        Dim lUpperAddr As Integer
         Dim lRECLenW As Byte
         Dim lRECType As Byte
-        Dim lstring As String
-        Dim lRECleftLimit As Integer
+        Dim lRECData As String
+        Dim lRECAddrLow As Integer
         Dim lRECAddress As Integer
         Dim lRECByteIndex As Byte
         Dim lLine As String
@@ -425,45 +422,45 @@ errorHandler:
         FileOpen(FileNumberCFGFRW, PicBootS.ConfigFile, OpenMode.Output)
 
         Do While Not EOF(FileNumberHEX)
-            i = LineInput(FileNumberHEX)
+            lHexLine = LineInput(FileNumberHEX)
             ' The row is reset before every line, so padding never carries bytes over from the
             ' previous record.
             For j = 0 To 255
                 RECBytes(j) = &HFF
             Next j
             lRECType = 0
-            If Mid(i, 1, 1) = ":" Then
-                lRECLenW = Val("&H" & Mid(i, 2, 2))
+            If Mid(lHexLine, 1, 1) = ":" Then
+                lRECLenW = Val("&H" & Mid(lHexLine, 2, 2))
                 ' Prefixing a 1 and masking with 65535 keeps the four address digits as an
                 ' unsigned value: a record at FFF0 gives "&H1FFF0" And 65535 = &HFFF0 (65520).
-                lRECleftLimit = Val("&H1" & Mid(i, 4, 4)) And 65535
-                lRECType = Val("&H" & Mid(i, 8, 2))
-                lstring = Mid(i, 10, lRECLenW * 2)
+                lRECAddrLow = Val("&H1" & Mid(lHexLine, 4, 4)) And 65535
+                lRECType = Val("&H" & Mid(lHexLine, 8, 2))
+                lRECData = Mid(lHexLine, 10, lRECLenW * 2)
                 Select Case lRECType
                     Case 0
                         ' This is the record's offset inside its 16-byte row. The data is copied
                         ' at that offset and the rest of the row stays FF, so a 4-byte record at
                         ' &H1234 fills bytes 4-7 of the row at &H1230.
-                        addrHex = lRECleftLimit Mod &H10
+                        lRECRowOffset = lRECAddrLow Mod &H10
                         For j = 0 To lRECLenW - 1
-                            RECBytes(j + addrHex) = Val("&H" & Mid(lstring, j * 2 + 1, 2))
+                            RECBytes(j + lRECRowOffset) = Val("&H" & Mid(lRECData, j * 2 + 1, 2))
                         Next j
-                        ' Volto holds the upper 16 address bits from the last type 4 record and
-                        ' starts at 0, so data before any such record counts as flash. Segments
-                        ' 0-&H1F go to flash, &H20 to user ID, &H30 to configuration and &HF0 to
-                        ' EEPROM. Data in any other segment is dropped.
-                        Select Case Volto
+                        ' lUpperAddr holds the upper 16 address bits from the last type 4 record
+                        ' and starts at 0, so data before any such record counts as flash.
+                        ' Segments 0-&H1F go to flash, &H20 to user ID, &H30 to configuration and
+                        ' &HF0 to EEPROM. Data in any other segment is dropped.
+                        Select Case lUpperAddr
                             Case &H0 To &H1F '0-31 Flash
-                                ' This is the full 24-bit row address: Volto 1 and low address
-                                ' &H2345 give &H12340.
-                                lRECAddress = Volto * &H10000 + (lRECleftLimit And &HFFF0)
+                                ' This is the full 24-bit row address: lUpperAddr 1 and low
+                                ' address &H2345 give &H12340.
+                                lRECAddress = lUpperAddr * &H10000 + (lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
                                 ' Each dump line is one row of 16 bytes, even when the record is
                                 ' shorter. It holds the address as six characters and a space,
                                 ' then each byte as two characters and a space.
                                 ' WriteRangeDevMemPIC reads the address from columns 1-6 and byte
                                 ' j from column j*3+8, so this layout must stay in step with it.
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -474,9 +471,9 @@ errorHandler:
                                     fUpToc_FLASH = True
                                 Loop
                             Case &H20
-                                lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
+                                lRECAddress = lUpperAddr * &H10000 + CShort(lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -487,9 +484,9 @@ errorHandler:
                                     fUpToc_USERID = True
                                 Loop
                             Case &H30
-                                lRECAddress = Volto * &H10000 + CShort(lRECleftLimit And &HFFF0)
+                                lRECAddress = lUpperAddr * &H10000 + CShort(lRECAddrLow And &HFFF0)
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -502,9 +499,9 @@ errorHandler:
                             Case &HF0
                                 ' EEPROM rows keep only the low 16 bits; the &HF0 segment is not
                                 ' added to the address.
-                                lRECAddress = lRECleftLimit And &HFFF0
+                                lRECAddress = lRECAddrLow And &HFFF0
                                 lRECByteIndex = 0
-                                Do While lRECByteIndex < addrHex + lRECLenW
+                                Do While lRECByteIndex < lRECRowOffset + lRECLenW
                                     lLine = Dec2Hex(lRECAddress, 6) & " "
                                     For j = lRECByteIndex To lRECByteIndex + 15
                                         lLine = lLine & Dec2Hex(RECBytes(j), 2) & " "
@@ -524,7 +521,7 @@ errorHandler:
                         'Start Segment Address Record ignorato
                     Case 4
                         'Extended Linear Address Record
-                        Volto = Val("&H1" & Mid(i, 10, 4)) And 65535
+                        lUpperAddr = Val("&H1" & Mid(lHexLine, 10, 4)) And 65535
                 End Select
             End If
         Loop
@@ -590,8 +587,8 @@ errorHandler:
 
     Public Function ValidateHEXFilePIC(ByRef InHEXFile As String, ByRef ERROUT As String) As Boolean
         Dim recType As Short
-        Dim recLenW As Integer
-        Dim recAddr As Short
+        Dim recAddr As Integer
+        Dim recLenW As Short
         Dim rectmp As String
 
         On Error GoTo errorHandler
@@ -623,15 +620,15 @@ errorHandler:
             Select Case recChar
                 Case 58 ':
                     recType = Val("&H" & Mid(rectmp, 8, 2))
-                    ' Despite its name, recAddr holds the byte count (characters 2-3) and recLenW
-                    ' the address; only the byte count is used.
-                    recAddr = Val("&H" & Mid(rectmp, 2, 2))
-                    recLenW = Val("&H1" & Mid(rectmp, 4, 4)) And 65535
+                    ' recLenW holds the byte count (characters 2-3) and recAddr the address; only
+                    ' the byte count is used.
+                    recLenW = Val("&H" & Mid(rectmp, 2, 2))
+                    recAddr = Val("&H1" & Mid(rectmp, 4, 4)) And 65535
                     ck = 0
                     ' The sum covers the count, two address bytes, type, data and checksum, count
                     ' + 5 bytes in all. A valid record sums to 0 modulo 256: ":0100000041BE" gives
                     ' 01+00+00+00+41+BE = &H100.
-                    For j = 0 To recAddr + 4
+                    For j = 0 To recLenW + 4
                         ck = ck + Val("&H" & Mid(rectmp, (j * 2) + 2, 2))
                     Next
                     If (ck And &HFF) <> 0 Then
@@ -775,7 +772,7 @@ errorHandler:
         Dim j As Integer
         Dim ERBlock As PIC
         Dim S As Short
-        Dim s1 As Short
+        Dim lVerifyResult As Short
 
         On Error GoTo errorHandler
 
@@ -825,9 +822,9 @@ errorHandler:
                 Err.Raise(10001, , "Error during programming")
             End If
             ERBlock.BootCmd = BCom - 1
-            s1 = VerifyPIC(PicBootS.PortHandle, ERBlock, recBytes(0))
-            If s1 < 0 Then
-                If s1 = -12 Then
+            lVerifyResult = VerifyPIC(PicBootS.PortHandle, ERBlock, recBytes(0))
+            If lVerifyResult < 0 Then
+                If lVerifyResult = ERROR_VERIFY_FAILED Then
                     Ins2Log("-> RX riga NON validata", True)
                     Err.Raise(10001, , "Error during programming verification")
                     retry = -101

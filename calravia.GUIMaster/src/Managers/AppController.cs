@@ -441,7 +441,7 @@ namespace calravia.GUIMaster.Managers
             System.Threading.Thread.CurrentThread.CurrentUICulture = GenericUtilities.GetCulture(languageCode.Replace('_', '-'));
             // The check is reference equality against the cached "ar" culture, so it holds only if
             // GetCulture returns that same instance.
-            GenericUtilities.ThemeParser.RightToLeft = (object)System.Threading.Thread.CurrentThread.CurrentUICulture == GenericUtilities.CultureHT["ar"];
+            GenericUtilities.ThemeParser.RightToLeft = System.Threading.Thread.CurrentThread.CurrentUICulture == GenericUtilities.CultureHT["ar"];
             GenericUtilities.ThemeParser.ApplyTheme(form);
             // The main form is themed again when the switch came from another form, so both forms
             // follow the new language.

@@ -126,22 +126,22 @@ namespace calravia.GUIMaster.Managers
             (_statusBar.Panels["ProgressBar"].Control as ProgressBar).Visible = false;
         }
 
-        private delegate void ReportProgressCallBack(int prgMaxValue);
+        private delegate void ReportProgressCallBack(int prgValue);
 
         /// <summary>
         /// This may be called from worker threads. The call is marshalled to the UI thread and
-        /// blocks until it has run there. The parameter is the current value, not the maximum.
+        /// blocks until it has run there.
         /// </summary>
-        internal void ReportProgress(int prgMaxValue)
+        internal void ReportProgress(int prgValue)
         {
             if (_statusBar.InvokeRequired)
             {
                 ReportProgressCallBack rpcb = new ReportProgressCallBack(this.ReportProgress);
-                _statusBar.Invoke(rpcb, new object[] { prgMaxValue });
+                _statusBar.Invoke(rpcb, new object[] { prgValue });
                 return;
             }
 
-            (_statusBar.Panels["ProgressBar"].Control as ProgressBar).Value = prgMaxValue;
+            (_statusBar.Panels["ProgressBar"].Control as ProgressBar).Value = prgValue;
         }
 
         /// <summary>

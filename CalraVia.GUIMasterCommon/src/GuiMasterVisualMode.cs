@@ -25,8 +25,6 @@ namespace CalraVia.GUIMasterCommon
         /// </summary>
         ProjectAndPlantManager,
 
-        None = Undefined,
-        MultidimensionalMatrix = Sdc,
-        MultidimensionalIntList = ProjectAndPlantManager
+        None = Undefined
     }
 }

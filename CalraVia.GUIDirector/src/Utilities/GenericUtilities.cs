@@ -739,9 +739,9 @@ namespace CalraVia.GUIDirector.Utilities
             switch (visualMode.Trim().ToLower())
             {
                 case "sdc":
-                    return CalraVia.GUIMasterCommon.GuiMasterVisualMode.MultidimensionalMatrix;
+                    return CalraVia.GUIMasterCommon.GuiMasterVisualMode.Sdc;
                 case "ppmanager":
-                    return CalraVia.GUIMasterCommon.GuiMasterVisualMode.MultidimensionalIntList;
+                    return CalraVia.GUIMasterCommon.GuiMasterVisualMode.ProjectAndPlantManager;
                 case "nothing":
                     return CalraVia.GUIMasterCommon.GuiMasterVisualMode.Nothing;
                 default:

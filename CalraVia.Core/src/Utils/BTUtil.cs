@@ -30,14 +30,7 @@ namespace CalraVia.Core.Utils
             ClearReadOnlyAttributes = All | 2,
 
             /// <summary>As All, clearing the hidden attribute of what is deleted.</summary>
-            ClearHiddenAttributes = All | 4,
-
-            // the names the modules use for the same
-            CLEAR_BOTH = All,
-            DELETE_READONLY = ClearReadOnlyAttributes,
-            DELETE_FILES = All,
-            SomeFiles = All,
-            RECREATE = All
+            ClearHiddenAttributes = All | 4
         }
 
         /// <summary>

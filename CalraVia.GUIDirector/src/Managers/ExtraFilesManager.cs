@@ -256,7 +256,7 @@ namespace CalraVia.GUIDirector.Managers
 
                 // The extract folder is emptied before unzipping, so files left from an earlier
                 // extract cannot be picked up as conf.xml.
-                BTUtil.ClearFolder(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
+                BTUtil.ClearFolder(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), BTUtil.DeleteOptions.ClearReadOnlyAttributes);
                 BTUtil.Unzip(conf.FullPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), String.Empty, false);
 
                 string outputXmlFileConf = Path.Combine(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), "conf.xml");
@@ -301,7 +301,7 @@ namespace CalraVia.GUIDirector.Managers
             finally
             {
                 // The extract folder is cleared whether the conversion worked or not.
-                AppFolderManager.ClearFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER, BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
+                AppFolderManager.ClearFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER, BTUtil.DeleteOptions.ClearReadOnlyAttributes);
             }
         }
 
@@ -328,7 +328,7 @@ namespace CalraVia.GUIDirector.Managers
             }
 
             extraDir = AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER);
-            BTUtil.ClearFolder(extraDir, BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
+            BTUtil.ClearFolder(extraDir, BTUtil.DeleteOptions.ClearReadOnlyAttributes);
 
             ExtraFileManager.GetExtraContent(finfo, extraDir, "btxtrpsw");
 
@@ -340,7 +340,7 @@ namespace CalraVia.GUIDirector.Managers
                 File.Copy(Path.Combine(extraDir, files[0]), outputFile, true);
             }
 
-            BTUtil.ClearFolder(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
+            BTUtil.ClearFolder(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), BTUtil.DeleteOptions.ClearReadOnlyAttributes);
         }
     }
 }

@@ -346,7 +346,7 @@ namespace CalraVia.GUIDirector.Managers
 
                         // The input folder is cleared only after the extra has been moved out of
                         // it.
-                        BTUtil.ClearFolder(inputDir, BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
+                        BTUtil.ClearFolder(inputDir, BTUtil.DeleteOptions.ClearReadOnlyAttributes);
 
                         BTFileInfo finfo = new BTFileInfo(outputFilePath, pwd);
                         finfo.CreateExtraXMLFileInfo(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER));

@@ -165,7 +165,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
                         // into it, so the zip built below holds only what this upload brought
                         // back.
                         AppFolderManager.ClearFolder(FolderTypes.AppDataFolder,
-                                                     BTUtil.DeleteOptions.DELETE_FILES);
+                                                     BTUtil.DeleteOptions.All);
 
 			// Only the first operation's received list is read; AddOperationWithReset queued
 			// exactly one operation before LaunchGUI, so index 0 is the upload just run.
@@ -213,10 +213,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
                                 // Both working folders are emptied first so the conversion and
                                 // zipping below never pick up files from an earlier run.
                                 AppFolderManager.ClearFolder(FolderTypes.AppDataFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 
                                 AppFolderManager.ClearFolder(FolderTypes.BtesuFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 
                                 String prjFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.BtesuFolder),
 				                                      "prj.xml");
@@ -250,7 +250,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
                                 BTUtil.Zip(confZipFile, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.BtesuFolder), "conf.xml");
 
                                 AppFolderManager.ClearFolder(FolderTypes.BtesuFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 
 				CalraVia.Core.FileManagement.BTFileInfo info = new CalraVia.Core.FileManagement.BTFileInfo(AppFolderManager.GetFolder(FolderTypes.AppDataFolder),
                                                                                                           "conf.zip", AppAttributes.ProjectPassword,
@@ -321,14 +321,14 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
                                 // whether or not the transfer succeeded, so the generated conf.zip
                                 // and script zip never survive this call.
                                 AppFolderManager.ClearFolder(FolderTypes.AppDataFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 
 
                                 AppFolderManager.ClearFolder(FolderTypes.ExtraFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 
                                 AppFolderManager.ClearFolder(FolderTypes.BtesuFolder,
-                                                             BTUtil.DeleteOptions.DELETE_FILES);
+                                                             BTUtil.DeleteOptions.All);
 			}
 		}
 

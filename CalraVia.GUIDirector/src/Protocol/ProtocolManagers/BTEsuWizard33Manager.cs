@@ -151,7 +151,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                 return;
 
             // Ripristino le cartelle
-            AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.SomeFiles);
+            AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.All);
             // Salvo localmente il progetto
             foreach (BTFileInfo fileinfo in AppHelper.FirstDeviceInfoBTUsuWiz33.Operations[0].FileListRx)
             {
@@ -197,10 +197,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             try
             {
                 // Ripristino le cartelle
-                AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.SomeFiles);
+                AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.All);
                 // The conversion folder must be empty before converting, because File.Copy below
                 // throws IOException if conf.xml already exists.
-                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.SomeFiles);
+                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.All);
                 // salvo temporaneamente il progetto
                 string prjFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "prj.xml");
                 // The project is saved to disk because the converter works on a file path, not on
@@ -227,7 +227,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                 BTUtil.Zip(zipConfFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "conf.xml");
                 
                 // Ripristino le cartelle
-                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.SomeFiles);
+                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.All);
                 // aggiungo il file zippato da trasferire alla periferica
                 BTFileInfo fileInfo = new BTFileInfo(AppFolderManager.GetFolder(FolderTypes.DataFolder), "conf.zip", AppAttributes.ProjectPassword, BTFileInfo.BTFileType.CfgFileType);
                 ExtraFilesManager.AddConfZipToTxList(fileInfo);
@@ -279,9 +279,9 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             finally
             {             
                 // Ripristino le cartelle
-                AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.SomeFiles);
-                AppFolderManager.ClearFolder(FolderTypes.TempTxFolder, BTUtil.DeleteOptions.SomeFiles);
-                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.SomeFiles);
+                AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.All);
+                AppFolderManager.ClearFolder(FolderTypes.TempTxFolder, BTUtil.DeleteOptions.All);
+                AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.All);
             }
         }
 

@@ -142,8 +142,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // CONF and TMP start empty so that files from an earlier run cannot be sent or picked
             // up by name.
-            AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.RECREATE);
-            AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);
+            AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.All);
+            AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
             String confFileName = "conf.xml";
 
             //Unzip in a working dir
@@ -248,8 +248,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             }
             finally
             {
-                AppFolderManager.ClearFolder(FolderTypes.TMP_CONF, BTUtil.DeleteOptions.RECREATE);
-                AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);
+                AppFolderManager.ClearFolder(FolderTypes.TMP_CONF, BTUtil.DeleteOptions.All);
+                AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
                 
             }
             
@@ -269,8 +269,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             
             String confFileName = "conf.xml";
 
-            AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.RECREATE);
-            AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);
+            AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.All);
+            AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
             String tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), confFileName);
             // The caller's project is written to TMP as conf.xml, the input the prj2conf
             // stylesheet converts.
@@ -405,11 +405,11 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             {
                 // All working folders are cleared after both success and failure, so the converted
                 // configuration never outlives the call.
-                AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.RECREATE);
+                AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.All);
 
-                AppFolderManager.ClearFolder(FolderTypes.TMP_CONF, BTUtil.DeleteOptions.RECREATE);
+                AppFolderManager.ClearFolder(FolderTypes.TMP_CONF, BTUtil.DeleteOptions.All);
 
-                AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);
+                AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
             }
         
         }

@@ -136,8 +136,7 @@ namespace CalraVia.GUIDirector
         /// </summary>
         public static string GetApplicationVersionToStr()
         {
-            string appVer = string.Format("{0}.{1}.{2}", _ver.Major.ToString(), _ver.Minor.ToString(), _ver.Build.ToString());
-            return appVer;
+            return string.Format("{0}.{1}.{2}", _ver.Major.ToString(), _ver.Minor.ToString(), _ver.Build.ToString());
         }
 
         public static string SoftwareFriendlyName

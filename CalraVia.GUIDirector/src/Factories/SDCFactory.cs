@@ -15,8 +15,7 @@ namespace CalraVia.GUIDirector.Factories
         {
             // The constructor takes moduleXmlPath after resourceManager, unlike this method's
             // parameter order, so the arguments are passed in a different sequence on purpose.
-            SDC.SDCManager SDC = new CalraVia.SDC.SDCManager(themeParser, brand, applicationName, basePath, exchangeFolder, mhzPath, tmpMhzPath, resourceManager, moduleXmlPath, langCode, textID, logLevel, logger);
-            return SDC;
+            return new CalraVia.SDC.SDCManager(themeParser, brand, applicationName, basePath, exchangeFolder, mhzPath, tmpMhzPath, resourceManager, moduleXmlPath, langCode, textID, logLevel, logger);
         }
     }
 }

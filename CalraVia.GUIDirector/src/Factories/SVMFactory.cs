@@ -14,8 +14,7 @@ namespace CalraVia.GUIDirector.Factories
         {
             // Argument order differs from this method's signature: langCode comes before
             // resourceManager in the SVM constructor.
-            SVM.SVM SVM = new SVM.SVM(basePath,  moduleXmlPath, langCode, resourceManager);
-            return SVM;
+            return new SVM.SVM(basePath, moduleXmlPath, langCode, resourceManager);
         }
     }
 

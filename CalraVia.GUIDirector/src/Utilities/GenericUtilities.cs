@@ -69,9 +69,7 @@ namespace CalraVia.GUIDirector.Utilities
             {
                 // A parser is fetched on every access and always reads the appParams.xml that
                 // InitAppAttributes copied into the temp folder.
-                XmlPropertiesFileParser config =
-                    XmlPropertiesFileParser.GetAppParamsParserInstance(Path.GetTempPath());
-                return config;
+                return XmlPropertiesFileParser.GetAppParamsParserInstance(Path.GetTempPath());
             }
         }
 
@@ -610,7 +608,7 @@ namespace CalraVia.GUIDirector.Utilities
                 {
                     finfo = new BTFileInfo();
                     finfo.ExtraXmlInfo = new ExtraXmlInfo();
-                    finfo.ExtraXmlInfo.Dir = folder.ToString();
+                    finfo.ExtraXmlInfo.Dir = folder;
                     AppAttributes.ExtraFilesForUpload.Add(finfo);
                 }
             }
@@ -876,9 +874,7 @@ namespace CalraVia.GUIDirector.Utilities
 
         private static bool CheckModulePresence(string xPath, string attributeName, bool defValue)
         {
-            bool current_value = PropertyParser.GetNodeAttribute(xPath, attributeName, defValue);
-
-            return current_value;
+            return PropertyParser.GetNodeAttribute(xPath, attributeName, defValue);
         }
 
         internal static bool IsBTEsu()

@@ -72,16 +72,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 		static SupportedProtocol ParseSupportedProtocols (int val) {
 
-			// The seed value is only used for its type; Enum.Parse replaces it with the configured
-			// number.
-			SupportedProtocol supportedProtocol= ~(SupportedProtocol)1;
-
 			// Enum.Parse on a numeric string accepts any integer, including values with no named
 			// member or combinations of flags, so an unexpected configured number passes through
 			// unchanged instead of failing here.
-			supportedProtocol = (SupportedProtocol)Enum.Parse(supportedProtocol.GetType(), val.ToString());
-
-			return supportedProtocol;
+			return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
 		}
 
         public void CreateMultiDeviceInfo() {
@@ -99,9 +93,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 			btesuSingleDeviceInfo.BTESU2Ver = protInfo.Btesu2Ver;
 
-			btesuSingleDeviceInfo.ManagedFirmwareVersion = protInfo.ManagedFirmwareVersion
-
-				;
+			btesuSingleDeviceInfo.ManagedFirmwareVersion = protInfo.ManagedFirmwareVersion;
 			btesuSingleDeviceInfo.RequestUploadVer = protInfo.RequestUploadVer;
 
 			btesuSingleDeviceInfo.UsbVidsPids = protInfo.UsbVIdsPids;
@@ -228,7 +220,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
                                 CalraVia.Converters.XmlToXml.Converter converter = new CalraVia.Converters.XmlToXml.Converter();
 
-                                converter.Init(prjFile, prj2confTemplate, (CalraVia.Core.Resources.BTResourceManager)Localize.ResManager);
+                                converter.Init(prjFile, prj2confTemplate, Localize.ResManager);
 				
 				// Only the first converted file is copied as conf.xml; an empty result list throws
 				// here and is caught below, reporting the operation as not completed.

@@ -418,12 +418,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         #region Utility Methods
         private static SupportedProtocol ParseSupportedProtocols(int val)
         {
-            SupportedProtocol ret = 0;
             // A numeric string is accepted by Enum.Parse even when it matches no named member, so
             // a combined flag value from the settings passes through unchanged. A negative setting
             // is parsed the same way.
-            ret = (SupportedProtocol)Enum.Parse(ret.GetType(), val.ToString());
-            return ret;
+            return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
         }
         #endregion
     }

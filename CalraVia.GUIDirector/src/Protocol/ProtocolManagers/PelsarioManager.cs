@@ -326,7 +326,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The search pattern has no wildcard, so GetFiles returns at most one match. Ringtones
             // are sent only when ringtones.xml exists in the UPGRADE folder.
-            bool shallSendRingtones = ringtones.Count() == 1 ? true : false;
+            bool shallSendRingtones = ringtones.Count() == 1;
 
             if (shallSendRingtones)
             {
@@ -423,12 +423,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         /// </summary>
         private static SupportedProtocol ParseSupportedProtocols(Int32 val)
         {
-            // The -1 cast is only there to get the enum type for Enum.Parse. Its value is
-            // overwritten.
-            int passed = -1;
-            SupportedProtocol res = (SupportedProtocol)passed;
-            res = (SupportedProtocol)Enum.Parse(res.GetType(), val.ToString());
-            return res;
+            return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
         }
     }
 }

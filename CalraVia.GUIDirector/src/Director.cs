@@ -67,7 +67,7 @@ namespace CalraVia.GUIDirector
         internal void Init()
         {
             GenericUtilities.GetAppAttributes();
-            AppAttributes.MatricialDigitalMode = AppAttributes.AppContext == "MatricialDigital";
+            AppAttributes.MatricialDigitalMode = AppAttributes.AppContext == GUIDirectorConstants.MatricialDigitalContext;
             GenericUtilities.InitApplication();
             BTUtil.CopyFolder(Path.Combine(Path.GetDirectoryName(typeof(Director).Assembly.Location), APP_DATA_FOLDER), AppFolderManager.AppDataFolder);
             Localize.InitLanguage(AppAttributes.Language);

@@ -259,7 +259,7 @@ namespace CalraVia.GUIDirector.Managers
                 BTUtil.ClearFolder(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), BTUtil.DeleteOptions.CLEAR_BOTH | BTUtil.DeleteOptions.DELETE_READONLY);
                 BTUtil.Unzip(conf.FullPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), String.Empty, false);
 
-                string outputXmlFileConf = Path.Combine(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), "conf.xml");
+                string outputXmlFileConf = Path.Combine(AppFolderManager.GetFolder(FolderTypes.APP_EXTRACT_FILES_FOLDER), GUIDirectorConstants.CONFXML);
 
                 //conf.prj to prj.xml (if needed)
                 if (AppAttributes.Conf2prjFileName != String.Empty)

@@ -9,6 +9,7 @@ using CalraVia.Core.Exceptions;
 
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIDirector.Localization;
+using CalraVia.GUIDirector.Utilities;
 
 namespace CalraVia.GUIDirector.Managers
 {
@@ -289,7 +290,7 @@ namespace CalraVia.GUIDirector.Managers
                 if (_projectXml.SelectSingleNode(AppAttributes.CreatorSwVerSwPath) != null)
                     _projectXml.SelectSingleNode(AppAttributes.CreatorSwVerSwPath).InnerText = AppAttributes.GetApplicationVersionToStr();
 
-                _projectXml.Save(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Temporary), "project.xml"));
+                _projectXml.Save(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Temporary), GUIDirectorConstants.PROJECTXML));
 
                 try
                 {
@@ -451,7 +452,7 @@ namespace CalraVia.GUIDirector.Managers
                     // With no resolver, external entities and DTDs in the project file are not
                     // fetched.
                     _tmpDoc.XmlResolver = null;
-                    _tmpDoc.Load(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Tmp), "project.xml"));
+                    _tmpDoc.Load(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Tmp), GUIDirectorConstants.PROJECTXML));
 
                     CheckProjectCompatibility(_tmpDoc);
                 }
@@ -512,7 +513,7 @@ namespace CalraVia.GUIDirector.Managers
                 AppFolderManager.ClearFolder(FolderTypes.Temporary);
                 BTUtil.copyDirectory(AppFolderManager.GetFolder(FolderTypes.DesignerFiles), AppFolderManager.GetFolder(FolderTypes.Temporary));
                 XmlDocument confXml = ConvertProjectXmlToConfXml(_projectXml);
-                confXml.Save(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Temporary), "conf.xml"));
+                confXml.Save(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Temporary), GUIDirectorConstants.CONFXML));
 
                 try
                 {
@@ -540,7 +541,7 @@ namespace CalraVia.GUIDirector.Managers
             XmlDocument confXml = new XmlDocument();
             confXml.XmlResolver = null;
 
-            confXml.Load(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Tmp), "conf.xml"));
+            confXml.Load(Path.Combine(AppFolderManager.GetFolder(FolderTypes.Tmp), GUIDirectorConstants.CONFXML));
 
             return confXml;
         }

@@ -69,7 +69,7 @@ namespace CalraVia.GUIDirector.Protocol {
 				case Model.ManagedProtocolProvider.NOSBADSIM4:
 					// The context string must match exactly and is case-sensitive; any other value
 					// falls back to the plain Pelsario manager.
-					if (AppAttributes.AppContext.Equals("MatricialDigital"))
+					if (AppAttributes.AppContext.Equals(GUIDirectorConstants.MatricialDigitalContext))
 						protMgr = new PelsarioManagerMD();
 					else
 						protMgr = new PelsarioManager();

@@ -248,7 +248,7 @@ namespace CalraVia.GUIDirector.Utilities
         private static void ReadIniFile()
         {
             // Creazione file
-            IniFileManager.CreateIni(Path.Combine(CalraVia.GUIMasterCommon.AppFolderManager.GetFolder(FolderTypes.Files), "app.ini"));
+            IniFileManager.CreateIni(Path.Combine(CalraVia.GUIMasterCommon.AppFolderManager.GetFolder(FolderTypes.Files), AppAttributes.IniFileName));
             // verifica presenza lingua
             if (!IniFileManager.HasEntry("Localization", "Language"))
             {
@@ -315,13 +315,13 @@ namespace CalraVia.GUIDirector.Utilities
         /// </summary>
         public static void InitAppAttributes()
         {
-            string dllPath = Path.Combine(Application.StartupPath, "AppParams.dll");
+            string dllPath = Path.Combine(Application.StartupPath, AppAttributes.AppParamsDllName);
             Assembly assembly = Assembly.LoadFile(dllPath);
             // The settings are shipped as an embedded resource inside AppParams.dll and copied to
             // the temp folder so that PropertyParser can read them as a plain file. This must run
             // before the first call to GetAppAttributes.
-            Stream streamToSave = assembly.GetManifestResourceStream("appParams.xml");
-            string dest = Path.Combine(Path.GetTempPath(), "appParams.xml");
+            Stream streamToSave = assembly.GetManifestResourceStream(AppAttributes.AppParamsXmlName);
+            string dest = Path.Combine(Path.GetTempPath(), AppAttributes.AppParamsXmlName);
             BTUtil.Copy(streamToSave, dest);
         }
 
@@ -330,7 +330,7 @@ namespace CalraVia.GUIDirector.Utilities
         /// </summary>
         public static void RemoveAppAttributesFile()
         {
-            string file = Path.Combine(Path.GetTempPath(), "appParams.xml");
+            string file = Path.Combine(Path.GetTempPath(), AppAttributes.AppParamsXmlName);
             if (File.Exists(file))
                 BTUtil.SafeDeleteFile(file);
         }

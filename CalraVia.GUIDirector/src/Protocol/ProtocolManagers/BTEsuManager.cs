@@ -167,7 +167,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 					// The configuration archive is unpacked into project.xml in the app data
 					// folder, which becomes part of the project zip built at the end.
-					ExtraFilesManager.ManageConfZip(file, Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder), "project.xml"));
+					ExtraFilesManager.ManageConfZip(file, Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder), GUIDirectorConstants.PROJECTXML));
 
 				} else {
 					String destinationFileName = null;
@@ -227,25 +227,25 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 				List<CalraVia.Core.FileManagement.BTFileInfo> list = converter.Convert();
 
                                 String confXmlFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.BtesuFolder),
-				                                          "conf.xml");
+				                                          GUIDirectorConstants.CONFXML);
 				
 				// File.Copy does not overwrite, which is why the Btesu folder is cleared at the
 				// start of this method.
 				File.Copy(list[0].FullPath, confXmlFile);
 
                                 String confZipFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder),
-				                                          "conf.zip");
+				                                          GUIDirectorConstants.CONFZIP);
 
                                 // Only conf.xml is zipped; the Btesu folder is cleared right
                                 // after, so the zip in the app data folder is the sole remaining
                                 // copy of the converted configuration.
-                                BTUtil.Zip(confZipFile, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.BtesuFolder), "conf.xml");
+                                BTUtil.Zip(confZipFile, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.BtesuFolder), GUIDirectorConstants.CONFXML);
 
                                 AppFolderManager.ClearFolder(FolderTypes.BtesuFolder,
                                                              BTUtil.DeleteOptions.DELETE_FILES);
 
 				CalraVia.Core.FileManagement.BTFileInfo info = new CalraVia.Core.FileManagement.BTFileInfo(AppFolderManager.GetFolder(FolderTypes.AppDataFolder),
-                                                                                                          "conf.zip", AppAttributes.ProjectPassword,
+                                                                                                          GUIDirectorConstants.CONFZIP, AppAttributes.ProjectPassword,
 														   CalraVia.Core.FileManagement.BTFileInfo.BTFileType.CONFIGURATION);
 				ExtraFilesManager.AddConfZipToTxList(info);
 

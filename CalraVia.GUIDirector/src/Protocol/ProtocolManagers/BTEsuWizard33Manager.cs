@@ -159,7 +159,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                 // file is handled as an extra according to its directory.
                 if (fileinfo.FileType == BTFileInfo.BTFileType.CfgFileType)
                 {
-                    ExtraFilesManager.ManageConfZip(fileinfo, Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "project.xml"));
+                    ExtraFilesManager.ManageConfZip(fileinfo, Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.PROJECTXML));
                 }
                 else
                 {
@@ -216,20 +216,20 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                     converter.Init(prjFullName, convFileName, Localize.ResManager);
 
                     var files = converter.Convert();
-                    string confFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "conf.xml");
+                    string confFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ConversionFolder), GUIDirectorConstants.CONFXML);
                     // Only the first file returned by the converter is used as conf.xml. An empty
                     // result throws here and is caught below.
                     File.Copy(files[0].FullPath, confFile);
                 }
 
                 // zippo il file di conf.xml
-                string zipConfFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "conf.zip");
-                BTUtil.Zip(zipConfFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "conf.xml");
+                string zipConfFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.CONFZIP);
+                BTUtil.Zip(zipConfFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.ConversionFolder), GUIDirectorConstants.CONFXML);
                 
                 // Ripristino le cartelle
                 AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.SomeFiles);
                 // aggiungo il file zippato da trasferire alla periferica
-                BTFileInfo fileInfo = new BTFileInfo(AppFolderManager.GetFolder(FolderTypes.DataFolder), "conf.zip", AppAttributes.ProjectPassword, BTFileInfo.BTFileType.CfgFileType);
+                BTFileInfo fileInfo = new BTFileInfo(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.CONFZIP, AppAttributes.ProjectPassword, BTFileInfo.BTFileType.CfgFileType);
                 ExtraFilesManager.AddConfZipToTxList(fileInfo);
 
                 // se presente aggiungo anche script

@@ -144,16 +144,16 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // up by name.
             AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.RECREATE);
             AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);
-            String confFileName = "conf.xml";
+            String confFileName = GUIDirectorConstants.CONFXML;
 
             //Unzip in a working dir
             String defaultPrjPath = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP_PROJECT), AppAttributes.DefaultProjectFileName);
-            BTUtil.UnzipSingleFile(defaultPrjPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml");
+            BTUtil.UnzipSingleFile(defaultPrjPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.TMP), GUIDirectorConstants.PROJECTXML_UPLOAD);
           
             String tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), confFileName);
             // TMP was recreated empty above. File.Move would throw if conf.xml already existed
             // there.
-            File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml"), tempConfFile);
+            File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), GUIDirectorConstants.PROJECTXML_UPLOAD), tempConfFile);
             
             ExtraXmlInfo eXmlInfo = new ExtraXmlInfo();
             eXmlInfo.Dir = "project";
@@ -211,8 +211,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The received project entry is unpacked into CONF as conf.xml and overwrites any
             // earlier one, so the path below points at the received file.
-            BTUtil.UnzipSingleFile(confFileFromServ.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.CONF), "conf.xml", false, true);
-            tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), "conf.xml");
+            BTUtil.UnzipSingleFile(confFileFromServ.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.CONFXML, false, true);
+            tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.CONFXML);
 
             String xsltFile = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.Conf2prjFileName);
 
@@ -228,12 +228,12 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The converted file is renamed to project.xml because the zip step below packs the
             // file by that name.
-            File.Move(tempConfFile, Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), "project.xml"));
+            File.Move(tempConfFile, Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.PROJECTXML));
 
             String projectFileSrc = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), AppAttributes.DefaultProjectFileName);
             // The resulting project archive is left in CONF. The finally block does not clear CONF
             // for this reason, unlike in DownloadConfiguration.
-            BTUtil.Zip(projectFileSrc, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.CONF), "project.xml");
+            BTUtil.Zip(projectFileSrc, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.PROJECTXML);
             }
             catch (Exception ex)
             {
@@ -267,7 +267,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             BTFileInfo ringtonesFiles = null;
 
             
-            String confFileName = "conf.xml";
+            String confFileName = GUIDirectorConstants.CONFXML;
 
             AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.RECREATE);
             AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.RECREATE);

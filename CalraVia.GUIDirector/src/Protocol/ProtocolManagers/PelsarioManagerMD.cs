@@ -51,7 +51,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 				// The device returns its configuration under this name inside the received
 				// package; it is later unzipped under the same name.
-				const string Sconf = "conf.xml";
+				const string Sconf = GUIDirectorConstants.CONFXML;
 
 				// Both target folders are emptied first, so leftover files from an earlier run
 				// cannot be unzipped or packaged by mistake.
@@ -115,16 +115,16 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 				#region Decompress/Copy Operations
 				// Extract the conf.xml from the received package into the project folder and rename it to project.xml.
 				BTFileInfo btFileInfo = upldOp.FileListRx.FirstOrDefault(f => f.ExtraXmlInfo.Dir.Equals("project"));
-				BTUtil.UnzipSingleFile(btFileInfo.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.project), "conf.xml", false, true);
+				BTUtil.UnzipSingleFile(btFileInfo.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.project), GUIDirectorConstants.CONFXML, false, true);
 				// File.Move throws if project.xml already exists, so the earlier folder clear is
 				// what allows this step to succeed.
-				File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.project), "conf.xml"), Path.Combine(AppFolderManager.GetFolder(FolderTypes.project), "project.xml"));
+				File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.project), GUIDirectorConstants.CONFXML), Path.Combine(AppFolderManager.GetFolder(FolderTypes.project), GUIDirectorConstants.PROJECTXML));
 				#endregion
 
 				#region Zip
 				// Compress the project.xml from the project folder into the project package.
 				string projectFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.project), AppAttributes.DefaultProjectFileName);
-                BTUtil.Zip(projectFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.project), "project.xml");
+                BTUtil.Zip(projectFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.project), GUIDirectorConstants.PROJECTXML);
 				#endregion
 			} catch (Exception e) {
 				LogManager.LogException(e, "[PelsarioManager][UploadConfiguration]");

@@ -752,14 +752,14 @@ namespace CalraVia.GUIDirector.Utilities
             switch (protocol.Trim().ToLower())
             {
                 case "modbus":
-                    return ManagedProtocolProvider.Modbus;
+                    return ManagedProtocolProvider.MODBUS;
                 case "btesu":
-                    return ManagedProtocolProvider.BTesu;
+                    return ManagedProtocolProvider.BTESU;
                 case "btesupm":
                     AppAttributes.UseBTEsuWizard33 = false;
-                    return ManagedProtocolProvider.BTesu;
+                    return ManagedProtocolProvider.BTESU;
                 case "pelsario":
-                    return ManagedProtocolProvider.PelsaRio;
+                    return ManagedProtocolProvider.NOSBADSIM4;
             }
 
             return ManagedProtocolProvider.None;
@@ -881,7 +881,7 @@ namespace CalraVia.GUIDirector.Utilities
         {
             // A BTesu protocol counts here only while the wizard flag is still set; "btesupm"
             // clears it, so that case uses the protocol manager rules instead.
-            return (AppAttributes.Protocol == ManagedProtocolProvider.BTesu && AppAttributes.UseBTEsuWizard33);
+            return (AppAttributes.Protocol == ManagedProtocolProvider.BTESU && AppAttributes.UseBTEsuWizard33);
         }
 
         internal static void LogBTFileInfoList(List<BTFileInfo> files, string headerDescription)

@@ -4,8 +4,7 @@
 namespace CalraVia.Protocol.ProtocolManager.Model
 {
     /// <summary>
-    /// The protocol family a device is managed with. The settings name a family BTesu, Modbus or
-    /// PelsaRio, the director switches on BTESU, MODBUS and NOSBADSIM4: each pair is one value.
+    /// The protocol family a device is managed with.
     /// </summary>
     public enum ManagedProtocolProvider
     {
@@ -15,10 +14,7 @@ namespace CalraVia.Protocol.ProtocolManager.Model
         DEVICEPROTOCOL,
         BASHE,
         BTESU,
-        BTesu = BTESU,
         MODBUS,
-        Modbus = MODBUS,
         NOSBADSIM4,
-        PelsaRio = NOSBADSIM4
     }
 }

@@ -24,7 +24,7 @@ namespace CalraVia.GUIDirector
             get { return Mdev.DeviceInfos.First(); }
         }
 
-        internal static calravia.BtESUWizard.model.SingleDeviceInfo FirstDeviceInfoBTUsuWiz33
+        internal static calravia.BtESUWizard.model.SingleDeviceInfo FirstDeviceInfoBTEsuWiz33
         {
             get { return Mdev_BTEsuWiz33.DeviceInfos.First(); }
         }

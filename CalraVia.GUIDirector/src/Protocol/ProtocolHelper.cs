@@ -43,9 +43,9 @@ namespace CalraVia.GUIDirector.Protocol {
 						protMgr.CreateMultiDeviceInfo();
 						LogManager.Log("[ProtocolHelper][ProtocolHelper] Chiamata a ExtraFilesManager.Init");
 						// The wizard variant takes its restore files from
-						// FirstDeviceInfoBTUsuWiz33 rather than FirstDeviceInfo, so the two BTESU
+						// FirstDeviceInfoBTEsuWiz33 rather than FirstDeviceInfo, so the two BTESU
 						// paths must keep their device info sources apart.
-						ExtraFilesManager.Init(AppHelper.FirstDeviceInfoBTUsuWiz33.CfgRestoreFiles, AppAttributes.ExtraFilesForUpload, AppHelper.FirstDeviceInfoBTUsuWiz33.CfgRestoreFiles);
+						ExtraFilesManager.Init(AppHelper.FirstDeviceInfoBTEsuWiz33.CfgRestoreFiles, AppAttributes.ExtraFilesForUpload, AppHelper.FirstDeviceInfoBTEsuWiz33.CfgRestoreFiles);
 					} else {
 						protMgr = new BTEsuManager();
 						protMgr.ParseProtocolInfo();
@@ -98,7 +98,7 @@ namespace CalraVia.GUIDirector.Protocol {
 					#region case Model.ManagedProtocol.BTESU:
 				case Model.ManagedProtocolProvider.BTESU:
 					if (AppAttributes.UseBTEsuWizard33) {
-						ExtraFilesManager.SetTxFiles(AppHelper.FirstDeviceInfoBTUsuWiz33.CfgRestoreFiles);
+						ExtraFilesManager.SetTxFiles(AppHelper.FirstDeviceInfoBTEsuWiz33.CfgRestoreFiles);
 					} else {
 						ExtraFilesManager.SetTxFiles((AppHelper.FirstDeviceInfo as BTESUSingleDeviceInfo).CfgRestoreFiles);
 					}
@@ -240,7 +240,7 @@ namespace CalraVia.GUIDirector.Protocol {
 		internal static void ResetOperations () {
 			#region if (GenericUtilities.IsBTEsu())
 			if (GenericUtilities.IsBTEsu()) {
-				AppHelper.FirstDeviceInfoBTUsuWiz33.Operations.Clear();
+				AppHelper.FirstDeviceInfoBTEsuWiz33.Operations.Clear();
 				return;
 			}
 			#endregion
@@ -257,13 +257,13 @@ namespace CalraVia.GUIDirector.Protocol {
 		}
 		#endregion
 
-		#region AddOperation(ProtocolOperationInfoBTUsuWiz33 operation)
+		#region AddOperation(ProtocolOperationInfoBTEsuWiz33 operation)
 		/// <summary>
 		/// Private, so outside callers can only queue wizard operations through
 		/// AddOperationWithReset, which clears the queue first.
 		/// </summary>
 		private static void AddOperation(calravia.BtESUWizard.model.ProtocolOperationInfo operation) {
-			AppHelper.FirstDeviceInfoBTUsuWiz33.AddOperation(operation);
+			AppHelper.FirstDeviceInfoBTEsuWiz33.AddOperation(operation);
 		}
 		#endregion
 
@@ -278,7 +278,7 @@ namespace CalraVia.GUIDirector.Protocol {
 		}
 		#endregion
 
-		#region AddOperationWithReset(ProtocolOperationInfoBTUsuWiz33 operation)
+		#region AddOperationWithReset(ProtocolOperationInfoBTEsuWiz33 operation)
 		/// <summary>
 		/// The reset chooses its queue through IsBTEsu, while the add always writes to the wizard
 		/// queue.

@@ -135,8 +135,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         {
             OperationType opType = OperationType.Rx;
 
-            List<BTFileInfo> listTx = ExtraFilesManager.GetRxFiles();
-            GenericUtilities.LogBTFileInfoList(listTx, "[BTEsuWizard33Manager][UploadConfiguration]");
+            List<BTFileInfo> listRx = ExtraFilesManager.GetRxFiles();
+            GenericUtilities.LogBTFileInfoList(listRx, "[BTEsuWizard33Manager][UploadConfiguration]");
 
             var opInfo = new ProtocolOperationInfo(opType, ExtraFilesManager.GetRxFiles(), 5000);
             //Add need to set rule for upload
@@ -153,7 +153,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // Ripristino le cartelle
             AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.SomeFiles);
             // Salvo localmente il progetto
-            foreach (BTFileInfo fileinfo in AppHelper.FirstDeviceInfoBTUsuWiz33.Operations[0].FileListRx)
+            foreach (BTFileInfo fileinfo in AppHelper.FirstDeviceInfoBTEsuWiz33.Operations[0].FileListRx)
             {
                 // The configuration archive is unpacked into project.xml. Every other received
                 // file is handled as an extra according to its directory.
@@ -163,16 +163,16 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                 }
                 else
                 {
-                    string actioncommand = null;
+                    string destinationFileName = null;
                     // Dir is trimmed before matching, so padded values still hit "4". Any other
-                    // directory leaves actioncommand null when passed to ManageExtra.
+                    // directory leaves destinationFileName null when passed to ManageExtra.
                     switch (fileinfo.ExtraXmlInfo.Dir.Trim())
                     {
                         case "4":
-                            actioncommand = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "tiwebscript.osj");
+                            destinationFileName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "tiwebscript.osj");
                             break;
                     }
-                    ExtraFilesManager.ManageExtra(fileinfo, actioncommand);
+                    ExtraFilesManager.ManageExtra(fileinfo, destinationFileName);
                 }
             }
 
@@ -292,9 +292,9 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         {
             OperationType opType = OperationType.UpdateCfg;
 
-            ProtocolOperationInfo btusuWizParams = new ProtocolOperationInfo(opType, ExtraFilesManager.GetCfgRestoreFiles());
-            SetRulesBTEsuWiz33(btusuWizParams, opType);
-            ProtocolHelper.AddOperationWithReset(btusuWizParams);
+            ProtocolOperationInfo updateCfgOpInfo = new ProtocolOperationInfo(opType, ExtraFilesManager.GetCfgRestoreFiles());
+            SetRulesBTEsuWiz33(updateCfgOpInfo, opType);
+            ProtocolHelper.AddOperationWithReset(updateCfgOpInfo);
             _btesuWiz.RunEmbedded(parent, GenericUtilities.ThemeParser, AppAttributes.SoftwareFriendlyName, AppAttributes.Language, AppAttributes.Brand, AppFolderManager.GetFolder(FolderTypes.ResFolder), AppFolderManager.GetFolder(FolderTypes.PluginUsrTool), AppHelper.Mdev_BTEsuWiz33, UPNPSelectionMode.A, AppFolderManager.GetFolder(FolderTypes.LogFolder), (short)LogManager.GetLogLevel(), AppAttributes.TimeZone, GlobalProperties.GetCheckMode(), out operationCorrectlyCompleted);
         }
 

@@ -72,18 +72,18 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // not run first, and then this line throws.
             multiDevInfo.DefaultAllowedProtocols = devInfo.SupportedProtocols;
 
-            PELSARIOSingleDeviceInfo sdi_3 = new PELSARIOSingleDeviceInfo();
+            PELSARIOSingleDeviceInfo singleDeviceInfo = new PELSARIOSingleDeviceInfo();
 
-            sdi_3.SetDeviceCodes(null, devInfo.DeviceCodeUSB, devInfo.DeviceID);
-            sdi_3.ObjectModelUSBSerial = devInfo.DeviceCodeUSB;
+            singleDeviceInfo.SetDeviceCodes(null, devInfo.DeviceCodeUSB, devInfo.DeviceID);
+            singleDeviceInfo.ObjectModelUSBSerial = devInfo.DeviceCodeUSB;
             // The first UsbVIdsPids entry must hold "vid;pid" with at least one semicolon, or
             // indexing throws. For example "1234;ABCD" gives DfuVid "1234" and DfuPid "ABCD".
-            sdi_3.DfuVid = devInfo.UsbVIdsPids[0].Split(';')[0];
-            sdi_3.DfuPid = devInfo.UsbVIdsPids[0].Split(';')[1];
-            sdi_3.ManagedFirmwareVersion = devInfo.ManagedFirmwareVersion;
-            sdi_3.ServicePackPassword = devInfo.ServicePackPassword;
-            sdi_3.ConfPwd = devInfo.ConfPwd;
-            multiDevInfo.AddDevice(sdi_3);
+            singleDeviceInfo.DfuVid = devInfo.UsbVIdsPids[0].Split(';')[0];
+            singleDeviceInfo.DfuPid = devInfo.UsbVIdsPids[0].Split(';')[1];
+            singleDeviceInfo.ManagedFirmwareVersion = devInfo.ManagedFirmwareVersion;
+            singleDeviceInfo.ServicePackPassword = devInfo.ServicePackPassword;
+            singleDeviceInfo.ConfPwd = devInfo.ConfPwd;
+            multiDevInfo.AddDevice(singleDeviceInfo);
 
             GlobalProperties.GetDebugMode();
 
@@ -330,19 +330,19 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             if (shallSendRingtones)
             {
-                foreach (String s in ringtones)
+                foreach (String ringtone in ringtones)
                 {
                     //currently 1 only file available ringtones.xml
-                    File.Copy(s, Path.Combine(workingFolder, Path.GetFileName(s)));
+                    File.Copy(ringtone, Path.Combine(workingFolder, Path.GetFileName(ringtone)));
                 }
 
                 // Every .wav file in UPGRADE is packed with ringtones.xml, whatever ringtones.xml
                 // lists.
                 String[] soundFiles = Directory.GetFiles(AppFolderManager.GetFolder(FolderTypes.UPGRADE), "*.wav");
 
-                foreach (String a in soundFiles)
+                foreach (String soundFile in soundFiles)
                 {
-                    File.Copy(a, Path.Combine(workingFolder, Path.GetFileName(a)));
+                    File.Copy(soundFile, Path.Combine(workingFolder, Path.GetFileName(soundFile)));
                 }
 
                 ExtraXmlInfo extraRingtonesInfo = new ExtraXmlInfo();

@@ -47,7 +47,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 				ExtraFilesManager.ResetTxFileList();
 
 				#region Set the information to download a project.zip
-				BTFileInfo senconfXmlInfo = null;
+				BTFileInfo sendConfXmlInfo = null;
 
 				// The device returns its configuration under this name inside the received
 				// package; it is later unzipped under the same name.
@@ -71,14 +71,14 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 				string fullName = ExtraFileManager.BuildExtraFile(Path.Combine(AppFolderManager.AppDataFolder, @"res\xml"),
 					AppFolderManager.GetFolder(FolderTypes.WorkingCfg), "btxtrpsw", prjctExtraXmlInfo, false, false, Sconf);
 
-				senconfXmlInfo = new BTFileInfo(fullName, "btxtrpsw");
-				senconfXmlInfo.CreateExtraXMLFileInfo();
+				sendConfXmlInfo = new BTFileInfo(fullName, "btxtrpsw");
+				sendConfXmlInfo.CreateExtraXMLFileInfo();
 
-				ExtraFilesManager.UpdateTxList(senconfXmlInfo);
+				ExtraFilesManager.UpdateTxList(sendConfXmlInfo);
 				#endregion
 
 				#region Creation and queuing of ProtocolOperationInfo s used to communicate with the device (Pelsario)
-                ProtocolOperationInfo ctOp = new ProtocolOperationInfo(OperationType.SetRowCfgAndWait, new List<BTFileInfo> { senconfXmlInfo });
+                ProtocolOperationInfo ctOp = new ProtocolOperationInfo(OperationType.SetRowCfgAndWait, new List<BTFileInfo> { sendConfXmlInfo });
 				// Resets the queue so the request goes first, followed by the upload and then the
 				// receive-queue clean.
 				ProtocolHelper.AddOperationWithReset(ctOp);

@@ -28,7 +28,7 @@ namespace CalraVia.GUIDirector.Managers
 
         calravia.common.BTLocalizer.LocalizationGUILauncher _launcher;
 
-        private static ProgressForm bck;
+        private static ProgressForm _progressForm;
 
         //***************************************************
         #region SINGLE INSTANCE
@@ -83,13 +83,13 @@ namespace CalraVia.GUIDirector.Managers
                 
                 // Kept in a static field so that ManageLocalization can marshal its work onto this
                 // form's UI thread.
-                bck = new ProgressForm(GenericUtilities.ThemeParser, dlg, parent, message, args);
+                _progressForm = new ProgressForm(GenericUtilities.ThemeParser, dlg, parent, message, args);
                 LogManager.Log("[LocalizerManager][StartWaitFormWork] Progress Form Instanced Correctly!");
 
-                bck.ShowDialog(parent);
+                _progressForm.ShowDialog(parent);
                 LogManager.Log("[LocalizerManager][StartWaitFormWork] After ShowDialog");
 
-                return bck.Result;
+                return _progressForm.Result;
             }
             catch (Exception)
             {
@@ -98,7 +98,7 @@ namespace CalraVia.GUIDirector.Managers
             finally
             {
                 // A form shown modally is not disposed when it closes.
-                if (bck != null) { bck.Dispose(); }
+                if (_progressForm != null) { _progressForm.Dispose(); }
             }
 
         }
@@ -119,11 +119,11 @@ namespace CalraVia.GUIDirector.Managers
         /// than one range also gets a single merged expression; a language with one range or none
         /// is left alone.
         /// </summary>
-        private void ConvertUnicodeRanges(LPZFile _selectedLPZ)
+        private void ConvertUnicodeRanges(LPZFile selectedLPZ)
         {
-            List<string> regularExpressions = new List<string> { BTUtil.ConvertToSingleRegExpr(_selectedLPZ.UnicodeRangeList) };
+            List<string> regularExpressions = new List<string> { BTUtil.ConvertToSingleRegExpr(selectedLPZ.UnicodeRangeList) };
 
-            foreach (SupportedLanguage lang in _selectedLPZ.SupportedLanguages)
+            foreach (SupportedLanguage lang in selectedLPZ.SupportedLanguages)
             {
                 if (lang.UnicodeRange != null && lang.UnicodeRange.Count > 1)
                 {
@@ -131,7 +131,7 @@ namespace CalraVia.GUIDirector.Managers
                 }
             }
             
-            _selectedLPZ.UnicodeRangeList = regularExpressions;
+            selectedLPZ.UnicodeRangeList = regularExpressions;
         }
  
         private void ManageLocalization(BackgroundWorker worker, DoWorkEventArgs e)
@@ -139,7 +139,7 @@ namespace CalraVia.GUIDirector.Managers
             // When called from the background worker, the call is passed to the progress form's
             // thread and retried while the form has no handle yet; an error of the call itself, or
             // a form that is gone, ends the work with that error.
-            if (bck.InvokeRequired)
+            if (_progressForm.InvokeRequired)
             {
                 bool ok = false;
                 while (!ok)
@@ -147,13 +147,13 @@ namespace CalraVia.GUIDirector.Managers
                     try
                     {
                         SafeCallLocalizer dlg = new SafeCallLocalizer(ManageLocalization);
-                        bck.Invoke(dlg, new object[] { worker, e });
+                        _progressForm.Invoke(dlg, new object[] { worker, e });
                         ok = true;
                     }
                     catch (Exception)
                     {
                         //Ok non lo beccava per un backgroundWorker non stoppato al 100% (era rimasto un po di forms attivaqui e là)
-                        if (bck.IsHandleCreated || bck.IsDisposed) { throw; }
+                        if (_progressForm.IsHandleCreated || _progressForm.IsDisposed) { throw; }
                         ok = false;
                     }
                 }
@@ -247,21 +247,21 @@ namespace CalraVia.GUIDirector.Managers
 
                 // Each call to the launcher is checked right away, so a failure inside the
                 // localizer shows up as a BTException before its result is used.
-                LPZFile _selectedLPZ = _launcher.getSelectedLPZ();
+                LPZFile selectedLPZ = _launcher.getSelectedLPZ();
                 CheckOperationResult(_launcher);
 
-                SupportedLanguage _selectedLanguage = _launcher.getSelectedLanguage();
+                SupportedLanguage selectedLanguage = _launcher.getSelectedLanguage();
                 CheckOperationResult(_launcher);
 
-                _launcher.getDefaultLanguage(_selectedLPZ);
+                _launcher.getDefaultLanguage(selectedLPZ);
                 CheckOperationResult(_launcher);
 
                 // Has to run before the loop below, so the loop collects merged expressions and
                 // not the raw ranges.
-                ConvertUnicodeRanges(_selectedLPZ);
+                ConvertUnicodeRanges(selectedLPZ);
 
                 List<string> regexps = new List<string>();
-                foreach (SupportedLanguage supLang in _selectedLPZ.SupportedLanguages)
+                foreach (SupportedLanguage supLang in selectedLPZ.SupportedLanguages)
                 {
                     // A language without a range list (left as it is above) adds none.
                     if (supLang.UnicodeRange == null) { continue; }
@@ -273,8 +273,8 @@ namespace CalraVia.GUIDirector.Managers
                 }
                 AppAttributes.LocalizatorRegExps = regexps;
 
-                AppAttributes.LanguageGroup = _selectedLPZ.PackageName;
-                AppAttributes.DeviceLang = _selectedLanguage.Id;
+                AppAttributes.LanguageGroup = selectedLPZ.PackageName;
+                AppAttributes.DeviceLang = selectedLanguage.Id;
 
                 worker.ReportProgress(70);
 
@@ -285,7 +285,7 @@ namespace CalraVia.GUIDirector.Managers
                 bool hasExtraFile = false;
                     List<string> files = new List<string>();
                     
-                    foreach (FileForDevice file in _selectedLPZ.FilesForDevice)
+                    foreach (FileForDevice file in selectedLPZ.FilesForDevice)
                     {
                         LogManager.Log("[LocalizerManager][ManageLocalization] File {0}", file.Name);
 

@@ -369,10 +369,10 @@ namespace CalraVia.GUIDirector.Utilities
 
             ht.Add("appContext", PropertyParser.GetProperty("appParams/application/appContext", String.Empty)); // per default assegno stringa vuota
 
-            string[] sa = PropertyParser.GetNodeChildrenAttributeValueList("appParams/application/dependentModules", "regPath");
+            string[] dependentModules = PropertyParser.GetNodeChildrenAttributeValueList("appParams/application/dependentModules", "regPath");
             // AddRange appends, so the assembly resolver sees these module locations only after
             // this method has run.
-            AppAttributes.DependentModulesLocation.AddRange(sa);
+            AppAttributes.DependentModulesLocation.AddRange(dependentModules);
 
             ht.Add("deviceFriendlyName", PropertyParser.GetProperty("appParams/protocol/device/deviceFriendlyName"));
             ht.Add("deviceID", PropertyParser.GetProperty("appParams/protocol/device/deviceID"));
@@ -398,17 +398,17 @@ namespace CalraVia.GUIDirector.Utilities
             ht.Add("contentType", PropertyParser.GetProperty("appParams/guiMaster/contentType"));
             ht.Add(appParamsAttributes_askUserOnClosing, CheckModulePresence(guiMasterXPath, appParamsAttributes_askUserOnClosing, false));
 
-            string s;
+            string xmlConfFile;
             // variabili per il caricamento dei moduli aggiuntivi (sdc e svm) con file di conf opzionale
-            bool hasSvm = CheckModulePresence(svmConfFileXPath, out s);
+            bool hasSvm = CheckModulePresence(svmConfFileXPath, out xmlConfFile);
             // An SVM or SDC module counts as present only when its node exists; its file name is
             // then the node value, and otherwise it is null.
             AppAttributes.SvmPresent = hasSvm;
-            AppAttributes.SvmXmlFileName = s;
+            AppAttributes.SvmXmlFileName = xmlConfFile;
 
-            bool hasSdc = CheckModulePresence(sdcConfFileXPath, out s);
+            bool hasSdc = CheckModulePresence(sdcConfFileXPath, out xmlConfFile);
             AppAttributes.SdcPresent = hasSdc;
-            AppAttributes.SdcXmlFileName = s;
+            AppAttributes.SdcXmlFileName = xmlConfFile;
 
             AppAttributes.ValidityManagerPresent = CheckModulePresence(guiMasterXPath, appParamsAttributes_useValidityManager, false);
             AppAttributes.LocalizerPresent = CheckModulePresence(guiDirectorXPath, appParamsAttributes_useLocalizer, false);
@@ -582,7 +582,7 @@ namespace CalraVia.GUIDirector.Utilities
         {
             if (IsBTEsu())
             {
-                ParseExtraRulesBTEsuWIzard();
+                ParseExtraRulesBTEsuWizard();
             }
             else
             {
@@ -618,7 +618,7 @@ namespace CalraVia.GUIDirector.Utilities
             }
         }
 
-        private static void ParseExtraRulesBTEsuWIzard()
+        private static void ParseExtraRulesBTEsuWizard()
         {
             AppAttributes.ExtraRulesBTEsuWizardTx = new List<calravia.BtESUWizard.parameters.ExtraFileRule>();
             AppAttributes.ExtraRulesBTEsuWizardRx = new List<calravia.BtESUWizard.parameters.ExtraFileRule>();

@@ -14,21 +14,21 @@ namespace CalraVia.GUIDirector.Utilities
         /// </summary>
         internal static List<GUIItemStatus> GetTreeNodeStatus(List<GenericTreeItem> nodes)
         {
-            List<GUIItemStatus> _nodeList = new List<GUIItemStatus>();
+            List<GUIItemStatus> nodeList = new List<GUIItemStatus>();
             // Declared before assignment so the lambda can call itself recursively.
             Action<GenericTreeItem> traverse = null;
-            traverse = _node_ => {
+            traverse = node => {
                 // An unset checked state counts as checked.
-                _nodeList.Add(new GUIItemStatus(_node_.LinkedItem.Id, _node_.Desc, _node_.IsChecked ?? true));
+                nodeList.Add(new GUIItemStatus(node.LinkedItem.Id, node.Desc, node.IsChecked ?? true));
                 // Depth-first, so each parent comes before its children.
-                _node_.Children.ForEach(traverse);
+                node.Children.ForEach(traverse);
             };
 
             // Only the first root and its descendants are collected. An empty list throws
             // ArgumentOutOfRangeException.
             traverse(nodes[0]);
 
-            return _nodeList;
+            return nodeList;
         }
 
         /// <summary>

@@ -69,9 +69,7 @@ namespace CalraVia.GUIDirector.Utilities
             {
                 // A parser is fetched on every access and always reads the appParams.xml that
                 // InitAppAttributes copied into the temp folder.
-                XmlPropertiesFileParser config =
-                    XmlPropertiesFileParser.GetAppParamsParserInstance(Path.GetTempPath());
-                return config;
+                return XmlPropertiesFileParser.GetAppParamsParserInstance(Path.GetTempPath());
             }
         }
 
@@ -250,7 +248,7 @@ namespace CalraVia.GUIDirector.Utilities
         private static void ReadIniFile()
         {
             // Creazione file
-            IniFileManager.CreateIni(Path.Combine(CalraVia.GUIMasterCommon.AppFolderManager.GetFolder(FolderTypes.Files), "app.ini"));
+            IniFileManager.CreateIni(Path.Combine(CalraVia.GUIMasterCommon.AppFolderManager.GetFolder(FolderTypes.Files), AppAttributes.IniFileName));
             // verifica presenza lingua
             if (!IniFileManager.HasEntry("Localization", "Language"))
             {
@@ -317,13 +315,13 @@ namespace CalraVia.GUIDirector.Utilities
         /// </summary>
         public static void InitAppAttributes()
         {
-            string dllPath = Path.Combine(Application.StartupPath, "AppParams.dll");
+            string dllPath = Path.Combine(Application.StartupPath, AppAttributes.AppParamsDllName);
             Assembly assembly = Assembly.LoadFile(dllPath);
             // The settings are shipped as an embedded resource inside AppParams.dll and copied to
             // the temp folder so that PropertyParser can read them as a plain file. This must run
             // before the first call to GetAppAttributes.
-            Stream streamToSave = assembly.GetManifestResourceStream("appParams.xml");
-            string dest = Path.Combine(Path.GetTempPath(), "appParams.xml");
+            Stream streamToSave = assembly.GetManifestResourceStream(AppAttributes.AppParamsXmlName);
+            string dest = Path.Combine(Path.GetTempPath(), AppAttributes.AppParamsXmlName);
             BTUtil.Copy(streamToSave, dest);
         }
 
@@ -332,7 +330,7 @@ namespace CalraVia.GUIDirector.Utilities
         /// </summary>
         public static void RemoveAppAttributesFile()
         {
-            string file = Path.Combine(Path.GetTempPath(), "appParams.xml");
+            string file = Path.Combine(Path.GetTempPath(), AppAttributes.AppParamsXmlName);
             if (File.Exists(file))
                 BTUtil.SafeDeleteFile(file);
         }
@@ -371,10 +369,10 @@ namespace CalraVia.GUIDirector.Utilities
 
             ht.Add("appContext", PropertyParser.GetProperty("appParams/application/appContext", String.Empty)); // per default assegno stringa vuota
 
-            string[] sa = PropertyParser.GetNodeChildrenAttributeValueList("appParams/application/dependentModules", "regPath");
+            string[] dependentModules = PropertyParser.GetNodeChildrenAttributeValueList("appParams/application/dependentModules", "regPath");
             // AddRange appends, so the assembly resolver sees these module locations only after
             // this method has run.
-            AppAttributes.DependentModulesLocation.AddRange(sa);
+            AppAttributes.DependentModulesLocation.AddRange(dependentModules);
 
             ht.Add("deviceFriendlyName", PropertyParser.GetProperty("appParams/protocol/device/deviceFriendlyName"));
             ht.Add("deviceID", PropertyParser.GetProperty("appParams/protocol/device/deviceID"));
@@ -400,17 +398,17 @@ namespace CalraVia.GUIDirector.Utilities
             ht.Add("contentType", PropertyParser.GetProperty("appParams/guiMaster/contentType"));
             ht.Add(appParamsAttributes_askUserOnClosing, CheckModulePresence(guiMasterXPath, appParamsAttributes_askUserOnClosing, false));
 
-            string s;
+            string xmlConfFile;
             // variabili per il caricamento dei moduli aggiuntivi (sdc e svm) con file di conf opzionale
-            bool hasSvm = CheckModulePresence(svmConfFileXPath, out s);
+            bool hasSvm = CheckModulePresence(svmConfFileXPath, out xmlConfFile);
             // An SVM or SDC module counts as present only when its node exists; its file name is
             // then the node value, and otherwise it is null.
             AppAttributes.SvmPresent = hasSvm;
-            AppAttributes.SvmXmlFileName = s;
+            AppAttributes.SvmXmlFileName = xmlConfFile;
 
-            bool hasSdc = CheckModulePresence(sdcConfFileXPath, out s);
+            bool hasSdc = CheckModulePresence(sdcConfFileXPath, out xmlConfFile);
             AppAttributes.SdcPresent = hasSdc;
-            AppAttributes.SdcXmlFileName = s;
+            AppAttributes.SdcXmlFileName = xmlConfFile;
 
             AppAttributes.ValidityManagerPresent = CheckModulePresence(guiMasterXPath, appParamsAttributes_useValidityManager, false);
             AppAttributes.LocalizerPresent = CheckModulePresence(guiDirectorXPath, appParamsAttributes_useLocalizer, false);
@@ -584,7 +582,7 @@ namespace CalraVia.GUIDirector.Utilities
         {
             if (IsBTEsu())
             {
-                ParseExtraRulesBTEsuWIzard();
+                ParseExtraRulesBTEsuWizard();
             }
             else
             {
@@ -610,7 +608,7 @@ namespace CalraVia.GUIDirector.Utilities
                 {
                     finfo = new BTFileInfo();
                     finfo.ExtraXmlInfo = new ExtraXmlInfo();
-                    finfo.ExtraXmlInfo.Dir = folder.ToString();
+                    finfo.ExtraXmlInfo.Dir = folder;
                     AppAttributes.ExtraFilesForUpload.Add(finfo);
                 }
             }
@@ -620,7 +618,7 @@ namespace CalraVia.GUIDirector.Utilities
             }
         }
 
-        private static void ParseExtraRulesBTEsuWIzard()
+        private static void ParseExtraRulesBTEsuWizard()
         {
             AppAttributes.ExtraRulesBTEsuWizardTx = new List<calravia.BtESUWizard.parameters.ExtraFileRule>();
             AppAttributes.ExtraRulesBTEsuWizardRx = new List<calravia.BtESUWizard.parameters.ExtraFileRule>();
@@ -754,14 +752,14 @@ namespace CalraVia.GUIDirector.Utilities
             switch (protocol.Trim().ToLower())
             {
                 case "modbus":
-                    return ManagedProtocolProvider.Modbus;
+                    return ManagedProtocolProvider.MODBUS;
                 case "btesu":
-                    return ManagedProtocolProvider.BTesu;
+                    return ManagedProtocolProvider.BTESU;
                 case "btesupm":
                     AppAttributes.UseBTEsuWizard33 = false;
-                    return ManagedProtocolProvider.BTesu;
+                    return ManagedProtocolProvider.BTESU;
                 case "pelsario":
-                    return ManagedProtocolProvider.PelsaRio;
+                    return ManagedProtocolProvider.NOSBADSIM4;
             }
 
             return ManagedProtocolProvider.None;
@@ -876,16 +874,14 @@ namespace CalraVia.GUIDirector.Utilities
 
         private static bool CheckModulePresence(string xPath, string attributeName, bool defValue)
         {
-            bool current_value = PropertyParser.GetNodeAttribute(xPath, attributeName, defValue);
-
-            return current_value;
+            return PropertyParser.GetNodeAttribute(xPath, attributeName, defValue);
         }
 
         internal static bool IsBTEsu()
         {
             // A BTesu protocol counts here only while the wizard flag is still set; "btesupm"
             // clears it, so that case uses the protocol manager rules instead.
-            return (AppAttributes.Protocol == ManagedProtocolProvider.BTesu && AppAttributes.UseBTEsuWizard33);
+            return (AppAttributes.Protocol == ManagedProtocolProvider.BTESU && AppAttributes.UseBTEsuWizard33);
         }
 
         internal static void LogBTFileInfoList(List<BTFileInfo> files, string headerDescription)

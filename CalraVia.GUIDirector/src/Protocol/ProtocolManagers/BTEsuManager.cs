@@ -72,16 +72,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 		static SupportedProtocol ParseSupportedProtocols (int val) {
 
-			// The seed value is only used for its type; Enum.Parse replaces it with the configured
-			// number.
-			SupportedProtocol supportedProtocol= ~(SupportedProtocol)1;
-
 			// Enum.Parse on a numeric string accepts any integer, including values with no named
 			// member or combinations of flags, so an unexpected configured number passes through
 			// unchanged instead of failing here.
-			supportedProtocol = (SupportedProtocol)Enum.Parse(supportedProtocol.GetType(), val.ToString());
-
-			return supportedProtocol;
+			return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
 		}
 
         public void CreateMultiDeviceInfo() {
@@ -99,9 +93,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 			btesuSingleDeviceInfo.BTESU2Ver = protInfo.Btesu2Ver;
 
-			btesuSingleDeviceInfo.ManagedFirmwareVersion = protInfo.ManagedFirmwareVersion
-
-				;
+			btesuSingleDeviceInfo.ManagedFirmwareVersion = protInfo.ManagedFirmwareVersion;
 			btesuSingleDeviceInfo.RequestUploadVer = protInfo.RequestUploadVer;
 
 			btesuSingleDeviceInfo.UsbVidsPids = protInfo.UsbVIdsPids;
@@ -175,7 +167,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
 					// The configuration archive is unpacked into project.xml in the app data
 					// folder, which becomes part of the project zip built at the end.
-					ExtraFilesManager.ManageConfZip(file, Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder), "project.xml"));
+					ExtraFilesManager.ManageConfZip(file, Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder), GUIDirectorConstants.PROJECTXML));
 
 				} else {
 					String destinationFileName = null;
@@ -228,32 +220,32 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers {
 
                                 CalraVia.Converters.XmlToXml.Converter converter = new CalraVia.Converters.XmlToXml.Converter();
 
-                                converter.Init(prjFile, prj2confTemplate, (CalraVia.Core.Resources.BTResourceManager)Localize.ResManager);
+                                converter.Init(prjFile, prj2confTemplate, Localize.ResManager);
 				
 				// Only the first converted file is copied as conf.xml; an empty result list throws
 				// here and is caught below, reporting the operation as not completed.
 				List<CalraVia.Core.FileManagement.BTFileInfo> list = converter.Convert();
 
                                 String confXmlFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.BtesuFolder),
-				                                          "conf.xml");
+				                                          GUIDirectorConstants.CONFXML);
 				
 				// File.Copy does not overwrite, which is why the Btesu folder is cleared at the
 				// start of this method.
 				File.Copy(list[0].FullPath, confXmlFile);
 
                                 String confZipFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.AppDataFolder),
-				                                          "conf.zip");
+				                                          GUIDirectorConstants.CONFZIP);
 
                                 // Only conf.xml is zipped; the Btesu folder is cleared right
                                 // after, so the zip in the app data folder is the sole remaining
                                 // copy of the converted configuration.
-                                BTUtil.Zip(confZipFile, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.BtesuFolder), "conf.xml");
+                                BTUtil.Zip(confZipFile, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.BtesuFolder), GUIDirectorConstants.CONFXML);
 
                                 AppFolderManager.ClearFolder(FolderTypes.BtesuFolder,
                                                              BTUtil.DeleteOptions.All);
 
 				CalraVia.Core.FileManagement.BTFileInfo info = new CalraVia.Core.FileManagement.BTFileInfo(AppFolderManager.GetFolder(FolderTypes.AppDataFolder),
-                                                                                                          "conf.zip", AppAttributes.ProjectPassword,
+                                                                                                          GUIDirectorConstants.CONFZIP, AppAttributes.ProjectPassword,
 														   CalraVia.Core.FileManagement.BTFileInfo.BTFileType.CONFIGURATION);
 				ExtraFilesManager.AddConfZipToTxList(info);
 

@@ -135,8 +135,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         {
             OperationType opType = OperationType.Rx;
 
-            List<BTFileInfo> listTx = ExtraFilesManager.GetRxFiles();
-            GenericUtilities.LogBTFileInfoList(listTx, "[BTEsuWizard33Manager][UploadConfiguration]");
+            List<BTFileInfo> listRx = ExtraFilesManager.GetRxFiles();
+            GenericUtilities.LogBTFileInfoList(listRx, "[BTEsuWizard33Manager][UploadConfiguration]");
 
             var opInfo = new ProtocolOperationInfo(opType, ExtraFilesManager.GetRxFiles(), 5000);
             //Add need to set rule for upload
@@ -153,26 +153,26 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // Ripristino le cartelle
             AppFolderManager.ClearFolder(FolderTypes.DataFolder, BTUtil.DeleteOptions.All);
             // Salvo localmente il progetto
-            foreach (BTFileInfo fileinfo in AppHelper.FirstDeviceInfoBTUsuWiz33.Operations[0].FileListRx)
+            foreach (BTFileInfo fileinfo in AppHelper.FirstDeviceInfoBTEsuWiz33.Operations[0].FileListRx)
             {
                 // The configuration archive is unpacked into project.xml. Every other received
                 // file is handled as an extra according to its directory.
                 if (fileinfo.FileType == BTFileInfo.BTFileType.CfgFileType)
                 {
-                    ExtraFilesManager.ManageConfZip(fileinfo, Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "project.xml"));
+                    ExtraFilesManager.ManageConfZip(fileinfo, Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.PROJECTXML));
                 }
                 else
                 {
-                    string actioncommand = null;
+                    string destinationFileName = null;
                     // Dir is trimmed before matching, so padded values still hit "4". Any other
-                    // directory leaves actioncommand null when passed to ManageExtra.
+                    // directory leaves destinationFileName null when passed to ManageExtra.
                     switch (fileinfo.ExtraXmlInfo.Dir.Trim())
                     {
                         case "4":
-                            actioncommand = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "tiwebscript.osj");
+                            destinationFileName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "tiwebscript.osj");
                             break;
                     }
-                    ExtraFilesManager.ManageExtra(fileinfo, actioncommand);
+                    ExtraFilesManager.ManageExtra(fileinfo, destinationFileName);
                 }
             }
 
@@ -216,20 +216,20 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                     converter.Init(prjFullName, convFileName, Localize.ResManager);
 
                     var files = converter.Convert();
-                    string confFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "conf.xml");
+                    string confFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.ConversionFolder), GUIDirectorConstants.CONFXML);
                     // Only the first file returned by the converter is used as conf.xml. An empty
                     // result throws here and is caught below.
                     File.Copy(files[0].FullPath, confFile);
                 }
 
                 // zippo il file di conf.xml
-                string zipConfFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "conf.zip");
-                BTUtil.Zip(zipConfFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.ConversionFolder), "conf.xml");
+                string zipConfFullName = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.CONFZIP);
+                BTUtil.Zip(zipConfFullName, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.ConversionFolder), GUIDirectorConstants.CONFXML);
                 
                 // Ripristino le cartelle
                 AppFolderManager.ClearFolder(FolderTypes.ConversionFolder, BTUtil.DeleteOptions.All);
                 // aggiungo il file zippato da trasferire alla periferica
-                BTFileInfo fileInfo = new BTFileInfo(AppFolderManager.GetFolder(FolderTypes.DataFolder), "conf.zip", AppAttributes.ProjectPassword, BTFileInfo.BTFileType.CfgFileType);
+                BTFileInfo fileInfo = new BTFileInfo(AppFolderManager.GetFolder(FolderTypes.DataFolder), GUIDirectorConstants.CONFZIP, AppAttributes.ProjectPassword, BTFileInfo.BTFileType.CfgFileType);
                 ExtraFilesManager.AddConfZipToTxList(fileInfo);
 
                 // se presente aggiungo anche script
@@ -292,9 +292,9 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         {
             OperationType opType = OperationType.UpdateCfg;
 
-            ProtocolOperationInfo btusuWizParams = new ProtocolOperationInfo(opType, ExtraFilesManager.GetCfgRestoreFiles());
-            SetRulesBTEsuWiz33(btusuWizParams, opType);
-            ProtocolHelper.AddOperationWithReset(btusuWizParams);
+            ProtocolOperationInfo updateCfgOpInfo = new ProtocolOperationInfo(opType, ExtraFilesManager.GetCfgRestoreFiles());
+            SetRulesBTEsuWiz33(updateCfgOpInfo, opType);
+            ProtocolHelper.AddOperationWithReset(updateCfgOpInfo);
             _btesuWiz.RunEmbedded(parent, GenericUtilities.ThemeParser, AppAttributes.SoftwareFriendlyName, AppAttributes.Language, AppAttributes.Brand, AppFolderManager.GetFolder(FolderTypes.ResFolder), AppFolderManager.GetFolder(FolderTypes.PluginUsrTool), AppHelper.Mdev_BTEsuWiz33, UPNPSelectionMode.A, AppFolderManager.GetFolder(FolderTypes.LogFolder), (short)LogManager.GetLogLevel(), AppAttributes.TimeZone, GlobalProperties.GetCheckMode(), out operationCorrectlyCompleted);
         }
 
@@ -418,12 +418,10 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         #region Utility Methods
         private static SupportedProtocol ParseSupportedProtocols(int val)
         {
-            SupportedProtocol ret = 0;
             // A numeric string is accepted by Enum.Parse even when it matches no named member, so
             // a combined flag value from the settings passes through unchanged. A negative setting
             // is parsed the same way.
-            ret = (SupportedProtocol)Enum.Parse(ret.GetType(), val.ToString());
-            return ret;
+            return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
         }
         #endregion
     }

@@ -72,18 +72,18 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // not run first, and then this line throws.
             multiDevInfo.DefaultAllowedProtocols = devInfo.SupportedProtocols;
 
-            PELSARIOSingleDeviceInfo sdi_3 = new PELSARIOSingleDeviceInfo();
+            PELSARIOSingleDeviceInfo singleDeviceInfo = new PELSARIOSingleDeviceInfo();
 
-            sdi_3.SetDeviceCodes(null, devInfo.DeviceCodeUSB, devInfo.DeviceID);
-            sdi_3.ObjectModelUSBSerial = devInfo.DeviceCodeUSB;
+            singleDeviceInfo.SetDeviceCodes(null, devInfo.DeviceCodeUSB, devInfo.DeviceID);
+            singleDeviceInfo.ObjectModelUSBSerial = devInfo.DeviceCodeUSB;
             // The first UsbVIdsPids entry must hold "vid;pid" with at least one semicolon, or
             // indexing throws. For example "1234;ABCD" gives DfuVid "1234" and DfuPid "ABCD".
-            sdi_3.DfuVid = devInfo.UsbVIdsPids[0].Split(';')[0];
-            sdi_3.DfuPid = devInfo.UsbVIdsPids[0].Split(';')[1];
-            sdi_3.ManagedFirmwareVersion = devInfo.ManagedFirmwareVersion;
-            sdi_3.ServicePackPassword = devInfo.ServicePackPassword;
-            sdi_3.ConfPwd = devInfo.ConfPwd;
-            multiDevInfo.AddDevice(sdi_3);
+            singleDeviceInfo.DfuVid = devInfo.UsbVIdsPids[0].Split(';')[0];
+            singleDeviceInfo.DfuPid = devInfo.UsbVIdsPids[0].Split(';')[1];
+            singleDeviceInfo.ManagedFirmwareVersion = devInfo.ManagedFirmwareVersion;
+            singleDeviceInfo.ServicePackPassword = devInfo.ServicePackPassword;
+            singleDeviceInfo.ConfPwd = devInfo.ConfPwd;
+            multiDevInfo.AddDevice(singleDeviceInfo);
 
             GlobalProperties.GetDebugMode();
 
@@ -144,16 +144,16 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             // up by name.
             AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.All);
             AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
-            String confFileName = "conf.xml";
+            String confFileName = GUIDirectorConstants.CONFXML;
 
             //Unzip in a working dir
             String defaultPrjPath = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP_PROJECT), AppAttributes.DefaultProjectFileName);
-            BTUtil.UnzipSingleFile(defaultPrjPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml");
+            BTUtil.UnzipSingleFile(defaultPrjPath, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.TMP), GUIDirectorConstants.PROJECTXML_UPLOAD);
           
             String tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), confFileName);
             // TMP was recreated empty above. File.Move would throw if conf.xml already existed
             // there.
-            File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), "projectUpload.xml"), tempConfFile);
+            File.Move(Path.Combine(AppFolderManager.GetFolder(FolderTypes.TMP), GUIDirectorConstants.PROJECTXML_UPLOAD), tempConfFile);
             
             ExtraXmlInfo eXmlInfo = new ExtraXmlInfo();
             eXmlInfo.Dir = "project";
@@ -211,8 +211,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The received project entry is unpacked into CONF as conf.xml and overwrites any
             // earlier one, so the path below points at the received file.
-            BTUtil.UnzipSingleFile(confFileFromServ.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.CONF), "conf.xml", false, true);
-            tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), "conf.xml");
+            BTUtil.UnzipSingleFile(confFileFromServ.FullPath, AppAttributes.ExtraPwd, AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.CONFXML, false, true);
+            tempConfFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.CONFXML);
 
             String xsltFile = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.Conf2prjFileName);
 
@@ -228,12 +228,12 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The converted file is renamed to project.xml because the zip step below packs the
             // file by that name.
-            File.Move(tempConfFile, Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), "project.xml"));
+            File.Move(tempConfFile, Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.PROJECTXML));
 
             String projectFileSrc = Path.Combine(AppFolderManager.GetFolder(FolderTypes.CONF), AppAttributes.DefaultProjectFileName);
             // The resulting project archive is left in CONF. The finally block does not clear CONF
             // for this reason, unlike in DownloadConfiguration.
-            BTUtil.Zip(projectFileSrc, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.CONF), "project.xml");
+            BTUtil.Zip(projectFileSrc, AppAttributes.ProjectPassword, AppFolderManager.GetFolder(FolderTypes.CONF), GUIDirectorConstants.PROJECTXML);
             }
             catch (Exception ex)
             {
@@ -267,7 +267,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             BTFileInfo ringtonesFiles = null;
 
             
-            String confFileName = "conf.xml";
+            String confFileName = GUIDirectorConstants.CONFXML;
 
             AppFolderManager.ClearFolder(FolderTypes.CONF, BTUtil.DeleteOptions.All);
             AppFolderManager.ClearFolder(FolderTypes.TMP, BTUtil.DeleteOptions.All);
@@ -326,23 +326,23 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
             // The search pattern has no wildcard, so GetFiles returns at most one match. Ringtones
             // are sent only when ringtones.xml exists in the UPGRADE folder.
-            bool shallSendRingtones = ringtones.Count() == 1 ? true : false;
+            bool shallSendRingtones = ringtones.Count() == 1;
 
             if (shallSendRingtones)
             {
-                foreach (String s in ringtones)
+                foreach (String ringtone in ringtones)
                 {
                     //currently 1 only file available ringtones.xml
-                    File.Copy(s, Path.Combine(workingFolder, Path.GetFileName(s)));
+                    File.Copy(ringtone, Path.Combine(workingFolder, Path.GetFileName(ringtone)));
                 }
 
                 // Every .wav file in UPGRADE is packed with ringtones.xml, whatever ringtones.xml
                 // lists.
                 String[] soundFiles = Directory.GetFiles(AppFolderManager.GetFolder(FolderTypes.UPGRADE), "*.wav");
 
-                foreach (String a in soundFiles)
+                foreach (String soundFile in soundFiles)
                 {
-                    File.Copy(a, Path.Combine(workingFolder, Path.GetFileName(a)));
+                    File.Copy(soundFile, Path.Combine(workingFolder, Path.GetFileName(soundFile)));
                 }
 
                 ExtraXmlInfo extraRingtonesInfo = new ExtraXmlInfo();
@@ -423,12 +423,7 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         /// </summary>
         private static SupportedProtocol ParseSupportedProtocols(Int32 val)
         {
-            // The -1 cast is only there to get the enum type for Enum.Parse. Its value is
-            // overwritten.
-            int passed = -1;
-            SupportedProtocol res = (SupportedProtocol)passed;
-            res = (SupportedProtocol)Enum.Parse(res.GetType(), val.ToString());
-            return res;
+            return (SupportedProtocol)Enum.Parse(typeof(SupportedProtocol), val.ToString());
         }
     }
 }

@@ -328,7 +328,7 @@ namespace CalraVia.SDC
                 case SDCControlType.MyTestComponent:
                     component = new SDCComponentTest.MySDCComponentFactory().GetSDCComponent(
                         this._basePath,
-                        (SDCComponentConfiguration)ctrl.Configuration);
+                        ctrl.Configuration);
                     break;
                 case SDCControlType.BTCurveRendering:
                     component = new CurveRenderingFactory().GetSDCComponent(ctrl.Configuration);
@@ -662,14 +662,14 @@ namespace CalraVia.SDC
             {
                 this._componentManager.GetBTTreesByStep(this._stepManager.CurrentStep.Id).ForEach(bttree =>
                     {
-                        ((SDCComponent)bttree).Draw();
+                        bttree.Draw();
                     });
             }
             else if (parMgrNeedRedraw)
             {
                 this._componentManager.GetParametersManagersByStep(this._stepManager.CurrentStep.Id).ForEach(parmgr =>
                     {
-                        ((SDCComponent)parmgr).Draw();
+                        parmgr.Draw();
                     });
             }
         }

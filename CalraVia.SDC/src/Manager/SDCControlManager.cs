@@ -144,7 +144,7 @@ namespace CalraVia.SDC.Manager
                 Model.Column c = s.Layout.GetColumnByPosition(i);
                 // Percent widths become Percent styles and anything else an Absolute pixel width;
                 // a column of 30 with Percentuage takes 30 percent of the area.
-                AddColumnStyle((SizeType)(c.WType == WidthType.Percentuage ? SizeType.Percent : SizeType.Absolute), c.Width);
+                AddColumnStyle(c.WType == WidthType.Percentuage ? SizeType.Percent : SizeType.Absolute, c.Width);
 
                 if (c is Model.SplitterColumn)
                 {

@@ -403,9 +403,9 @@ namespace CalraVia.SDC.Manager
                     else
                         if (mgr is BTGUIManager)
                         {
-                            BTGUIManager mgrs = mgr as BTGUIManager;
-                            mgrs.ButtonsStatusChanged += new BTGUIButtonsStatusChangedHandler(btGuiManager_ButtonsStatusChanged);
-                            mgrs.ProjectValidationCompleted += new ProjectValidationCompletedHandler(btGuiManager_ProjectValidationCompleted);
+                            BTGUIManager btGuiMgr = mgr as BTGUIManager;
+                            btGuiMgr.ButtonsStatusChanged += new BTGUIButtonsStatusChangedHandler(btGuiManager_ButtonsStatusChanged);
+                            btGuiMgr.ProjectValidationCompleted += new ProjectValidationCompletedHandler(btGuiManager_ProjectValidationCompleted);
                         }
         }
 
@@ -440,9 +440,9 @@ namespace CalraVia.SDC.Manager
                     else
                         if (mgr is BTGUIManager)
                         {
-                            BTGUIManager mgrs = mgr as BTGUIManager;
-                            mgrs.ButtonsStatusChanged -= new BTGUIButtonsStatusChangedHandler(btGuiManager_ButtonsStatusChanged);
-                            mgrs.ProjectValidationCompleted -= new ProjectValidationCompletedHandler(btGuiManager_ProjectValidationCompleted);
+                            BTGUIManager btGuiMgr = mgr as BTGUIManager;
+                            btGuiMgr.ButtonsStatusChanged -= new BTGUIButtonsStatusChangedHandler(btGuiManager_ButtonsStatusChanged);
+                            btGuiMgr.ProjectValidationCompleted -= new ProjectValidationCompletedHandler(btGuiManager_ProjectValidationCompleted);
                         }
         }
 

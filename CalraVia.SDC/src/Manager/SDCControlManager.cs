@@ -113,10 +113,10 @@ namespace CalraVia.SDC.Manager
             return _controlArea.Width;
         }
 
-        internal void AddNavigationControl(UserControl _navigationElement)
+        internal void AddNavigationControl(UserControl navigationElement)
         {
             // The navigation bar always goes into column 0, row 1 of the outer layout panel.
-            _sdcLayoutPanel.Controls.Add(_navigationElement, 0, 1);
+            _sdcLayoutPanel.Controls.Add(navigationElement, 0, 1);
         }
 
 

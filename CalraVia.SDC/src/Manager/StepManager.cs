@@ -66,13 +66,13 @@ namespace CalraVia.SDC.Manager
             try
             {
 
-                XmlDocument _doc = new XmlDocument();
-                _doc.Load(sdcXmlConfFile);
+                XmlDocument doc = new XmlDocument();
+                doc.Load(sdcXmlConfFile);
 
 
 
                 // Retrieving details from SDCConfFile
-                StepParser.ParseSteps(_doc, out _style, out _stepList);
+                StepParser.ParseSteps(doc, out _style, out _stepList);
 
                 // The parser numbers steps from 0 in document order, so step 0 is always the first
                 // step node.

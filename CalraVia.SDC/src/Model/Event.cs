@@ -47,11 +47,11 @@ namespace CalraVia.SDC.Model
             set { _subscriberIdList = value; }
         }
 
-        public Event(XmlNode eventsNode)
+        public Event(XmlNode eventNode)
         {
             // A missing attribute makes Attributes[...] null, so reading Value throws
             // NullReferenceException rather than a BTException.
-            string subscribers = eventsNode.Attributes[SDC_XML_EVENT_SUBSCRIBERID].Value;
+            string subscribers = eventNode.Attributes[SDC_XML_EVENT_SUBSCRIBERID].Value;
             // Subscriber ids are colon-separated, so "3:5:7" gives [3, 5, 7]. An empty segment, as
             // in "3::5", is not numeric and throws.
             string[] subs = subscribers.Split(':');
@@ -63,11 +63,11 @@ namespace CalraVia.SDC.Model
                     throw new BTException(string.Format(Localize.GetString("err.ValueMustBeNumeric"), SDC_XML_EVENT_SUBSCRIBERID));
                 _subscriberIdList.Add(id);
             }
-            string eventType = eventsNode.Attributes[SDC_XML_EVENT_EVENTTYPE].Value;
-            if (!int.TryParse(eventsNode.Attributes["id"].Value, out _eventId))
+            string eventType = eventNode.Attributes[SDC_XML_EVENT_EVENTTYPE].Value;
+            if (!int.TryParse(eventNode.Attributes["id"].Value, out _eventId))
                 throw new BTException(string.Format(Localize.GetString("err.ValueMustBeNumeric"), "id"));
 
-            if (!int.TryParse(eventsNode.Attributes[SDC_XML_EVENT_PUBLISHERID].Value, out _publisherId))
+            if (!int.TryParse(eventNode.Attributes[SDC_XML_EVENT_PUBLISHERID].Value, out _publisherId))
                 throw new BTException(string.Format(Localize.GetString("err.ValueMustBeNumeric"), SDC_XML_EVENT_PUBLISHERID));
             // XML type names are matched case-sensitively. "DynamicNodeCountChanged" maps to an
             // enum member with a different name.

@@ -30,8 +30,8 @@ namespace CalraVia.SDC.Model
             _eventList = new List<Event>();
             if (node != null)
             {
-                XmlNodeList _nodeList = node.SelectNodes("event");
-                foreach (XmlNode n in _nodeList)
+                XmlNodeList eventNodes = node.SelectNodes("event");
+                foreach (XmlNode n in eventNodes)
                 {
                     _eventList.Add(new Event(n));
                 }

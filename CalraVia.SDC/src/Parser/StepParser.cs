@@ -28,9 +28,9 @@ namespace CalraVia.SDC.Parser
         /// Parse the SDC XML Config and Gets the style and Step list
         /// </summary>
         /// <param name="doc"></param>
-        /// <param name="_style"></param>
-        /// <param name="_stepList"></param>
-        internal static void ParseSteps(XmlDocument doc, out SDCStyle _style, out List<Step> _stepList)
+        /// <param name="style"></param>
+        /// <param name="stepList"></param>
+        internal static void ParseSteps(XmlDocument doc, out SDCStyle style, out List<Step> stepList)
         {
 
             //Styling
@@ -48,40 +48,40 @@ namespace CalraVia.SDC.Parser
             switch (sstyle.ToLower().Trim())
             {
                 case SDC_XML_STEP_WIZARD:
-                    _style = SDCStyle.Wizard;
+                    style = SDCStyle.Wizard;
                     break;
                 case SDC_XML_STEP_SINGLESTEP:
-                    _style = SDCStyle.SingleStep;
+                    style = SDCStyle.SingleStep;
                     break;
                 case SDC_XML_STEP_TAB:
-                    _style = SDCStyle.Tab;
+                    style = SDCStyle.Tab;
                     break;
                 default:
                     throw new BTException(Localize.GetString("err.SDCModeNotValid"));
             }
 
             //Steps
-            XmlNodeList _nodeList = steps.SelectNodes(SDC_XML_STEP);
+            XmlNodeList stepNodes = steps.SelectNodes(SDC_XML_STEP);
 
-            if (_nodeList == null || _nodeList.Count == 0)
+            if (stepNodes == null || stepNodes.Count == 0)
                 throw new BTException(Localize.GetString("err.StepsNodeMandatory"));
 
             // Wizard and Tab modes need at least two steps, and single mode needs exactly one.
-            if (_nodeList.Count == 1 && _style != SDCStyle.SingleStep)
+            if (stepNodes.Count == 1 && style != SDCStyle.SingleStep)
                 throw new BTException(Localize.GetString("err.OnlyOneStepInWizardOrTab"));
 
-            if (_nodeList.Count > 1 && _style == SDCStyle.SingleStep)
+            if (stepNodes.Count > 1 && style == SDCStyle.SingleStep)
                 throw new BTException(Localize.GetString("err.SingleStepModeWithMultipleSteps"));
-            _stepList = new List<Step>();
+            stepList = new List<Step>();
 
             //Progressive Index to store the order of steps that will be rendered: from left to right, or from one step to the next one: from 0 to N
 
-            int _stepIndex = 0;
+            int stepIndex = 0;
             // Indexes run from 0 to N-1 in document order, so the first step node is always index
             // 0.
             foreach (XmlNode node in steps.SelectNodes(SDC_XML_STEP))
             {
-                _stepList.Add(new Step(node, items, _style, _stepIndex++));
+                stepList.Add(new Step(node, items, style, stepIndex++));
             }
 
         }

@@ -96,7 +96,7 @@ namespace CalraVia.SDC
             this._xmlSDCPath = Path.Combine(this._basePath, xmlSDCPath);
 
             Localize.Master = rm;
-            Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode); ;
+            Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode);
 
             this._controlManager = new SDCControlManager(new SDCControl());
             this._stepManager = new StepManager(this._xmlSDCPath);
@@ -207,8 +207,6 @@ namespace CalraVia.SDC
         /// </summary>
         public void GoToStep(int index)
         {
-            StepManager stepMgr = this._stepManager;
-
             StopComponents();
 
             this._stepManager.GoToStep(index);
@@ -603,8 +601,6 @@ namespace CalraVia.SDC
             Localize.Master = newMasterRes;
             Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode);
 
-            int currentStepId = this._stepManager.CurrentStep.Id;
-
             this._componentManager.GetAllSDCComponentLanguageChangeable().ForEach(component =>
             {
                 component.ChangeLanguage(langCode, newMasterRes);
@@ -763,7 +759,7 @@ namespace CalraVia.SDC
                 this._componentManager.GetComponents(
                 this._stepManager.GetSubscribers(idPublisher, SDCMangedEvents.BTTree_NodeSelected)));
 
-            mgrs.ToList().ForEach(p =>
+            mgrs.ForEach(p =>
                 {
                     p.TreeNodeSelected(((e.Node as BTTreeTreeNode).Id), e);
                 });

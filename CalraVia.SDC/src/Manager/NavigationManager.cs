@@ -294,10 +294,9 @@ namespace CalraVia.SDC.Manager
         {
             if (_wizard != null)
             {
-                var newIndex = stepIndex;
-                if (IndexChanging(newIndex))
+                if (IndexChanging(stepIndex))
                 {
-                    SetActualStep(newIndex);
+                    SetActualStep(stepIndex);
                 }
             }
 

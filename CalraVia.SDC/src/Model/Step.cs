@@ -305,9 +305,7 @@ namespace CalraVia.SDC.Model
         /// <returns></returns>
         internal List<int> GetSubscribers(int publisherId, SDCMangedEvents eventType)
         {
-            List<int> retVal = _eventList.GetSubscribers(publisherId,eventType);
-            
-            return retVal;
+            return _eventList.GetSubscribers(publisherId,eventType);
         }
 
        

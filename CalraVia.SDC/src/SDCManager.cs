@@ -96,7 +96,7 @@ namespace CalraVia.SDC
             this._xmlSDCPath = Path.Combine(this._basePath, xmlSDCPath);
 
             Localize.Master = rm;
-            Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode); ;
+            Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode);
 
             this._controlManager = new SDCControlManager(new SDCControl());
             this._stepManager = new StepManager(this._xmlSDCPath);
@@ -207,8 +207,6 @@ namespace CalraVia.SDC
         /// </summary>
         public void GoToStep(int index)
         {
-            StepManager stepMgr = this._stepManager;
-
             StopComponents();
 
             this._stepManager.GoToStep(index);
@@ -328,7 +326,7 @@ namespace CalraVia.SDC
                 case SDCControlType.MyTestComponent:
                     component = new SDCComponentTest.MySDCComponentFactory().GetSDCComponent(
                         this._basePath,
-                        (SDCComponentConfiguration)ctrl.Configuration);
+                        ctrl.Configuration);
                     break;
                 case SDCControlType.BTCurveRendering:
                     component = new CurveRenderingFactory().GetSDCComponent(ctrl.Configuration);
@@ -603,8 +601,6 @@ namespace CalraVia.SDC
             Localize.Master = newMasterRes;
             Localize.SdcResourceManager = SDCUtility.GetResourceManager(langCode);
 
-            int currentStepId = this._stepManager.CurrentStep.Id;
-
             this._componentManager.GetAllSDCComponentLanguageChangeable().ForEach(component =>
             {
                 component.ChangeLanguage(langCode, newMasterRes);
@@ -662,14 +658,14 @@ namespace CalraVia.SDC
             {
                 this._componentManager.GetBTTreesByStep(this._stepManager.CurrentStep.Id).ForEach(bttree =>
                     {
-                        ((SDCComponent)bttree).Draw();
+                        bttree.Draw();
                     });
             }
             else if (parMgrNeedRedraw)
             {
                 this._componentManager.GetParametersManagersByStep(this._stepManager.CurrentStep.Id).ForEach(parmgr =>
                     {
-                        ((SDCComponent)parmgr).Draw();
+                        parmgr.Draw();
                     });
             }
         }
@@ -763,7 +759,7 @@ namespace CalraVia.SDC
                 this._componentManager.GetComponents(
                 this._stepManager.GetSubscribers(idPublisher, SDCMangedEvents.BTTree_NodeSelected)));
 
-            mgrs.ToList().ForEach(p =>
+            mgrs.ForEach(p =>
                 {
                     p.TreeNodeSelected(((e.Node as BTTreeTreeNode).Id), e);
                 });

@@ -176,9 +176,9 @@ namespace CalraVia.GalviVex
 			Log("[GalviVexManager][InitModel]");
 
 			//Inizializzo il manager per visualizzare il programmatore di scenario
-			Parameter editorScenarioParamter = _modelInstance.GetEditorScenarioParameter();
+			Parameter editorScenarioParameter = _modelInstance.GetEditorScenarioParameter();
 
-			if (editorScenarioParamter != null) {
+			if (editorScenarioParameter != null) {
 				_editorScenarioManager = new EditorScenarioManager(
 					_tmpMhzPath,
 					_mhzPath,
@@ -188,7 +188,7 @@ namespace CalraVia.GalviVex
 				_editorScenarioManager.LogRequired += new CalraVia.GalviVex.LogRequiredEventHandler(_editorScenarioManager_LogRequired);
 
 				//...assegno il parametro associato
-				_editorScenarioManager.SetParameter(editorScenarioParamter);
+				_editorScenarioManager.SetParameter(editorScenarioParameter);
 				//...assegno l'handler all'evento di chiusura
 				_editorScenarioManager.EditorScenarioClosed +=
 					new EditorScenarioClosedEventHandler(
@@ -213,7 +213,7 @@ namespace CalraVia.GalviVex
 			if (_linkedValuesChangedEvent == null) {
 				return;
 			}
-			_modelInstance.GetAllLinkedParamters().ForEach(p => {
+			_modelInstance.GetAllLinkedParameters().ForEach(p => {
                 _linkedValuesChangedEvent(Id, p.LinkedNodeId, p.Value);
             });
 		}
@@ -279,10 +279,10 @@ namespace CalraVia.GalviVex
 										     xmlParametersPath);
 
 			//Construction of the container.
-			string conatinerGuid = string.Format("{0}_{1}",
+			string containerId = string.Format("{0}_{1}",
 			                                     APPLICATION_NAME,
 			                                     new Random().Next().ToString());
-			_imageContainer = new PGImagesContainer(conatinerGuid, _basePath);
+			_imageContainer = new PGImagesContainer(containerId, _basePath);
 
 			Localize.Master = rm;
 

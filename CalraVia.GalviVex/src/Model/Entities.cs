@@ -174,7 +174,7 @@ namespace CalraVia.GalviVex.Model
             return _nodes.Values.OfType<DynamicNode>().ToList();
         }
 
-        internal List<Parameter> GetAllLinkedParamters()
+        internal List<Parameter> GetAllLinkedParameters()
         {
             return _parameters.FindAll(p => !string.IsNullOrEmpty(p.LinkedNodeId));
         }

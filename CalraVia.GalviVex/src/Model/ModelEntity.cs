@@ -17,7 +17,7 @@ namespace CalraVia.GalviVex.Model
     internal abstract class ModelEntity
     {
         /// <summary>
-        /// Initializes a new instance of the ModelEntityBase class.
+        /// Initializes a new instance of the ModelEntity class.
         /// </summary>
         internal ModelEntity()
         {
@@ -298,7 +298,7 @@ namespace CalraVia.GalviVex.Model
         /// needed to have grid translate it
         /// </summary>
         /// <returns></returns>
-        internal bool HasToBeLocalizad()
+        internal bool HasToBeLocalized()
         {
             return Type == ModelEntityType.String;
         }
@@ -408,35 +408,35 @@ namespace CalraVia.GalviVex.Model
                 {
                     return false;
                 }
-                string oldOperator = Value;
-                string newOperator = null;
+                string oldValue = Value;
+                string newValue = null;
                 int c, i;
                 // Cycles to the entry after the current value and wraps from the last back to the
                 // first; for items A, B, C a value of C becomes A.
                 for (c = List.Count, i = 0; i < c; i++)
                 {
-                    if (List[i].Value.Equals(oldOperator))
+                    if (List[i].Value.Equals(oldValue))
                     {
                         if (i != c - 1)
                         {
-                            newOperator = List[i + 1].Value;
+                            newValue = List[i + 1].Value;
                             break;
                         }
                         else
                         {
-                            newOperator = List[0].Value;
+                            newValue = List[0].Value;
                             break;
                         }
                     }
                 }
                 // Returns false when the current value is not in the list, leaving Value
                 // unchanged.
-                if (newOperator == null)
+                if (newValue == null)
                 {
                     return false;
                 }
 
-                this.Value = newOperator;
+                this.Value = newValue;
                 return true;
             }
             catch

@@ -14,7 +14,7 @@ using CalraVia.Core.Utils;
 namespace CalraVia.GalviVex.Parser
 {
     /// <summary>
-    /// AXMLParametersParser
+    /// Reads the parameters file into the model.
     /// </summary>
     internal class XMLParametersParser
     {
@@ -82,7 +82,7 @@ namespace CalraVia.GalviVex.Parser
                 // Leaf groups and the category tree are built only after every parameter is
                 // registered. A parent category can therefore appear later in the file than its
                 // children.
-                CreateLeafParamterGroups(e);
+                CreateLeafParameterGroups(e);
                 SetCategoriesParametersHierarchy(e);
                 // Dynamic nodes come before the leaf lookup tables are filled, so grid columns can
                 // be included in them.
@@ -479,7 +479,7 @@ namespace CalraVia.GalviVex.Parser
                 }
 
                 // A non-empty leaf puts the parameter into a leaf group in
-                // CreateLeafParamterGroups.
+                // CreateLeafParameterGroups.
                 if (parNode.Attributes["leaf"] != null)
                 {
                     p.Leaf = parNode.Attributes["leaf"].Value.ToString();
@@ -992,7 +992,7 @@ namespace CalraVia.GalviVex.Parser
         /// Creates the leaf paramaters groups
         /// </summary>
         /// <param name="e">the entities</param>
-        private static void CreateLeafParamterGroups(Entities e)
+        private static void CreateLeafParameterGroups(Entities e)
         {
             // Parameters with a blank leaf are left out of every group.
             e.GetAllParameters().ForEach(delegate(Parameter p)

@@ -616,7 +616,7 @@ namespace CalraVia.GalviVex
 			//Create the array of the Ids for the IDs that are takes into account from GalviVex
 			int[] ids = new int[] {
 				Id,
-				-100
+				ProjectValidityUtility.SVM_OWNER_ID
 			};
 			//Get a compacted list of project validity from these Ids
 			List<ProjectValidity> projectsValidity = ProjectValidityUtility.GetProjectsValidityFromIds(prjValidityGroup, ids);

@@ -134,15 +134,6 @@ namespace CalraVia.GalviVex.Managers
                 if (_isEditorScenarioRunning) { return; }
                 // Throws NullReferenceException if SetParameter was never called with a non-null
                 // parameter; the catch turns it into a BTException.
-                EditorScenarioInfo e = _parameter.EditorScenario;
-                bool usaTextId = GalviVexUtility.TextId;
-                string fileToLoad = e.FileToOpen;
-                string parentExeTIWeb = "TIWEB";
-                string currLang = SDCCommonUtils.ConvertLangIso(GalviVexUtility.LangCode).ToUpper();
-				bool modal = true;
-                string title = string.Format("{0} - {1}", 
-                                             _applicationName,
-                                             e.ProjectName);
                 // A fresh COM editor is built for every show and released right after it closes,
                 // so settings never carry over between sessions.
                 CreateEditorScenario();
@@ -221,15 +212,11 @@ namespace CalraVia.GalviVex.Managers
                 {
                     // The gateway settings are set only when an MHZ file exists; otherwise
                     // EnabledBabelfish stays false and they keep the editor's defaults.
-                    int KO_Gateway = 61;
-                    int GotoBusIN = 1;
+                    bt_scenEd.GotoBusIN = 1;
+                    bt_scenEd.MHZProjectFile = GetMHZPath();
+                    bt_scenEd.KOGateway = 61;
                     // Stays -1 unless Set61KoSysAddress received a number that parses.
-                    int SysAddress_Gateway = _61KOSysAddress;
-                    string PathTmpMHZ = GetMHZPath();
-                    bt_scenEd.GotoBusIN = GotoBusIN;
-                    bt_scenEd.MHZProjectFile = PathTmpMHZ;
-                    bt_scenEd.KOGateway = KO_Gateway;
-                    bt_scenEd.SysAddressGateway = SysAddress_Gateway;
+                    bt_scenEd.SysAddressGateway = _61KOSysAddress;
                     enabledBabelFish = true;
                 }
                 bt_scenEd.EnabledBabelfish = enabledBabelFish;
@@ -249,14 +236,10 @@ namespace CalraVia.GalviVex.Managers
                 bool enabledBabelFish = false;
                 if (IsBabelFishBased())
                 {
-                    int KO_Gateway = 61;
-                    int GotoBusIN = 1;
-                    int SysAddress_Gateway = _61KOSysAddress;
-                    string PathTmpMHZ = GetMHZPath();
-                    lg_scenEd.GotoBusIN = GotoBusIN;
-                    lg_scenEd.MHZProjectFile = PathTmpMHZ;
-                    lg_scenEd.KOGateway = KO_Gateway;
-                    lg_scenEd.SysAddressGateway = SysAddress_Gateway;
+                    lg_scenEd.GotoBusIN = 1;
+                    lg_scenEd.MHZProjectFile = GetMHZPath();
+                    lg_scenEd.KOGateway = 61;
+                    lg_scenEd.SysAddressGateway = _61KOSysAddress;
                     enabledBabelFish = true;
                 }
                 lg_scenEd.EnabledBabelfish = enabledBabelFish;
@@ -406,11 +389,10 @@ namespace CalraVia.GalviVex.Managers
         /// </summary>
         internal void Set61KoSysAddress(string sysAddress)
         {
-            int temp;
-            bool parseable = Int32.TryParse(sysAddress, out temp);
-            if (parseable)
+            int address;
+            if (Int32.TryParse(sysAddress, out address))
             {
-                _61KOSysAddress = temp;
+                _61KOSysAddress = address;
             }
         }
 

@@ -125,25 +125,16 @@ namespace CalraVia.GalviVex.Managers
                         theUtility = new CoreAlphaNumPlugin.AlphaNumUtility(langCode, textId);
                         break;
                     case PluginType.Contactos:
-                        string contact1 = P_UID;
-                        string contact2 = P_callLength;
-                        string contact3 = P_lockcode;
-                        string contact4 = P_callMode;
-                        string contact5 = P_strucstring;
-                        string contact6 = P_numUs;
-                        string contact7 = P_contacto;
-                        string contact8 = P_prinsec;
-
                         // Contacts need all eight PI attributes present. Their values are not read
                         // here, and the first missing one stops the check.
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact1, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact2, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact3, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact4, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact5, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact6, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact7, p.PluginType);
-                        CheckPluginMandatoryAttribute(p.PluginNode, contact8, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_UID, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_callLength, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_lockcode, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_callMode, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_strucstring, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_numUs, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_contacto, p.PluginType);
+                        CheckPluginMandatoryAttribute(p.PluginNode, P_prinsec, p.PluginType);
 
                         theUtility = new CoreContattiPlugin.ContactosUtility(langCode, textId);
                         break;

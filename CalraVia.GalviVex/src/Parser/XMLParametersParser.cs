@@ -62,14 +62,12 @@ namespace CalraVia.GalviVex.Parser
         {
             try
             {                
-                XmlReader xmlReader = null;
                 XmlDocument xml = new XmlDocument();
-                using (XmlTextReader xmlReader1 = new XmlTextReader(xmlParametersPath))
+                using (XmlTextReader xmlReader = new XmlTextReader(xmlParametersPath))
                 {
                     // External DTDs and entities are not resolved, so loading the file never
                     // fetches another file or URL.
-                    xmlReader1.XmlResolver = null;
-                    xmlReader = xmlReader1;
+                    xmlReader.XmlResolver = null;
                     xml.Load(xmlReader);
                 }
 
@@ -845,7 +843,7 @@ namespace CalraVia.GalviVex.Parser
                 throw new BTException("attributes combination not supported: 'textValueRatio > 1' and 'step != 1'");
             }
 
-            ((p as Parameter).TrackBarMin) = min;
+            (p as Parameter).TrackBarMin = min;
             (p as Parameter).TrackBarMax = max;
             (p as Parameter).TrackBarIsPercentage = isPercentage;
             (p as Parameter).TrackBarTextValueRatio = textValueRatio;

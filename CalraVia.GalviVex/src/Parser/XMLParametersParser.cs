@@ -208,7 +208,7 @@ namespace CalraVia.GalviVex.Parser
             // up by parameters and child categories.
             if (catNode.Attributes["id"] != null)
             {
-                cat.Id = catNode.Attributes["id"].Value.ToString();
+                cat.Id = catNode.Attributes["id"].Value;
             }
             else
             {
@@ -217,19 +217,19 @@ namespace CalraVia.GalviVex.Parser
 
             if (catNode.Attributes[XML_ATTRIBUTES_TAG] != null)
             {
-                cat.Tag = catNode.Attributes[XML_ATTRIBUTES_TAG].Value.ToString();
+                cat.Tag = catNode.Attributes[XML_ATTRIBUTES_TAG].Value;
             }
 
             if (catNode.Attributes[XML_ATTRIBUTES_TAGCOM] != null)
             {
-                cat.TagComm = catNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value.ToString();
+                cat.TagComm = catNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value;
             }
 
             // A category without idCatFather is treated as a root and is never attached to a
             // parent.
             if (catNode.Attributes["idCatFather"] != null)
             {
-                cat.IdFather = catNode.Attributes["idCatFather"].Value.ToString();
+                cat.IdFather = catNode.Attributes["idCatFather"].Value;
             }
             else
             {
@@ -240,7 +240,7 @@ namespace CalraVia.GalviVex.Parser
             {
                 // bool.Parse accepts only "true" or "false", in any letter case. Any other text
                 // throws, and the caller wraps the exception.
-                cat.IsLinked = bool.Parse(catNode.Attributes["islinked"].Value.ToString());
+                cat.IsLinked = bool.Parse(catNode.Attributes["islinked"].Value);
             }
 
             return cat;
@@ -334,7 +334,7 @@ namespace CalraVia.GalviVex.Parser
                 string attr = "id";
                 if (parNode.Attributes[attr] != null)
                 {
-                    p.Id = parNode.Attributes[attr].Value.ToString();
+                    p.Id = parNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -344,7 +344,7 @@ namespace CalraVia.GalviVex.Parser
                 attr = "idCat";
                 if (parNode.Attributes[attr] != null)
                 {
-                    p.IdCat = parNode.Attributes[attr].Value.ToString();
+                    p.IdCat = parNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -355,7 +355,7 @@ namespace CalraVia.GalviVex.Parser
                 if (parNode.Attributes[attr] != null)
                 {
                     // A missing type defaults to String.
-                    p.Type = GalviVexUtility.ConvertType(parNode.Attributes[attr].Value.ToString());
+                    p.Type = GalviVexUtility.ConvertType(parNode.Attributes[attr].Value);
                 }
                 else
                 {
@@ -375,7 +375,7 @@ namespace CalraVia.GalviVex.Parser
                     try
                     {
                         string odpFullPath = Path.Combine(exchangeFolder, "tiwebscript.osj");
-                        string projectName = parNode.Attributes["projectName"].Value.ToString();
+                        string projectName = parNode.Attributes["projectName"].Value;
                         p.EditorScenario = new EditorScenarioInfo(projectName, odpFullPath);
                         p.SetEditorScenarioValue();
                     }
@@ -387,27 +387,27 @@ namespace CalraVia.GalviVex.Parser
 
                 if (parNode.Attributes[XML_ATTRIBUTES_TAG] != null)
                 {
-                    p.Tag = parNode.Attributes[XML_ATTRIBUTES_TAG].Value.ToString();
+                    p.Tag = parNode.Attributes[XML_ATTRIBUTES_TAG].Value;
                 }
 
                 if (parNode.Attributes[XML_ATTRIBUTES_TAGCOM] != null)
                 {
-                    p.TagComm = parNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value.ToString();
+                    p.TagComm = parNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value;
                 }
 
                 if (parNode.Attributes["readOnly"] != null)
                 {
-                    p.ReadOnly = bool.Parse(parNode.Attributes["readOnly"].Value.ToString());
+                    p.ReadOnly = bool.Parse(parNode.Attributes["readOnly"].Value);
                 }
 
                 if (parNode.Attributes["mandatory"] != null)
                 {
-                    p.Mandatory = bool.Parse(parNode.Attributes["mandatory"].Value.ToString());
+                    p.Mandatory = bool.Parse(parNode.Attributes["mandatory"].Value);
                 }
 
                 if (parNode.Attributes["img"] != null)
                 {
-                    p.IdImgList.Add(parNode.Attributes["img"].Value.ToString());
+                    p.IdImgList.Add(parNode.Attributes["img"].Value);
                 }
 
                 // Only these types read extra child elements. Every other type uses the attributes
@@ -439,11 +439,11 @@ namespace CalraVia.GalviVex.Parser
                 
                 if (parNode.Attributes["regExp"] != null)
                 {
-                    p.RegExp = parNode.Attributes["regExp"].Value.ToString();
+                    p.RegExp = parNode.Attributes["regExp"].Value;
                 }
                 if (parNode.Attributes["regExpMsg"] != null)
                 {
-                    p.RegExpMsg = parNode.Attributes["regExpMsg"].Value.ToString();
+                    p.RegExpMsg = parNode.Attributes["regExpMsg"].Value;
                 }
 
                 // InnerXml keeps any markup inside default as text. For example,
@@ -473,24 +473,24 @@ namespace CalraVia.GalviVex.Parser
                 p.Visible = true;
                 if (parNode.Attributes["visible"] != null)
                 {
-                    p.Visible = bool.Parse(parNode.Attributes["visible"].Value.ToString());
+                    p.Visible = bool.Parse(parNode.Attributes["visible"].Value);
                 }
 
                 // A non-empty leaf puts the parameter into a leaf group in
                 // CreateLeafParameterGroups.
                 if (parNode.Attributes["leaf"] != null)
                 {
-                    p.Leaf = parNode.Attributes["leaf"].Value.ToString();
+                    p.Leaf = parNode.Attributes["leaf"].Value;
                 }
 
                 if (parNode.Attributes["enabled"] != null)
                 {
-                    p.Enabled = bool.Parse(parNode.Attributes["enabled"].Value.ToString());
+                    p.Enabled = bool.Parse(parNode.Attributes["enabled"].Value);
                 }
 
                 if (parNode.Attributes["linkedToNode"] != null)
                 {
-                    p.LinkedNodeId = parNode.Attributes["linkedToNode"].Value.ToString();
+                    p.LinkedNodeId = parNode.Attributes["linkedToNode"].Value;
                 }
 
                 // A computed parameter is forced to read-only String. This happens after the
@@ -538,7 +538,7 @@ namespace CalraVia.GalviVex.Parser
             {
                 // A value that is not an integer throws a FormatException here. The caller turns
                 // it into a generic parse error.
-                min = int.Parse(rangeNode.Attributes["min"].Value.ToString());
+                min = int.Parse(rangeNode.Attributes["min"].Value);
             }
             else
             {
@@ -548,7 +548,7 @@ namespace CalraVia.GalviVex.Parser
             int max;
             if (rangeNode.Attributes["max"] != null)
             {
-                max = int.Parse(rangeNode.Attributes["max"].Value.ToString());
+                max = int.Parse(rangeNode.Attributes["max"].Value);
             }
             else
             {
@@ -641,7 +641,7 @@ namespace CalraVia.GalviVex.Parser
                 string text;
                 if (itemNode.Attributes["text"] != null)
                 {
-                    text = itemNode.Attributes["text"].Value.ToString();
+                    text = itemNode.Attributes["text"].Value;
                 }
                 else
                 {
@@ -651,7 +651,7 @@ namespace CalraVia.GalviVex.Parser
                 string value;
                 if (itemNode.Attributes["value"] != null)
                 {
-                    value = itemNode.Attributes["value"].Value.ToString();
+                    value = itemNode.Attributes["value"].Value;
                 }
                 else
                 {
@@ -696,7 +696,7 @@ namespace CalraVia.GalviVex.Parser
                 string text;
                 if (itemNode.Attributes[attr] != null)
                 {
-                    text = itemNode.Attributes[attr].Value.ToString();
+                    text = itemNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -707,7 +707,7 @@ namespace CalraVia.GalviVex.Parser
                 string value;
                 if (itemNode.Attributes[attr] != null)
                 {
-                    value = itemNode.Attributes[attr].Value.ToString();
+                    value = itemNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -746,7 +746,7 @@ namespace CalraVia.GalviVex.Parser
             int min;
             if (listNode.Attributes["min"] != null)
             {
-                min = int.Parse(listNode.Attributes["min"].Value.ToString());
+                min = int.Parse(listNode.Attributes["min"].Value);
             }
             else
             {
@@ -756,7 +756,7 @@ namespace CalraVia.GalviVex.Parser
             int max;
             if (listNode.Attributes["max"] != null)
             {
-                max = int.Parse(listNode.Attributes["max"].Value.ToString());
+                max = int.Parse(listNode.Attributes["max"].Value);
             }
             else
             {
@@ -790,7 +790,7 @@ namespace CalraVia.GalviVex.Parser
             int min;
             if (listNode.Attributes["min"] != null)
             {
-                min = int.Parse(listNode.Attributes["min"].Value.ToString());
+                min = int.Parse(listNode.Attributes["min"].Value);
             }
             else
             {
@@ -800,7 +800,7 @@ namespace CalraVia.GalviVex.Parser
             int max;
             if (listNode.Attributes["max"] != null)
             {
-                max = int.Parse(listNode.Attributes["max"].Value.ToString());
+                max = int.Parse(listNode.Attributes["max"].Value);
             }
             else
             {
@@ -810,7 +810,7 @@ namespace CalraVia.GalviVex.Parser
             bool isPercentage;
             if (listNode.Attributes["isPercentage"] != null)
             {
-                isPercentage = bool.Parse(listNode.Attributes["isPercentage"].Value.ToString());
+                isPercentage = bool.Parse(listNode.Attributes["isPercentage"].Value);
             }
             else
             {
@@ -822,13 +822,13 @@ namespace CalraVia.GalviVex.Parser
             {
                 // float.Parse uses the current culture, so the decimal separator the file must use
                 // depends on the machine.
-                textValueRatio = float.Parse(listNode.Attributes["textValueRatio"].Value.ToString());
+                textValueRatio = float.Parse(listNode.Attributes["textValueRatio"].Value);
             }
 
             int step = 1;
             if (listNode.Attributes["step"] != null)
             {
-                step = int.Parse(listNode.Attributes["step"].Value.ToString());
+                step = int.Parse(listNode.Attributes["step"].Value);
             }
 
             // The ratio must be at least 1, and a ratio above 1 is allowed only with step 1. For
@@ -1080,14 +1080,14 @@ namespace CalraVia.GalviVex.Parser
                 {
                     // Enum.Parse is case-sensitive and accepts comma-separated flag names, such as
                     // "OnInit, Runtime".
-                    ev.OnlyOnInit = (EventStart)Enum.Parse(typeof(EventStart), eventNode.Attributes["startMode"].Value.ToString());
+                    ev.OnlyOnInit = (EventStart)Enum.Parse(typeof(EventStart), eventNode.Attributes["startMode"].Value);
                 }
 
 
                 ev.Recursive = true;
                 if (eventNode.Attributes["recursive"] != null)
                 {
-                    ev.Recursive = bool.Parse(eventNode.Attributes["recursive"].Value.ToString());
+                    ev.Recursive = bool.Parse(eventNode.Attributes["recursive"].Value);
                 }
 
                 if (eventNode.Attributes["target"] != null)

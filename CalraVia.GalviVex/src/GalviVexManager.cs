@@ -197,12 +197,12 @@ namespace CalraVia.GalviVex
 		}
 
 		private void ForceDynamicNodeCount() {
-			foreach (DynamicNode ntt in _modelInstance.GetAllDynamicNodes()) {
+			foreach (DynamicNode node in _modelInstance.GetAllDynamicNodes()) {
 				if (_dynamicNodeCountChangedEvent != null) {
 					_dynamicNodeCountChangedEvent(
 						Id,
-						ntt.NodeId,
-						ntt.GetNumberOfEntities(),
+						node.NodeId,
+						node.GetNumberOfEntities(),
 						false);
 				}
 			}
@@ -440,22 +440,22 @@ namespace CalraVia.GalviVex
 			XMLConfParser.SetLeaf(_projectXml, node.DataSource, node.ToXml());
 		}
 
-		void _dynamicGridManager_PropertyModified(GridCellEntity col) {
-			ExecEventsForDynamicEntities(col);
+		void _dynamicGridManager_PropertyModified(GridCellEntity cell) {
+			ExecEventsForDynamicEntities(cell);
 		}
 
-		void _dynamicGridManager_PropertyAdded(GridEntity ntt) {
-			foreach (GridCellEntity col in ntt.Entities) {
-				ExecEventsForDynamicEntities(col);			
+		void _dynamicGridManager_PropertyAdded(GridEntity row) {
+			foreach (GridCellEntity cell in row.Entities) {
+				ExecEventsForDynamicEntities(cell);			
 			}
 		}
 
 		/// <summary>
 		/// Esegue tutti gli eventi associati ad un certo parametro
 		/// </summary>
-		/// <param name="col"></param>
-		private void ExecEventsForDynamicEntities(GridCellEntity col) {
-			EventsManager.ExecByOrigin(col.Model.EntityTypeId, col.Model.Key, col.EntityId, _modelInstance, _projectXml);
+		/// <param name="cell"></param>
+		private void ExecEventsForDynamicEntities(GridCellEntity cell) {
+			EventsManager.ExecByOrigin(cell.Model.EntityTypeId, cell.Model.Key, cell.EntityId, _modelInstance, _projectXml);
 		}
 		/// <summary>
 		/// Log message if a Logger is configured
@@ -521,8 +521,8 @@ namespace CalraVia.GalviVex
 				return string.Empty;
 			}
 
-			Node ntt = _modelInstance.GetNode(nodeId);
-			bool isDynamic = ntt is DynamicNode;
+			Node node = _modelInstance.GetNode(nodeId);
+			bool isDynamic = node is DynamicNode;
 			if (isDynamic) {
 				DynamicNode dynamicNode = _modelInstance.GetDynamicNode(nodeId);
 				PMTabPage tabPg = null;
@@ -589,8 +589,8 @@ namespace CalraVia.GalviVex
 				_dynamicGridManager.ResetSelectedTabPage();
 			}
 
-			Node ntt = _modelInstance.GetNode(nodeId);
-			bool isDynamic = (ntt is DynamicNode);
+			Node node = _modelInstance.GetNode(nodeId);
+			bool isDynamic = (node is DynamicNode);
 
 			if (isDynamic) {
 				_dynamicGridManager.Draw(_modelInstance.GetDynamicNode(nodeId));

@@ -379,12 +379,12 @@ namespace CalraVia.GalviVex.Managers
                         attrName = "format";
                         // format defaults to 0 when the attribute is absent.
                         attrValue = XmlPropertiesFileParser.GetAttributeValueFromXMLNode(p.PluginNode, attrName, "0");
-                        int getFormat;
-                        if (!Int32.TryParse(attrValue, out getFormat))
+                        int format;
+                        if (!Int32.TryParse(attrValue, out format))
                         {
                             throw new BTException(string.Format(Localize.GetString("err.Plugin.PluginAttributeValueNotValid"), attrValue, attrName));
                         }
-                        theUtility = new CoreGeographicCoordinates.GeographicCoordinatesUtility(langCode, textId, logLevel, getFormat);
+                        theUtility = new CoreGeographicCoordinates.GeographicCoordinatesUtility(langCode, textId, logLevel, format);
                         break;
                     case PluginType.OpenCommandBlock:
                         attrName = COMMON_ISMULTIPLE;

@@ -37,23 +37,23 @@ namespace CalraVia.GalviVex.Model
             NodeId = entityModel.NodeId;
             Id = id;
 
-            GridCellEntity tempEntity;
+            GridCellEntity cell;
 
             foreach (GridCellEntityModel column in entityModel.ColumnList)
             {
                 // Each cell gets its row id and the row's entity type and node, so cells can find
                 // their owning row.
-                tempEntity = new GridCellEntity(column, Id);
-                tempEntity.Model.EntityTypeId = entityModel.Id;
-                tempEntity.Model.NodeId = NodeId;
+                cell = new GridCellEntity(column, Id);
+                cell.Model.EntityTypeId = entityModel.Id;
+                cell.Model.NodeId = NodeId;
 
                 // Plugin cells get their value at once, so they show one before any XML is loaded.
-                if (tempEntity.Type == ModelEntityType.Plugin)
+                if (cell.Type == ModelEntityType.Plugin)
                 {
-                    PluginManager.SetPluginValue(tempEntity);
+                    PluginManager.SetPluginValue(cell);
                 }
 
-                Entities.Add(tempEntity);
+                Entities.Add(cell);
             }
         }
 

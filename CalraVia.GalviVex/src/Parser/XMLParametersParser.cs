@@ -781,16 +781,16 @@ namespace CalraVia.GalviVex.Parser
         {
             // Trackbar settings are read from a <params> child. min, max and isPercentage are
             // mandatory, while textValueRatio and step default to 1.
-            XmlNode listNode = parNode.SelectSingleNode("params");
-            if (listNode == null)
+            XmlNode paramsNode = parNode.SelectSingleNode("params");
+            if (paramsNode == null)
             {
                 throw new BTException("Parameter of type trackbar without params definition");
             }
 
             int min;
-            if (listNode.Attributes["min"] != null)
+            if (paramsNode.Attributes["min"] != null)
             {
-                min = int.Parse(listNode.Attributes["min"].Value);
+                min = int.Parse(paramsNode.Attributes["min"].Value);
             }
             else
             {
@@ -798,9 +798,9 @@ namespace CalraVia.GalviVex.Parser
             }
 
             int max;
-            if (listNode.Attributes["max"] != null)
+            if (paramsNode.Attributes["max"] != null)
             {
-                max = int.Parse(listNode.Attributes["max"].Value);
+                max = int.Parse(paramsNode.Attributes["max"].Value);
             }
             else
             {
@@ -808,9 +808,9 @@ namespace CalraVia.GalviVex.Parser
             }
 
             bool isPercentage;
-            if (listNode.Attributes["isPercentage"] != null)
+            if (paramsNode.Attributes["isPercentage"] != null)
             {
-                isPercentage = bool.Parse(listNode.Attributes["isPercentage"].Value);
+                isPercentage = bool.Parse(paramsNode.Attributes["isPercentage"].Value);
             }
             else
             {
@@ -818,17 +818,17 @@ namespace CalraVia.GalviVex.Parser
             }
 
             float textValueRatio = 1;
-            if (listNode.Attributes["textValueRatio"] != null)
+            if (paramsNode.Attributes["textValueRatio"] != null)
             {
                 // float.Parse uses the current culture, so the decimal separator the file must use
                 // depends on the machine.
-                textValueRatio = float.Parse(listNode.Attributes["textValueRatio"].Value);
+                textValueRatio = float.Parse(paramsNode.Attributes["textValueRatio"].Value);
             }
 
             int step = 1;
-            if (listNode.Attributes["step"] != null)
+            if (paramsNode.Attributes["step"] != null)
             {
-                step = int.Parse(listNode.Attributes["step"].Value);
+                step = int.Parse(paramsNode.Attributes["step"].Value);
             }
 
             // The ratio must be at least 1, and a ratio above 1 is allowed only with step 1. For
@@ -1769,25 +1769,25 @@ namespace CalraVia.GalviVex.Parser
                 defPath = images.Attributes["path"].Value;
             }
 
-            XmlNodeList image = images.SelectNodes("image");
-            foreach (XmlNode par in image)
+            XmlNodeList imageNodes = images.SelectNodes("image");
+            foreach (XmlNode imageNode in imageNodes)
             {
                 // Missing id, path or name attributes become empty strings instead of errors.
                 string id = "";
                 string path = "";
                 string name = "";
 
-                if (par.Attributes["id"] != null)
+                if (imageNode.Attributes["id"] != null)
                 {
-                    id = par.Attributes["id"].Value;
+                    id = imageNode.Attributes["id"].Value;
                 }
-                if (par.Attributes["path"] != null)
+                if (imageNode.Attributes["path"] != null)
                 {
-                    path = par.Attributes["path"].Value;
+                    path = imageNode.Attributes["path"].Value;
                 }
-                if (par.Attributes["name"] != null)
+                if (imageNode.Attributes["name"] != null)
                 {
-                    name = par.Attributes["name"].Value;
+                    name = imageNode.Attributes["name"].Value;
                 }
 
                 // A path that is blank or only whitespace falls back to the default folder.

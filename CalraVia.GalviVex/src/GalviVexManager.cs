@@ -176,9 +176,9 @@ namespace CalraVia.GalviVex
 			Log("[GalviVexManager][InitModel]");
 
 			//Inizializzo il manager per visualizzare il programmatore di scenario
-			Parameter editorScenarioParamter = _modelInstance.GetEditorScenarioParameter();
+			Parameter editorScenarioParameter = _modelInstance.GetEditorScenarioParameter();
 
-			if (editorScenarioParamter != null) {
+			if (editorScenarioParameter != null) {
 				_editorScenarioManager = new EditorScenarioManager(
 					_tmpMhzPath,
 					_mhzPath,
@@ -188,7 +188,7 @@ namespace CalraVia.GalviVex
 				_editorScenarioManager.LogRequired += new CalraVia.GalviVex.LogRequiredEventHandler(_editorScenarioManager_LogRequired);
 
 				//...assegno il parametro associato
-				_editorScenarioManager.SetParameter(editorScenarioParamter);
+				_editorScenarioManager.SetParameter(editorScenarioParameter);
 				//...assegno l'handler all'evento di chiusura
 				_editorScenarioManager.EditorScenarioClosed +=
 					new EditorScenarioClosedEventHandler(
@@ -197,12 +197,12 @@ namespace CalraVia.GalviVex
 		}
 
 		private void ForceDynamicNodeCount() {
-			foreach (DynamicNode ntt in _modelInstance.GetAllDynamicNodes()) {
+			foreach (DynamicNode node in _modelInstance.GetAllDynamicNodes()) {
 				if (_dynamicNodeCountChangedEvent != null) {
 					_dynamicNodeCountChangedEvent(
 						Id,
-						ntt.NodeId,
-						ntt.GetNumberOfEntities(),
+						node.NodeId,
+						node.GetNumberOfEntities(),
 						false);
 				}
 			}
@@ -213,7 +213,7 @@ namespace CalraVia.GalviVex
 			if (_linkedValuesChangedEvent == null) {
 				return;
 			}
-			_modelInstance.GetAllLinkedParamters().ForEach(p => {
+			_modelInstance.GetAllLinkedParameters().ForEach(p => {
                 _linkedValuesChangedEvent(Id, p.LinkedNodeId, p.Value);
             });
 		}
@@ -279,10 +279,10 @@ namespace CalraVia.GalviVex
 										     xmlParametersPath);
 
 			//Construction of the container.
-			string conatinerGuid = string.Format("{0}_{1}",
+			string containerId = string.Format("{0}_{1}",
 			                                     APPLICATION_NAME,
 			                                     new Random().Next().ToString());
-			_imageContainer = new PGImagesContainer(conatinerGuid, _basePath);
+			_imageContainer = new PGImagesContainer(containerId, _basePath);
 
 			Localize.Master = rm;
 
@@ -440,22 +440,22 @@ namespace CalraVia.GalviVex
 			XMLConfParser.SetLeaf(_projectXml, node.DataSource, node.ToXml());
 		}
 
-		void _dynamicGridManager_PropertyModified(GridCellEntity col) {
-			ExecEventsForDynamicEntities(col);
+		void _dynamicGridManager_PropertyModified(GridCellEntity cell) {
+			ExecEventsForDynamicEntities(cell);
 		}
 
-		void _dynamicGridManager_PropertyAdded(GridEntity ntt) {
-			foreach (GridCellEntity col in ntt.Entities) {
-				ExecEventsForDynamicEntities(col);			
+		void _dynamicGridManager_PropertyAdded(GridEntity row) {
+			foreach (GridCellEntity cell in row.Entities) {
+				ExecEventsForDynamicEntities(cell);			
 			}
 		}
 
 		/// <summary>
 		/// Esegue tutti gli eventi associati ad un certo parametro
 		/// </summary>
-		/// <param name="col"></param>
-		private void ExecEventsForDynamicEntities(GridCellEntity col) {
-			EventsManager.ExecByOrigin(col.Model.EntityTypeId, col.Model.Key, col.EntityId, _modelInstance, _projectXml);
+		/// <param name="cell"></param>
+		private void ExecEventsForDynamicEntities(GridCellEntity cell) {
+			EventsManager.ExecByOrigin(cell.Model.EntityTypeId, cell.Model.Key, cell.EntityId, _modelInstance, _projectXml);
 		}
 		/// <summary>
 		/// Log message if a Logger is configured
@@ -521,8 +521,8 @@ namespace CalraVia.GalviVex
 				return string.Empty;
 			}
 
-			Node ntt = _modelInstance.GetNode(nodeId);
-			bool isDynamic = ntt is DynamicNode;
+			Node node = _modelInstance.GetNode(nodeId);
+			bool isDynamic = node is DynamicNode;
 			if (isDynamic) {
 				DynamicNode dynamicNode = _modelInstance.GetDynamicNode(nodeId);
 				PMTabPage tabPg = null;
@@ -589,8 +589,8 @@ namespace CalraVia.GalviVex
 				_dynamicGridManager.ResetSelectedTabPage();
 			}
 
-			Node ntt = _modelInstance.GetNode(nodeId);
-			bool isDynamic = (ntt is DynamicNode);
+			Node node = _modelInstance.GetNode(nodeId);
+			bool isDynamic = (node is DynamicNode);
 
 			if (isDynamic) {
 				_dynamicGridManager.Draw(_modelInstance.GetDynamicNode(nodeId));
@@ -616,7 +616,7 @@ namespace CalraVia.GalviVex
 			//Create the array of the Ids for the IDs that are takes into account from GalviVex
 			int[] ids = new int[] {
 				Id,
-				-100
+				ProjectValidityUtility.SVM_OWNER_ID
 			};
 			//Get a compacted list of project validity from these Ids
 			List<ProjectValidity> projectsValidity = ProjectValidityUtility.GetProjectsValidityFromIds(prjValidityGroup, ids);

@@ -14,7 +14,7 @@ using CalraVia.Core.Utils;
 namespace CalraVia.GalviVex.Parser
 {
     /// <summary>
-    /// AXMLParametersParser
+    /// Reads the parameters file into the model.
     /// </summary>
     internal class XMLParametersParser
     {
@@ -62,14 +62,12 @@ namespace CalraVia.GalviVex.Parser
         {
             try
             {                
-                XmlReader xmlReader = null;
                 XmlDocument xml = new XmlDocument();
-                using (XmlTextReader xmlReader1 = new XmlTextReader(xmlParametersPath))
+                using (XmlTextReader xmlReader = new XmlTextReader(xmlParametersPath))
                 {
                     // External DTDs and entities are not resolved, so loading the file never
                     // fetches another file or URL.
-                    xmlReader1.XmlResolver = null;
-                    xmlReader = xmlReader1;
+                    xmlReader.XmlResolver = null;
                     xml.Load(xmlReader);
                 }
 
@@ -82,7 +80,7 @@ namespace CalraVia.GalviVex.Parser
                 // Leaf groups and the category tree are built only after every parameter is
                 // registered. A parent category can therefore appear later in the file than its
                 // children.
-                CreateLeafParamterGroups(e);
+                CreateLeafParameterGroups(e);
                 SetCategoriesParametersHierarchy(e);
                 // Dynamic nodes come before the leaf lookup tables are filled, so grid columns can
                 // be included in them.
@@ -210,7 +208,7 @@ namespace CalraVia.GalviVex.Parser
             // up by parameters and child categories.
             if (catNode.Attributes["id"] != null)
             {
-                cat.Id = catNode.Attributes["id"].Value.ToString();
+                cat.Id = catNode.Attributes["id"].Value;
             }
             else
             {
@@ -219,19 +217,19 @@ namespace CalraVia.GalviVex.Parser
 
             if (catNode.Attributes[XML_ATTRIBUTES_TAG] != null)
             {
-                cat.Tag = catNode.Attributes[XML_ATTRIBUTES_TAG].Value.ToString();
+                cat.Tag = catNode.Attributes[XML_ATTRIBUTES_TAG].Value;
             }
 
             if (catNode.Attributes[XML_ATTRIBUTES_TAGCOM] != null)
             {
-                cat.TagComm = catNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value.ToString();
+                cat.TagComm = catNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value;
             }
 
             // A category without idCatFather is treated as a root and is never attached to a
             // parent.
             if (catNode.Attributes["idCatFather"] != null)
             {
-                cat.IdFather = catNode.Attributes["idCatFather"].Value.ToString();
+                cat.IdFather = catNode.Attributes["idCatFather"].Value;
             }
             else
             {
@@ -242,7 +240,7 @@ namespace CalraVia.GalviVex.Parser
             {
                 // bool.Parse accepts only "true" or "false", in any letter case. Any other text
                 // throws, and the caller wraps the exception.
-                cat.IsLinked = bool.Parse(catNode.Attributes["islinked"].Value.ToString());
+                cat.IsLinked = bool.Parse(catNode.Attributes["islinked"].Value);
             }
 
             return cat;
@@ -336,7 +334,7 @@ namespace CalraVia.GalviVex.Parser
                 string attr = "id";
                 if (parNode.Attributes[attr] != null)
                 {
-                    p.Id = parNode.Attributes[attr].Value.ToString();
+                    p.Id = parNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -346,7 +344,7 @@ namespace CalraVia.GalviVex.Parser
                 attr = "idCat";
                 if (parNode.Attributes[attr] != null)
                 {
-                    p.IdCat = parNode.Attributes[attr].Value.ToString();
+                    p.IdCat = parNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -357,7 +355,7 @@ namespace CalraVia.GalviVex.Parser
                 if (parNode.Attributes[attr] != null)
                 {
                     // A missing type defaults to String.
-                    p.Type = GalviVexUtility.ConvertType(parNode.Attributes[attr].Value.ToString());
+                    p.Type = GalviVexUtility.ConvertType(parNode.Attributes[attr].Value);
                 }
                 else
                 {
@@ -377,7 +375,7 @@ namespace CalraVia.GalviVex.Parser
                     try
                     {
                         string odpFullPath = Path.Combine(exchangeFolder, "tiwebscript.osj");
-                        string projectName = parNode.Attributes["projectName"].Value.ToString();
+                        string projectName = parNode.Attributes["projectName"].Value;
                         p.EditorScenario = new EditorScenarioInfo(projectName, odpFullPath);
                         p.SetEditorScenarioValue();
                     }
@@ -389,27 +387,27 @@ namespace CalraVia.GalviVex.Parser
 
                 if (parNode.Attributes[XML_ATTRIBUTES_TAG] != null)
                 {
-                    p.Tag = parNode.Attributes[XML_ATTRIBUTES_TAG].Value.ToString();
+                    p.Tag = parNode.Attributes[XML_ATTRIBUTES_TAG].Value;
                 }
 
                 if (parNode.Attributes[XML_ATTRIBUTES_TAGCOM] != null)
                 {
-                    p.TagComm = parNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value.ToString();
+                    p.TagComm = parNode.Attributes[XML_ATTRIBUTES_TAGCOM].Value;
                 }
 
                 if (parNode.Attributes["readOnly"] != null)
                 {
-                    p.ReadOnly = bool.Parse(parNode.Attributes["readOnly"].Value.ToString());
+                    p.ReadOnly = bool.Parse(parNode.Attributes["readOnly"].Value);
                 }
 
                 if (parNode.Attributes["mandatory"] != null)
                 {
-                    p.Mandatory = bool.Parse(parNode.Attributes["mandatory"].Value.ToString());
+                    p.Mandatory = bool.Parse(parNode.Attributes["mandatory"].Value);
                 }
 
                 if (parNode.Attributes["img"] != null)
                 {
-                    p.IdImgList.Add(parNode.Attributes["img"].Value.ToString());
+                    p.IdImgList.Add(parNode.Attributes["img"].Value);
                 }
 
                 // Only these types read extra child elements. Every other type uses the attributes
@@ -441,11 +439,11 @@ namespace CalraVia.GalviVex.Parser
                 
                 if (parNode.Attributes["regExp"] != null)
                 {
-                    p.RegExp = parNode.Attributes["regExp"].Value.ToString();
+                    p.RegExp = parNode.Attributes["regExp"].Value;
                 }
                 if (parNode.Attributes["regExpMsg"] != null)
                 {
-                    p.RegExpMsg = parNode.Attributes["regExpMsg"].Value.ToString();
+                    p.RegExpMsg = parNode.Attributes["regExpMsg"].Value;
                 }
 
                 // InnerXml keeps any markup inside default as text. For example,
@@ -475,24 +473,24 @@ namespace CalraVia.GalviVex.Parser
                 p.Visible = true;
                 if (parNode.Attributes["visible"] != null)
                 {
-                    p.Visible = bool.Parse(parNode.Attributes["visible"].Value.ToString());
+                    p.Visible = bool.Parse(parNode.Attributes["visible"].Value);
                 }
 
                 // A non-empty leaf puts the parameter into a leaf group in
-                // CreateLeafParamterGroups.
+                // CreateLeafParameterGroups.
                 if (parNode.Attributes["leaf"] != null)
                 {
-                    p.Leaf = parNode.Attributes["leaf"].Value.ToString();
+                    p.Leaf = parNode.Attributes["leaf"].Value;
                 }
 
                 if (parNode.Attributes["enabled"] != null)
                 {
-                    p.Enabled = bool.Parse(parNode.Attributes["enabled"].Value.ToString());
+                    p.Enabled = bool.Parse(parNode.Attributes["enabled"].Value);
                 }
 
                 if (parNode.Attributes["linkedToNode"] != null)
                 {
-                    p.LinkedNodeId = parNode.Attributes["linkedToNode"].Value.ToString();
+                    p.LinkedNodeId = parNode.Attributes["linkedToNode"].Value;
                 }
 
                 // A computed parameter is forced to read-only String. This happens after the
@@ -540,7 +538,7 @@ namespace CalraVia.GalviVex.Parser
             {
                 // A value that is not an integer throws a FormatException here. The caller turns
                 // it into a generic parse error.
-                min = int.Parse(rangeNode.Attributes["min"].Value.ToString());
+                min = int.Parse(rangeNode.Attributes["min"].Value);
             }
             else
             {
@@ -550,7 +548,7 @@ namespace CalraVia.GalviVex.Parser
             int max;
             if (rangeNode.Attributes["max"] != null)
             {
-                max = int.Parse(rangeNode.Attributes["max"].Value.ToString());
+                max = int.Parse(rangeNode.Attributes["max"].Value);
             }
             else
             {
@@ -643,7 +641,7 @@ namespace CalraVia.GalviVex.Parser
                 string text;
                 if (itemNode.Attributes["text"] != null)
                 {
-                    text = itemNode.Attributes["text"].Value.ToString();
+                    text = itemNode.Attributes["text"].Value;
                 }
                 else
                 {
@@ -653,7 +651,7 @@ namespace CalraVia.GalviVex.Parser
                 string value;
                 if (itemNode.Attributes["value"] != null)
                 {
-                    value = itemNode.Attributes["value"].Value.ToString();
+                    value = itemNode.Attributes["value"].Value;
                 }
                 else
                 {
@@ -698,7 +696,7 @@ namespace CalraVia.GalviVex.Parser
                 string text;
                 if (itemNode.Attributes[attr] != null)
                 {
-                    text = itemNode.Attributes[attr].Value.ToString();
+                    text = itemNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -709,7 +707,7 @@ namespace CalraVia.GalviVex.Parser
                 string value;
                 if (itemNode.Attributes[attr] != null)
                 {
-                    value = itemNode.Attributes[attr].Value.ToString();
+                    value = itemNode.Attributes[attr].Value;
                 }
                 else
                 {
@@ -748,7 +746,7 @@ namespace CalraVia.GalviVex.Parser
             int min;
             if (listNode.Attributes["min"] != null)
             {
-                min = int.Parse(listNode.Attributes["min"].Value.ToString());
+                min = int.Parse(listNode.Attributes["min"].Value);
             }
             else
             {
@@ -758,7 +756,7 @@ namespace CalraVia.GalviVex.Parser
             int max;
             if (listNode.Attributes["max"] != null)
             {
-                max = int.Parse(listNode.Attributes["max"].Value.ToString());
+                max = int.Parse(listNode.Attributes["max"].Value);
             }
             else
             {
@@ -783,16 +781,16 @@ namespace CalraVia.GalviVex.Parser
         {
             // Trackbar settings are read from a <params> child. min, max and isPercentage are
             // mandatory, while textValueRatio and step default to 1.
-            XmlNode listNode = parNode.SelectSingleNode("params");
-            if (listNode == null)
+            XmlNode paramsNode = parNode.SelectSingleNode("params");
+            if (paramsNode == null)
             {
                 throw new BTException("Parameter of type trackbar without params definition");
             }
 
             int min;
-            if (listNode.Attributes["min"] != null)
+            if (paramsNode.Attributes["min"] != null)
             {
-                min = int.Parse(listNode.Attributes["min"].Value.ToString());
+                min = int.Parse(paramsNode.Attributes["min"].Value);
             }
             else
             {
@@ -800,9 +798,9 @@ namespace CalraVia.GalviVex.Parser
             }
 
             int max;
-            if (listNode.Attributes["max"] != null)
+            if (paramsNode.Attributes["max"] != null)
             {
-                max = int.Parse(listNode.Attributes["max"].Value.ToString());
+                max = int.Parse(paramsNode.Attributes["max"].Value);
             }
             else
             {
@@ -810,9 +808,9 @@ namespace CalraVia.GalviVex.Parser
             }
 
             bool isPercentage;
-            if (listNode.Attributes["isPercentage"] != null)
+            if (paramsNode.Attributes["isPercentage"] != null)
             {
-                isPercentage = bool.Parse(listNode.Attributes["isPercentage"].Value.ToString());
+                isPercentage = bool.Parse(paramsNode.Attributes["isPercentage"].Value);
             }
             else
             {
@@ -820,17 +818,17 @@ namespace CalraVia.GalviVex.Parser
             }
 
             float textValueRatio = 1;
-            if (listNode.Attributes["textValueRatio"] != null)
+            if (paramsNode.Attributes["textValueRatio"] != null)
             {
                 // float.Parse uses the current culture, so the decimal separator the file must use
                 // depends on the machine.
-                textValueRatio = float.Parse(listNode.Attributes["textValueRatio"].Value.ToString());
+                textValueRatio = float.Parse(paramsNode.Attributes["textValueRatio"].Value);
             }
 
             int step = 1;
-            if (listNode.Attributes["step"] != null)
+            if (paramsNode.Attributes["step"] != null)
             {
-                step = int.Parse(listNode.Attributes["step"].Value.ToString());
+                step = int.Parse(paramsNode.Attributes["step"].Value);
             }
 
             // The ratio must be at least 1, and a ratio above 1 is allowed only with step 1. For
@@ -845,7 +843,7 @@ namespace CalraVia.GalviVex.Parser
                 throw new BTException("attributes combination not supported: 'textValueRatio > 1' and 'step != 1'");
             }
 
-            ((p as Parameter).TrackBarMin) = min;
+            (p as Parameter).TrackBarMin = min;
             (p as Parameter).TrackBarMax = max;
             (p as Parameter).TrackBarIsPercentage = isPercentage;
             (p as Parameter).TrackBarTextValueRatio = textValueRatio;
@@ -992,7 +990,7 @@ namespace CalraVia.GalviVex.Parser
         /// Creates the leaf paramaters groups
         /// </summary>
         /// <param name="e">the entities</param>
-        private static void CreateLeafParamterGroups(Entities e)
+        private static void CreateLeafParameterGroups(Entities e)
         {
             // Parameters with a blank leaf are left out of every group.
             e.GetAllParameters().ForEach(delegate(Parameter p)
@@ -1082,14 +1080,14 @@ namespace CalraVia.GalviVex.Parser
                 {
                     // Enum.Parse is case-sensitive and accepts comma-separated flag names, such as
                     // "OnInit, Runtime".
-                    ev.OnlyOnInit = (EventStart)Enum.Parse(typeof(EventStart), eventNode.Attributes["startMode"].Value.ToString());
+                    ev.OnlyOnInit = (EventStart)Enum.Parse(typeof(EventStart), eventNode.Attributes["startMode"].Value);
                 }
 
 
                 ev.Recursive = true;
                 if (eventNode.Attributes["recursive"] != null)
                 {
-                    ev.Recursive = bool.Parse(eventNode.Attributes["recursive"].Value.ToString());
+                    ev.Recursive = bool.Parse(eventNode.Attributes["recursive"].Value);
                 }
 
                 if (eventNode.Attributes["target"] != null)
@@ -1771,25 +1769,25 @@ namespace CalraVia.GalviVex.Parser
                 defPath = images.Attributes["path"].Value;
             }
 
-            XmlNodeList image = images.SelectNodes("image");
-            foreach (XmlNode par in image)
+            XmlNodeList imageNodes = images.SelectNodes("image");
+            foreach (XmlNode imageNode in imageNodes)
             {
                 // Missing id, path or name attributes become empty strings instead of errors.
                 string id = "";
                 string path = "";
                 string name = "";
 
-                if (par.Attributes["id"] != null)
+                if (imageNode.Attributes["id"] != null)
                 {
-                    id = par.Attributes["id"].Value;
+                    id = imageNode.Attributes["id"].Value;
                 }
-                if (par.Attributes["path"] != null)
+                if (imageNode.Attributes["path"] != null)
                 {
-                    path = par.Attributes["path"].Value;
+                    path = imageNode.Attributes["path"].Value;
                 }
-                if (par.Attributes["name"] != null)
+                if (imageNode.Attributes["name"] != null)
                 {
-                    name = par.Attributes["name"].Value;
+                    name = imageNode.Attributes["name"].Value;
                 }
 
                 // A path that is blank or only whitespace falls back to the default folder.

@@ -1,5 +1,5 @@
 // Stand-in for the scenario editor program of the CalraVia brand (the COM class OEditor40.Edit),
-// as a plain managed class with the members the parameter grid (part 004) sets and calls.
+// as a plain managed class with the members the parameter grid (CalraVia.GalviVex) sets and calls.
 //
 // The scenario file is plain text, one scenario a line: its name, a semicolon, and what it does
 // ("Good night;lights off, shutters down"). Blank lines are skipped.

@@ -1,5 +1,5 @@
 // Stand-in for VisualHint Smart PropertyGrid.Net, the commercial WinForms property grid, which no
-// package registry serves. Written from its callers in the parameter grid component (part 004):
+// package registry serves. Written from its callers in the parameter grid component (CalraVia.GalviVex):
 // a plain grid of category rows and property rows; each property is bound to a member of an
 // object, read and written through the member's TypeConverter; the user types the value, picks it
 // from a list, or presses the property's button.

@@ -18,7 +18,7 @@ using Xunit;
 namespace CalraVia.Tests
 {
     /// <summary>
-    /// The parameter grid (part 004) as the step panel builds it (GalviVexFactory, Init, the
+    /// The parameter grid (CalraVia.GalviVex) as the step panel builds it (GalviVexFactory, Init, the
     /// project, Draw), shown in a form: a parameters file and a project document on disk, edits
     /// made through its grids.
     /// </summary>

@@ -567,6 +567,16 @@ namespace Nit.Pelsario.Harness
 
         void upd_OnBINUpgradeResult(Updater.UpdateError error, string additional)
         {
+            // The updater raises its result on its own thread: the result is shown on the UI
+            // thread, after what is already queued there, so its box does not run a second message
+            // loop beside the window's. The updater waits until the box is answered, so it goes on
+            // after a Downgrade warning once it is read; a close of the communication waits for the
+            // sending side, not for the updater.
+            if (this.InvokeRequired)
+            {
+                this.Invoke(new Updater.OnBINUpgradeResultEventHandler(upd_OnBINUpgradeResult), error, additional);
+                return;
+            }
             switch (error)
             {
                 case Updater.UpdateError.Aborted:
@@ -587,8 +597,7 @@ namespace Nit.Pelsario.Harness
                     break;
                 case Updater.UpdateError.None:
                     MessageBox.Show("Updating successful.", this.Text, MessageBoxButtons.OK);
-                    // The result event may be raised off the UI thread, so control updates are
-                    // marshalled through Invoke.
+                    // On the UI thread here, so Invoke runs the resets at once.
                     this.Invoke((MethodInvoker)delegate { resetTxtBrowseFw(); });
                     this.Invoke((MethodInvoker)delegate { resetProgressBar(); });
                     break;

@@ -158,7 +158,8 @@ namespace CalraVia.Tests
         }
 
         /// <summary>
-        /// Answers each message box the thread shows with OK, as a user would, and keeps its text.
+        /// Answers each message box with OK, as a user would, and keeps its text, marked when the box
+        /// is not on the thread of the timer.
         /// </summary>
         private static List<string> AnswerMessageBoxes()
         {
@@ -168,7 +169,7 @@ namespace CalraVia.Tests
             {
                 foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.Modal && f.GetType().Name == "MessageBoxForm").ToList())
                 {
-                    shown.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
+                    shown.Add((box.InvokeRequired ? "off the form's thread: " : "") + (string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
                     box.Close();
                 }
             };
@@ -388,11 +389,25 @@ namespace CalraVia.Tests
                 Field("coreObj").SetValue(form, CoreFactory.GetCore());
                 Field("upd").SetValue(form, new Updater(2, "fw.bin", 1, 0, 0, 64, false, 10, 4096));
 
-                // the updater warns of the downgrade, goes on, and then gives its result
-                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.Downgrade, "1.0.0");
-                Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.None, string.Empty);
+                TextBox file = (TextBox)Field("txtBrowseFW").GetValue(form);
+                file.Text = "upgrade.xml";
+
+                // the updater warns of the downgrade, goes on, and then gives its result, from its own thread
+                Thread updater = new Thread(() =>
+                {
+                    Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.Downgrade, "1.0.0");
+                    Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.None, string.Empty);
+                }) { IsBackground = true };
+                updater.Start();
+                DateTime end = DateTime.Now.AddSeconds(10);
+                while (DateTime.Now < end && (updater.IsAlive || shown.Count < 2))
+                {
+                    Application.DoEvents();
+                    Thread.Sleep(10);
+                }
                 Assert.Equal(new[] { "Warning: downgrade.", "Updating successful." }, shown);
                 Assert.Null(Field("upd").GetValue(form));
+                Assert.Equal(string.Empty, file.Text);
             });
         }
 

@@ -597,9 +597,8 @@ namespace Nit.Pelsario.Harness
                     break;
                 case Updater.UpdateError.None:
                     MessageBox.Show("Updating successful.", this.Text, MessageBoxButtons.OK);
-                    // On the UI thread here, so Invoke runs the resets at once.
-                    this.Invoke((MethodInvoker)delegate { resetTxtBrowseFw(); });
-                    this.Invoke((MethodInvoker)delegate { resetProgressBar(); });
+                    resetTxtBrowseFw();
+                    resetProgressBar();
                     break;
                 default:
                     MessageBox.Show("Error not handled.", this.Text, MessageBoxButtons.OK);

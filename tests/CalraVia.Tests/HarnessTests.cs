@@ -152,6 +152,17 @@ namespace CalraVia.Tests
             return form;
         }
 
+        /// <summary>Runs the thread's messages until done is true, for at most 10 seconds.</summary>
+        private static void PumpUntil(Func<bool> done)
+        {
+            DateTime end = DateTime.Now.AddSeconds(10);
+            while (DateTime.Now < end && !done())
+            {
+                Application.DoEvents();
+                Thread.Sleep(10);
+            }
+        }
+
         private static FieldInfo Field(string name)
         {
             return typeof(HarnessForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
@@ -350,12 +361,7 @@ namespace CalraVia.Tests
                     // 37 bytes a char (code, sizes, 32 of bits) in frames of 20 bytes: 4 blocks a char
                     ((TextBox)Field("txtSendMaxByteHC").GetValue(form)).Text = "20";
                     Call(form, "btnSendMessage_Click", Field("btnSendMessageHC").GetValue(form), EventArgs.Empty);
-                    DateTime end = DateTime.Now.AddSeconds(10);
-                    while (DateTime.Now < end && frames.Count < 12)
-                    {
-                        Application.DoEvents();
-                        Thread.Sleep(10);
-                    }
+                    PumpUntil(() => frames.Count >= 12);
                     Thread.Sleep(300);
                     Application.DoEvents();
 
@@ -399,12 +405,7 @@ namespace CalraVia.Tests
                     Call(form, "upd_OnBINUpgradeResult", Updater.UpdateError.None, string.Empty);
                 }) { IsBackground = true };
                 updater.Start();
-                DateTime end = DateTime.Now.AddSeconds(10);
-                while (DateTime.Now < end && (updater.IsAlive || shown.Count < 2))
-                {
-                    Application.DoEvents();
-                    Thread.Sleep(10);
-                }
+                PumpUntil(() => !updater.IsAlive);
                 Assert.Equal(new[] { "Warning: downgrade.", "Updating successful." }, shown);
                 Assert.Null(Field("upd").GetValue(form));
                 Assert.Equal(string.Empty, file.Text);
@@ -440,12 +441,7 @@ namespace CalraVia.Tests
 
                     ListView log = (ListView)Field("listViewComunicationFlow").GetValue(form);
                     Func<string, int> rows = text => log.Items.Cast<ListViewItem>().Count(r => r.Text == text);
-                    DateTime end = DateTime.Now.AddSeconds(10);
-                    while (rows("AskHwVersion") < 2 && DateTime.Now < end)
-                    {
-                        Application.DoEvents();
-                        Thread.Sleep(10);
-                    }
+                    PumpUntil(() => rows("AskHwVersion") >= 2);
                     // each frame when it went out, then the session's queue when it completed
                     Assert.Equal(2, rows("AskFwVersion"));
                     Assert.Equal(2, rows("AskHwVersion"));

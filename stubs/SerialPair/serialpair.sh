@@ -22,9 +22,11 @@ end1=$dir/${2:-COM1}
 end2=$dir/${3:-COM2}
 mkdir -p "$dir"
 rm -f "$end1" "$end2"
+# a stop ends the script wherever it comes, also before the ports are up
+trap 'kill $(jobs -p) 2>/dev/null; rm -f "$end1" "$end2"' EXIT
+trap 'exit 143' INT TERM
 socat pty,raw,echo=0,link="$end1" pty,raw,echo=0,link="$end2" &
 socat_pid=$!
-trap 'kill $socat_pid 2>/dev/null; rm -f "$end1" "$end2"' EXIT INT TERM
 while [ ! -e "$end1" ] || [ ! -e "$end2" ]; do sleep 0.05; done
 # Holding both ends open keeps the pair alive while the programs close and open their ports.
 exec 3<>"$end1" 4<>"$end2"

@@ -4,6 +4,7 @@ using System.IO.Ports;
 using System.Linq;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.Comm.SessionManager;
@@ -149,7 +150,7 @@ namespace CalraVia.Tests
         }
 
         [Fact]
-        public void Ack_IsCountedWhileTheReceiveHandlerIsBusy()
+        public void Ack_IsCountedAndCloseEndsWhileTheReceiveHandlerIsBusy()
         {
             Core[] cores = OpenBoth();
             using (ManualResetEventSlim busy = new ManualResetEventSlim(false), release = new ManualResetEventSlim(false))
@@ -179,6 +180,9 @@ namespace CalraVia.Tests
                     Assert.False(errors.TryTake(out error, 1200), "reported " + error);
                     Assert.Single(sent);
                     Assert.True(inAck);
+
+                    // the close does not wait for the handler, which may be waiting on the closing thread
+                    Assert.True(Task.Run(() => cores[0].Close()).Wait(2000), "the close waited for the handler");
                 }
                 finally
                 {

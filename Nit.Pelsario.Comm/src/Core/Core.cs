@@ -64,6 +64,7 @@ namespace Nit.Pelsario.Comm.Core
         private Thread _receiver;
         private Thread _sender;
         private volatile bool _running;
+        private volatile bool _handling;
         private volatile bool _lastAckPositive;
         private string _logFile;
 
@@ -144,7 +145,8 @@ namespace Nit.Pelsario.Comm.Core
 
             _running = true;
             _queue = new BlockingCollection<Transfer>();
-            _receiver = new Thread(Receive) { IsBackground = true, Name = "Pelsario receiver" };
+            SerialPort port = _port;
+            _receiver = new Thread(() => Receive(port)) { IsBackground = true, Name = "Pelsario receiver" };
             _sender = new Thread(Send) { IsBackground = true, Name = "Pelsario sender" };
             _receiver.Start();
             _sender.Start();
@@ -160,8 +162,12 @@ namespace Nit.Pelsario.Comm.Core
             _running = false;
             _queue.CompleteAdding();
             _acknowledged.Set();
+            // the receiver is waited for while it reads; a handler of its frame may wait on the
+            // thread that closes, so once in one it is left to stop when the handler returns
             if (Thread.CurrentThread != _receiver)
-                _receiver.Join();
+                while (!_receiver.Join(10) && !_handling)
+                {
+                }
             if (Thread.CurrentThread != _sender)
                 _sender.Join();
             _port.Close();
@@ -382,16 +388,17 @@ namespace Nit.Pelsario.Comm.Core
 
         #region receiving thread
 
-        private void Receive()
+        private void Receive(SerialPort port)
         {
             List<byte> body = null;
             bool escaped = false;
-            while (_running)
+            // the link of this receiver ends with its port, also when another opens meanwhile
+            while (_running && port == _port)
             {
                 int b;
                 try
                 {
-                    b = _port.ReadByte();
+                    b = port.ReadByte();
                 }
                 catch (TimeoutException)
                 {
@@ -399,7 +406,7 @@ namespace Nit.Pelsario.Comm.Core
                 }
                 catch (Exception ex)
                 {
-                    if (_running)
+                    if (_running && port == _port)
                     {
                         Log("RX failed: " + ex.Message);
                         Raise(OnError, Error.CommunicationFailed);
@@ -453,7 +460,15 @@ namespace Nit.Pelsario.Comm.Core
                 _lastAckPositive = msg is Ack || msg.FieldFC[0] == 1;
                 _acknowledged.Set();
             }
-            Raise(OnDataReceived, msg);
+            _handling = true;
+            try
+            {
+                Raise(OnDataReceived, msg);
+            }
+            finally
+            {
+                _handling = false;
+            }
             if (isAck)
                 _status.Acknowledged(acknowledged);
         }
